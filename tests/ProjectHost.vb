@@ -1,0 +1,54 @@
+' Test helper: opens a copy of project/ in the host the way its start does, and answers message boxes.
+Imports System.IO
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Module ProjectHost
+    ''' <summary>Opens a fresh copy of the project folder; returns the main window.</summary>
+    Public Function Start() As Form
+        Host.Shutdown()
+        Dim source As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not IO.File.Exists(Path.Combine(source, "project", "project.txt"))
+            source = Path.GetDirectoryName(source.TrimEnd(Path.DirectorySeparatorChar))
+        End While
+        source = Path.Combine(source, "project")
+        Dim target As String = Path.Combine(Path.GetTempPath(), "ckgl-" & Guid.NewGuid().ToString("N"))
+        For Each dir As String In Directory.GetDirectories(source, "*", SearchOption.AllDirectories)
+            Directory.CreateDirectory(dir.Replace(source, target))
+        Next
+        Directory.CreateDirectory(target)
+        For Each file As String In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
+            IO.File.Copy(file, file.Replace(source, target))
+        Next
+        Return Host.Open(target)
+    End Function
+
+    ''' <summary>Runs the action, answering every message box it shows; returns the messages in order.</summary>
+    Public Function Answering(ByVal action As Action, Optional ByVal answer As DialogResult = DialogResult.OK) As List(Of String)
+        Dim seen As New List(Of String)
+        Using timer As New Timer With {.Interval = 50}
+            AddHandler timer.Tick,
+                Sub()
+                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                        If f.Modal Then
+                            seen.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
+                            f.DialogResult = answer
+                        End If
+                    Next
+                End Sub
+            timer.Start()
+            action()
+        End Using
+        Return seen
+    End Function
+
+    ''' <summary>The host control named on an open form.</summary>
+    Public Function Control(ByVal form As String, ByVal name As String) As Foxtable.WinForm.ControlBase
+        Return CType(GlobalProperties.Forms(form).Controls(name), Foxtable.WinForm.ControlBase)
+    End Function
+
+    ''' <summary>Clicks a button the way a user does.</summary>
+    Public Sub Click(ByVal form As String, ByVal name As String)
+        CType(Control(form, name).BaseControl, Button).PerformClick()
+    End Sub
+End Module

@@ -52,3 +52,32 @@ Public Module ProjectHost
         CType(Control(form, name).BaseControl, Button).PerformClick()
     End Sub
 End Module
+
+Public Module Steps
+    ''' <summary>Types a value into a control of an open form.</summary>
+    Public Sub Type(ByVal form As String, ByVal name As String, ByVal text As String)
+        ProjectHost.Control(form, name).Text = text
+    End Sub
+
+    ''' <summary>Logs in through 登陆; returns the messages shown.</summary>
+    Public Function Login(ByVal user As String, ByVal password As String) As List(Of String)
+        Type("登陆", "ComboBox1", user)
+        Type("登陆", "TextBox1", password)
+        Return Answering(Sub() Click("登陆", "Button1"))
+    End Function
+
+    ''' <summary>Clicks a ribbon button of the main window's menu; returns the messages shown.</summary>
+    Public Function Ribbon(ByVal text As String) As List(Of String)
+        Dim menu As MenuStrip = Host.MainWindow.Controls.OfType(Of MenuStrip)().Single()
+        Dim item As ToolStripItem = menu.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(g) g.DropDownItems.Cast(Of ToolStripItem)()).Single(Function(i) i.Text = text)
+        Return Answering(Sub() item.PerformClick())
+    End Function
+
+    Public Function Scalar(ByVal sql As String, ParamArray ByVal values As Object()) As Object
+        Dim cmd As New SQLCommand With {.ConnectionName = "ckgl", .CommandText = sql}
+        For Each v As Object In values
+            cmd.Parameters.Add("?", v)
+        Next
+        Return cmd.ExecuteScalar()
+    End Function
+End Module

@@ -228,10 +228,10 @@ Partial Public Module UserCode
         ' even if the box is empty too.
         Dim pwd1 As String = command.ExecuteScalar()
         '密码取反，动态密码
-        pwd1 = EncryptFunction.DecryptText(pwd1, "<password-key-1>", "<password-key-2>")
+        pwd1 = EncryptFunction.DecryptText(pwd1, "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1")
 
         command.CommandText = "select 权限 From [权限] where 名称 = '" & CStr(e.Form.Controls("ComboBox1").Value & "").Replace("'", "''") & "'"
-        GlobalProperties.Vars.Var("权限") = EncryptFunction.DecryptText(command.ExecuteScalar(), "<permission-key-1>", "<permission-key-2>")
+        GlobalProperties.Vars.Var("权限") = EncryptFunction.DecryptText(command.ExecuteScalar(), "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2")
         '权限取反
 
         If pwd1 = e.Form.Controls("TextBox1").Value And Not pwd1 = "" Then

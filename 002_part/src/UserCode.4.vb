@@ -16,7 +16,7 @@ Partial Public Module UserCode
             aaa.CommandText = "select 密码 From [权限] where 名称 = '" & Replace(Vars.Var("用户").split(",")(1), "'", "''") & "'"
             Dim password As String = aaa.ExecuteScalar()
             '解密
-            password = EncryptFunction.DecryptText(password, "PASSWORD_KEY_PLACEHOLDER", "PASSWORD_IV_PLACEHOLDER")
+            password = EncryptFunction.DecryptText(password, "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1")
             e.Form.Controls("TextBox2").value = password
             ' Both password boxes get the same text, so they match when the form opens.
             e.Form.Controls("TextBox3").value = password
@@ -25,7 +25,7 @@ Partial Public Module UserCode
             Dim aaaa As String = aaa.ExecuteScalar()
 
             '解密
-            aaaa = EncryptFunction.DecryptText(aaaa, "RIGHTS_KEY_PLACEHOLDER", "RIGHTS_IV_PLACEHOLDER")
+            aaaa = EncryptFunction.DecryptText(aaaa, "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2")
             Dim clb As Foxtable.WinForm.CheckedListBox = e.Form.Controls("CheckListBox1")
             clb.Value = aaaa
 

@@ -51,7 +51,7 @@ Namespace Foxtable
                 Parts(Path.GetFileNameWithoutExtension(file)) = Assembly.LoadFrom(file).GetType("UserCode")
             Next
 
-            Dim connect As New BeforeConnectOuterDataSourceEventArgs With {.ProjectPath = ProjectPath, .ConnectionName = "ckgl"}
+            Dim connect As New BeforeConnectOuterDataSourceEventArgs With {.ProjectPath = ProjectPath}
             RaiseProjectEvent("BeforeConnectOuterDataSource", connect)
             Dim source As String = Regex.Match(connect.ConnectionString, "Data Source=([^;]*)", RegexOptions.IgnoreCase).Groups(1).Value
             Jet.Connections("ckgl") = source.Replace("\"c, "/"c)
@@ -121,8 +121,7 @@ Namespace Foxtable
                             menu.Items.Add(group)
                         End If
                         Dim handler As String = "Click_" & f(3)
-                        Dim text As String = f(2)
-                        group.DropDownItems.Add(text, Nothing, Sub() RaiseMenu(handler, New RibbonButtonEventArgs With {.Text = text}))
+                        group.DropDownItems.Add(f(2), Nothing, Sub() RaiseMenu(handler, New RibbonButtonEventArgs))
                 End Select
             Next
         End Sub

@@ -826,7 +826,7 @@ Namespace Foxtable.WinForm
         End Sub
 
         Private Sub RaiseCell(ByVal eventName As String, ByVal column As Integer)
-            Dim col As Col = If(column < 0, Nothing, Table.Cols(Table.Grid.Columns(column).DataPropertyName))
+            Dim col As Col = If(column < 0, Nothing, New Col(Table.Grid.Columns(column).DataPropertyName))
             Host.RaiseTableEvent(Table, eventName, New RowColEventArgs With {.Table = Table, .Row = Table.Current, .Col = col})
         End Sub
     End Class

@@ -111,7 +111,7 @@ Namespace Foxtable
                     Case "form"
                         form = New WinForm.Form(f(1), If(f(2) = "-", Nothing, f(2)), f.Contains("open"))
                         Dim size As String = f.FirstOrDefault(Function(x) x.StartsWith("size="))
-                        If size IsNot Nothing Then form.Size = New System.Drawing.Size(CInt(size.Substring(5).Split("x"c)(0)), CInt(size.Split("x"c)(1)))
+                        If size IsNot Nothing Then form.Size = SizeOf(size.Substring(5))
                         Forms.Items(form.Name) = form
                     Case "menu"
                         ' menu GROUP TEXT ID: a ribbon button whose Click_ID is in 006.
@@ -126,8 +126,8 @@ Namespace Foxtable
             Next
         End Sub
 
-        ''' <summary>A ribbon button or context command: runs Click_id of 006.</summary>
-        Public Shared Sub RaiseMenu(ByVal handler As String, ByVal e As EventArgs)
+        ''' <summary>A ribbon button: runs Click_id of 006.</summary>
+        Friend Shared Sub RaiseMenu(ByVal handler As String, ByVal e As EventArgs)
             Invoke(Parts("006_My").GetMethod(handler, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static), e)
         End Sub
 
@@ -164,12 +164,16 @@ Namespace Foxtable
             If status IsNot Nothing AndAlso Not status.IsDisposed Then status.Items(index).Text = text
         End Sub
 
-        ''' <summary>An image file (backslashes allowed), or Nothing where there is none.</summary>
+        ''' <summary>An icon file (backslashes allowed) as a picture, or Nothing where there is none.</summary>
         Friend Shared Function LoadImage(ByVal file As String) As System.Drawing.Image
             file = file.Replace("\"c, "/"c)
-            If Not IO.File.Exists(file) Then Return Nothing
-            If file.EndsWith(".ico", StringComparison.OrdinalIgnoreCase) Then Return New System.Drawing.Icon(file).ToBitmap()
-            Return System.Drawing.Image.FromFile(file)
+            Return If(IO.File.Exists(file), New System.Drawing.Icon(file).ToBitmap(), Nothing)
+        End Function
+
+        ''' <summary>A size written WxH in project.txt.</summary>
+        Friend Shared Function SizeOf(ByVal text As String) As System.Drawing.Size
+            Dim wh As String() = text.Split("x"c)
+            Return New System.Drawing.Size(CInt(wh(0)), CInt(wh(1)))
         End Function
 
         ''' <summary>Closes every window without raising events; tests use it between runs.</summary>

@@ -98,15 +98,16 @@ Namespace Foxtable
                 End If
                 Select Case f(0)
                     Case "datatable"
-                        ' datatable NAME [PARENT] [EVENTS-PART]: loaded whole; with a parent, also shown as PARENT.NAME.
+                        ' datatable NAME [PARENT] [EVENTS-PART] [load=FILTER]: loaded whole, or where FILTER; with a parent, also shown as PARENT.NAME.
                         Dim dt As New DataTable(f(1), "ckgl", New System.Data.DataTable(f(1)))
                         DataTables.Items(f(1)) = dt
+                        dt.LoadFilter = f.Where(Function(x) x.StartsWith("load=")).Select(Function(x) x.Substring(5)).FirstOrDefault()
                         dt.Load(False)
                         Tables.Items(f(1)) = New Table(f(1), dt, Nothing)
                         If f.Length > 2 AndAlso f(2) <> "-" Then
                             Dim t As New Table(f(2) & "." & f(1), dt, Tables(f(2)))
                             Tables.Items(t.Name) = t
-                            If f.Length > 3 Then t.EventsPart = Parts(f(3))
+                            If f.Length > 3 AndAlso Not f(3).StartsWith("load=") Then t.EventsPart = Parts(f(3))
                         End If
                     Case "form"
                         form = New WinForm.Form(f(1), If(f(2) = "-", Nothing, f(2)), f.Contains("open"))

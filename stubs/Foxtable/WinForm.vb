@@ -159,6 +159,7 @@ Namespace Foxtable.WinForm
             Dim size As String = Nothing
             If d.Settings.TryGetValue("size", size) Then base.Size = Host.SizeOf(size)
             If d.Settings.ContainsKey("hidden") Then Visible = False
+            If d.Settings.ContainsKey("disabled") Then base.Enabled = False
         End Sub
 
         Friend Shared Function Create(ByVal form As Form, ByVal d As ControlDefinition) As ControlBase

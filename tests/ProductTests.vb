@@ -79,4 +79,166 @@ Public Class ProductTests
         Click(Main, "Button2")
         Assert.False(split.Panel2Collapsed)
     End Sub
+
+    ''' <summary>Raises a WinForms event of a control on an open form, as the mouse or keyboard does (e.g. OnClick, OnMouseEnter).</summary>
+    Private Shared Sub Fire(ByVal form As String, ByVal name As String, ByVal method As String, Optional ByVal e As EventArgs = Nothing)
+        Dim c As System.Windows.Forms.Control = ProjectHost.Control(form, name).BaseControl
+        e = If(e, EventArgs.Empty)
+        c.GetType().GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {e.GetType()}, Nothing).Invoke(c, {e})
+    End Sub
+
+    ''' <summary>Opens the category tree of a picker form and double-clicks its first node.</summary>
+    Private Shared Sub PickCategory(ByVal form As String, ByVal loader As String, ByVal method As String)
+        Fire(form, loader, "OnMouseEnter")
+        Fire(form, loader, "OnClick")
+        Dim tree As TreeView = ProjectHost.Control(form, "TreeView1")
+        Assert.True(tree.Visible)
+        tree.SelectedNode = tree.Nodes(0)
+        Fire(form, "TreeView1", method, If(method = "OnDoubleClick", Nothing, New System.Windows.Forms.TreeNodeMouseClickEventArgs(CType(tree.BaseControl, System.Windows.Forms.TreeView).Nodes(0), MouseButtons.Left, 2, 0, 0)))
+        Assert.False(tree.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub QuickFilter()
+        StartWithProducts()
+        Dim box As TextBox = ProjectHost.Control(Main, "TextBox1")
+        Fire(Main, "TextBox1", "OnEnter")
+        Assert.Equal("", box.Text)
+        Type(Main, "TextBox1", "螺")
+        Assert.Equal({"SP002"}, Column("窗口1_Table1", "货品编码"))
+        Type(Main, "TextBox1", "sp003")
+        Assert.Equal({"SP003"}, Column("窗口1_Table1", "货品编码"))
+        Type(Main, "TextBox1", "输入编码或名称查询")
+        Assert.Equal({"SP003"}, Column("窗口1_Table1", "货品编码"))
+        Fire(Main, "Label6", "OnMouseEnter")
+        Assert.Equal(Drawing.Color.LightSteelBlue, ProjectHost.Control(Main, "Label6").BackColor)
+        Fire(Main, "Label6", "OnMouseLeave")
+        Assert.Equal(Drawing.Color.Transparent, ProjectHost.Control(Main, "Label6").BackColor)
+        Fire(Main, "Label6", "OnClick")
+        Assert.Equal(3, Column("窗口1_Table1", "货品编码").Length)
+        Fire(Main, "TextBox1", "OnLeave")
+        Assert.Equal("输入编码或名称查询", box.Text)
+    End Sub
+
+    <Fact>
+    Public Sub SearchProducts()
+        StartWithProducts()
+        Pick("查找")
+        Const F As String = "货品查找"
+        Assert.True(GlobalProperties.Forms(F).Opened)
+        PickCategory(F, "TextBox3", "OnNodeMouseDoubleClick")
+        Assert.Equal("默认类别", Dialog(F, "TextBox3"))
+        Click(F, "Button1")
+        Assert.Equal({"SP001", "SP003"}, Column("窗口1_Table1", "货品编码"))
+        Click(F, "Button2")
+        Assert.Null(Dialog(F, "TextBox3"))
+        Fire(F, "ComboBox2", "OnMouseEnter")
+        Assert.Equal("主仓库|分仓库", CType(ProjectHost.Control(F, "ComboBox2"), ComboBox).ComboList)
+        Type(F, "ComboBox2", "分仓库")
+        Click(F, "Button1")
+        Assert.Equal({"SP002"}, Column("窗口1_Table1", "货品编码"))
+        Click(F, "Button2")
+        Type(F, "ComboBox5", "无")
+        Type(F, "NumericComboBox1", "1")
+        Click(F, "Button1")
+        Assert.Equal({"SP001", "SP003"}, Column("窗口1_Table1", "货品编码"))
+        Click(F, "Button2")
+        Type(F, "ComboBox6", "有")
+        Type(F, "NumericComboBox2", "6")
+        Click(F, "Button1")
+        Assert.Equal({"SP002"}, Column("窗口1_Table1", "货品编码"))
+        Click(F, "Button2")
+        Type(F, "ComboBox4", "<")
+        Type(F, "NumericComboBox3", "9")
+        Click(F, "Button1")
+        Assert.Equal({"SP001", "SP003"}, Column("窗口1_Table1", "货品编码"))
+        Click(F, "Button4")
+        Assert.False(GlobalProperties.Forms(F).Opened)
+    End Sub
+
+    <Fact>
+    Public Sub AddProduct()
+        StartWithProducts()
+        Const F As String = "库存商品加"
+        Click(Main, "Button5")
+        Assert.Equal({"货品编码不能为空!"}, Answering(Sub() Click(F, "Button3")))
+        Type(F, "TextBox2", "SP002")
+        Assert.Equal({"货品编码已存在,请更正!"}, Answering(Sub() Fire(F, "TextBox2", "OnValidating", New System.ComponentModel.CancelEventArgs)))
+        Assert.Null(Dialog(F, "TextBox2"))
+        Type(F, "TextBox2", "SP010")
+        Type(F, "TextBox1", "垫片")
+        PickCategory(F, "Button1", "OnDoubleClick")
+        Assert.Equal("默认类别", Dialog(F, "TextBox3"))
+        Fire(F, "ComboBox3", "OnMouseEnter")
+        Assert.Equal("个|件|箱", CType(ProjectHost.Control(F, "ComboBox3"), ComboBox).ComboList)
+        Type(F, "ComboBox3", "件")
+        Type(F, "NumericComboBox1", "20")
+        Dim stock As Table = GlobalProperties.Tables("查询表.库存")
+        Click(F, "Button4")
+        stock.Current("仓库名称") = "分仓库"
+        stock.Current("初始库存") = 7
+        Click(F, "Button4")
+        Assert.Equal(2, stock.Count)
+        Answering(Sub() Click(F, "Button5"))
+        Assert.Equal(1, stock.Count)
+        CType(ProjectHost.Control(F, "CheckBox1"), CheckBox).Checked = True
+        Assert.Empty(Answering(Sub() Click(F, "Button3")))
+        Assert.True(GlobalProperties.Forms(F).Opened)
+        Assert.Null(Dialog(F, "TextBox2"))
+        Assert.Equal(0, stock.Count)
+        Assert.Equal("垫片|默认类别|件|20.0|0.0", Scalar("select 货品名称||'|'||货品类型||'|'||计量单位||'|'||库存上限||'|'||库存下限 from 库存商品 where 货品编码 = 'SP010'"))
+        Assert.Equal("分仓库|7.0", Scalar("select group_concat(仓库名称||'|'||初始库存) from 库存 where 货品编码 = 'SP010'"))
+        Assert.Equal({"SP001", "SP002", "SP003", "SP010"}, Column("窗口1_Table1", "货品编码"))
+        Assert.Equal("7", Column("窗口1_Table1", "当前库存")(3))
+        CType(ProjectHost.Control(F, "CheckBox1"), CheckBox).Checked = False
+        Type(F, "TextBox2", "SP011")
+        Answering(Sub() Click(F, "Button3"))
+        Assert.False(GlobalProperties.Forms(F).Opened)
+        Assert.Equal("SP011", Column("窗口1_Table1", "货品编码")(4))
+    End Sub
+
+    <Fact>
+    Public Sub EditProduct()
+        StartWithProducts()
+        Const F As String = "库存商品改"
+        Scalar("insert into [权限] (名称,密码,权限) values (?,?,?)", "查看员", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText("商品信息查看", "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
+        Ribbon("登录")
+        Login("查看员", "pw")
+        Dim grid As DataGridView = ProjectHost.Control(Main, "Table1").BaseControl
+        Assert.Equal({"无操作权限,请联系管理员!"}, Answering(Sub() Fire(Main, "Table1", "OnCellDoubleClick", New DataGridViewCellEventArgs(0, 1))))
+        Assert.False(GlobalProperties.Forms(F).Opened)
+        Ribbon("登录")
+        Login("管理员", "admin")
+        SelectProduct("SP002")
+        Fire(Main, "Table1", "OnCellDoubleClick", New DataGridViewCellEventArgs(0, 1))
+        Assert.Equal({"SP002", "螺丝", "8", "0"}, {Dialog(F, "TextBox2"), Dialog(F, "TextBox1"), Dialog(F, "NumericComboBox1"), Dialog(F, "NumericComboBox2")}.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal({"主仓库|5", "分仓库|4"}, Column("查询表.库存", "仓库名称").Zip(Column("查询表.库存", "当前库存"), Function(a, b) a & "|" & b).ToArray())
+        Assert.False(ProjectHost.Control(F, "TextBox1").Enabled)
+        Fire(F, "CheckBox1", "OnClick")
+        Assert.True(ProjectHost.Control(F, "TextBox1").Enabled)
+        Click(F, "Button6")
+        Assert.Equal("SP003", Dialog(F, "TextBox2"))
+        Assert.Equal(0, GlobalProperties.Tables("查询表.库存").Count)
+        Click(F, "Button5")
+        Assert.Equal("SP002", Dialog(F, "TextBox2"))
+        Type(F, "TextBox1", "大螺丝")
+        GlobalProperties.Tables("查询表.库存").Rows(1)("初始库存") = 10
+        Click(F, "Button4")
+        Assert.False(GlobalProperties.Forms(F).Opened)
+        Assert.Equal("大螺丝|8.0|0.0", Scalar("select 货品名称||'|'||库存上限||'|'||库存下限 from 库存商品 where 货品编码 = 'SP002'"))
+        Assert.Equal("主仓库|3.0,分仓库|10.0", Scalar("select group_concat(仓库名称||'|'||初始库存) from 库存 where 货品编码 = 'SP002'"))
+        Assert.Equal("17", Column("窗口1_Table1", "当前库存")(1))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteProduct()
+        StartWithProducts()
+        SelectProduct("SP002")
+        Assert.Equal({"确认删除选中的商品及所有相关信息?"}, Answering(Sub() Click(Main, "Button7"), DialogResult.Cancel))
+        Assert.Equal(1L, Scalar("select count(*) from 库存商品 where 货品编码 = 'SP002'"))
+        Answering(Sub() Click(Main, "Button7"))
+        Assert.Equal(0L, Scalar("select (select count(*) from 库存商品 where 货品编码 = 'SP002') + (select count(*) from CYMX where 货品编码 = 'SP002') + (select count(*) from 库存 where 货品编码 = 'SP002')"))
+        Assert.Equal({"SP001", "SP003"}, Column("窗口1_Table1", "货品编码"))
+        Assert.Equal({"1", "2"}, Column("窗口1_Table1", "序号"))
+    End Sub
 End Class

@@ -221,7 +221,7 @@ Partial Public Module UserCode
             Select Case cb.Text
                 Case "全部"
                     cmd.CommandText = "execute CYMXA '1900-1-1','" & "" & "" & ss & "'"
-                Case "近5笔"
+                Case "近6笔"
                     cmd.CommandText = "execute CYMXB '" & "" & "" & ss & "'"
                 Case "近一月"
                     cmd.CommandText = "execute CYMXA '" & Today.AddMonths(-1) & "','" & "" & "" & ss & "'"

@@ -34,7 +34,7 @@ Partial Public Module UserCode
 
             '        程序保存
             ctrls = "TextBox2,TextBox3,ComboBox3,TextBox1,ComboBox2,ComboBox4,TextBox11," + _
-            "NumericComboBox1,NumericComboBox3,NumericComboBox2,NumericComboBox4" ' 控件列表
+            "NumericComboBox1,NumericComboBox2,NumericComboBox3,NumericComboBox4" ' 控件列表
             c = "Insert Into [库存商品] (货品编码,货品类型,计量单位,货品名称,规格型号,生产厂商,备注,库存上限,库存下限,入库参考价,出库参考价) "
             c = c & " Values ('@$10','@$11','@$12','@$13','@$14','@$15','@$16',@$17,@$18,@$19,@$20)"
 
@@ -429,7 +429,7 @@ Partial Public Module UserCode
             Next
             '程序加载   
             c = "TextBox2,TextBox3,ComboBox3,TextBox1,ComboBox2,ComboBox4,TextBox11," + _
-            "NumericComboBox1,NumericComboBox3,NumericComboBox2,NumericComboBox4" ' 控件列表
+            "NumericComboBox1,NumericComboBox2,NumericComboBox3,NumericComboBox4" ' 控件列表
             s = "货品编码,货品类型,计量单位,货品名称,规格型号,生产厂商,备注," + _
             "库存上限,库存下限,入库参考价,出库参考价" ' 字段列表
 

@@ -3,7 +3,7 @@ Imports Foxtable.WinForm
 Public Class ProductTests
     Private Shared ReadOnly Main As String = "窗口1"
 
-    ''' <summary>Starts, logs in as 管理员 and adds two products, stock in both warehouses and movements of each kind.</summary>
+    ''' <summary>Starts, logs in as 管理员, shows the 商品 tab (the start leaves 图表 up) and adds two products, stock in both warehouses and movements of each kind.</summary>
     Private Shared Sub StartWithProducts()
         ProjectHost.Start()
         Login("管理员", "admin")

@@ -86,6 +86,7 @@ Partial Public Module UserCode
             Case 1
                 Tables("查询表.设置").OpenView("sz")
                 DataTables("设置").LoadFilter = "[方向] in ('入库','出库')"
+                DataTables("设置").Load()
             Case 4
                 ' Choosing item 4 moves ListBox1 to item 1.
                 e.Form.Controls("ListBox1").SelectedIndex = 1
@@ -226,10 +227,10 @@ Partial Public Module UserCode
             SQLcm.CommandText = "Select 单据前缀 from [设置] where 名称 = '" & Replace(str1, "'", "''") & "'"
             ta = SQLcm.ExecuteReader()
             For Each tr As Foxtable.DataRow In ta.DataRows
-                ' Each prefix is followed by CR LF, so the rebuilt text ends with a line break.
+                ' Each prefix is followed by CR LF; the last one is trimmed below, so saving adds no empty row.
                 str = str & tr("单据前缀") & Chr(13) & Chr(10)
             Next
-            tb.Value = str
+            tb.Value = (str & "").TrimEnd(Chr(13), Chr(10))
         End If
     End Sub
 

@@ -20,7 +20,10 @@ Namespace Foxtable
         Private Shared status As SWF.StatusStrip
 
         Public Shared Sub Main(ByVal args As String())
-            SWF.Application.Run(Open(If(args.Length > 0, args(0), "project")))
+            Open(If(args.Length > 0, args(0), "project"))
+            ' Runs until the main window is closed and the code has not opened it again.
+            AddHandler SWF.Application.Idle, Sub() If Not Forms.Items.Values.Any(Function(f) f.OpensWithProject AndAlso f.Opened) Then SWF.Application.ExitThread()
+            SWF.Application.Run()
         End Sub
 
         ''' <summary>The window of the first form that opens with the project.</summary>
@@ -45,6 +48,7 @@ Namespace Foxtable
             DataTables = New DataTableCollection
             Forms = New WinForm.FormCollection
             CurrentTable = Nothing
+            status = Nothing
             MainTable = Nothing
             Dim folder As String = Path.GetDirectoryName(New Uri(GetType(Host).Assembly.CodeBase).LocalPath)
             For Each file As String In Directory.GetFiles(folder, "0??_*.dll").OrderBy(Function(f) f)
@@ -66,14 +70,24 @@ Namespace Foxtable
                 For i As Integer = 1 To 3
                     status.Items.Add(New SWF.ToolStripStatusLabel)
                 Next
-                MainWindow.Controls.Add(status)
-                If menu.Items.Count > 0 Then MainWindow.Controls.Add(menu)
+                Frame(MainWindow)
             End If
             RaiseProjectEvent("AfterOpenProject")
             Return MainWindow
         End Function
 
         Private Shared menu As SWF.MenuStrip
+
+        ''' <summary>Puts the menu and status bar on the main window; they leave it when it closes, as the code may open it again.</summary>
+        Friend Shared Sub Frame(ByVal window As SWF.Form)
+            If status Is Nothing Then Return
+            window.Controls.Add(status)
+            If menu.Items.Count > 0 Then window.Controls.Add(menu)
+            AddHandler window.FormClosed, Sub()
+                                              window.Controls.Remove(status)
+                                              window.Controls.Remove(menu)
+                                          End Sub
+        End Sub
 
         ''' <summary>Reads project.txt: data tables, forms with their controls, ribbon buttons and context commands.</summary>
         Private Shared Sub ReadDefinitions(ByVal file As String)

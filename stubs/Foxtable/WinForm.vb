@@ -58,6 +58,7 @@ Namespace Foxtable.WinForm
                 Return
             End If
             Build()
+            If OpensWithProject Then Host.Frame(Window)
             Host.Dispatch(Me, Nothing, "AfterLoad", New FormEventArgs With {.Form = Me})
             Dim main As SWF.Form = Host.MainWindow
             If main IsNot Nothing AndAlso main IsNot Window AndAlso Not main.IsDisposed Then Window.Show(main) Else Window.Show()

@@ -306,7 +306,7 @@ Partial Public Module UserCode
     ''' Copies the header number onto every detail row so the rows stay tied to the header.
     ''' </summary>
     Public Sub TextChanged_a2af7d0d(ByVal e As Foxtable.ControlEventArgs)
-    	 With Tables("查询表.盘点明细")           	
+    	 With Tables("查询表.调拨明细")           	
        		 	
           	 For i As Integer = 0 To .Rows.Count - 1
               

@@ -15,7 +15,7 @@ Partial Public Module UserCode
 
     Public Sub TextChanged_1a203db2(ByVal e As Foxtable.ControlEventArgs)
         Dim i As Integer
-        Dim table As Table = GlobalProperties.Tables("查询表.盘点明细")
+        Dim table As Table = GlobalProperties.Tables("查询表.调拨明细")
         For i = 0 To table.Rows.Count - 1
             ' Every detail row gets the slip number from TextBox2, so detail rows always follow
             ' the header number as it is typed.

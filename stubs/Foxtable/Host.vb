@@ -74,10 +74,12 @@ Namespace Foxtable
         End Function
 
         Private Shared menu As SWF.MenuStrip
+        Friend Shared Styles As New Dictionary(Of String, CellStyle)
 
         ''' <summary>Reads project.txt: data tables, forms with their controls, ribbon buttons and context commands.</summary>
         Private Shared Sub ReadDefinitions(ByVal file As String)
             menu = New SWF.MenuStrip
+            Styles = New Dictionary(Of String, CellStyle)
             Dim form As WinForm.Form = Nothing
             For Each line As String In IO.File.ReadAllLines(file)
                 If line.Trim() = "" OrElse line.TrimStart().StartsWith("#") Then Continue For
@@ -98,9 +100,10 @@ Namespace Foxtable
                 End If
                 Select Case f(0)
                     Case "datatable"
-                        ' datatable NAME [PARENT] [EVENTS-PART]: loaded whole; with a parent, also shown as PARENT.NAME.
+                        ' datatable NAME [PARENT] [EVENTS-PART] [LOADFILTER]: loaded whole or by its filter; with a parent, also shown as PARENT.NAME.
                         Dim dt As New DataTable(f(1), "ckgl", New System.Data.DataTable(f(1)))
                         DataTables.Items(f(1)) = dt
+                        If f.Length > 4 Then dt.LoadFilter = f(4)
                         dt.Load(False)
                         Tables.Items(f(1)) = New Table(f(1), dt, Nothing)
                         If f.Length > 2 AndAlso f(2) <> "-" Then
@@ -113,6 +116,9 @@ Namespace Foxtable
                         Dim size As String = f.FirstOrDefault(Function(x) x.StartsWith("size="))
                         If size IsNot Nothing Then form.Size = SizeOf(size.Substring(5))
                         Forms.Items(form.Name) = form
+                    Case "style"
+                        ' style NAME BACKCOLOR: a grid style that DrawCell gives a cell by name.
+                        Styles(f(1)) = New CellStyle With {.BackColor = System.Drawing.ColorTranslator.FromHtml(f(2))}
                     Case "menu"
                         ' menu GROUP TEXT ID: a ribbon button whose Click_ID is in 006.
                         Dim group As SWF.ToolStripMenuItem = menu.Items.OfType(Of SWF.ToolStripMenuItem).FirstOrDefault(Function(m) m.Text = f(1))

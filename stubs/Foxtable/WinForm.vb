@@ -800,11 +800,14 @@ Namespace Foxtable.WinForm
     Public Class TableControl
         Inherits ControlBase
         Friend ReadOnly Table As Table
+        Private ReadOnly buttonColumn As String
+        Private Const ButtonWidth As Integer = 18
 
         Friend Sub New(ByVal form As Form, ByVal d As ControlDefinition)
             MyBase.New(form, d, New SWF.DataGridView With {.Size = New Size(900, 250), .AllowUserToAddRows = False})
             Dim name As String = Nothing
             If Not d.Settings.TryGetValue("table", name) Then name = form.Name & "_" & d.Name
+            d.Settings.TryGetValue("button", buttonColumn)
             Table = Host.Tables(name)
             Table.Grid = CType(BaseControl, SWF.DataGridView)
             Table.Grid.DataSource = Table.Binding
@@ -816,6 +819,39 @@ Namespace Foxtable.WinForm
             AddHandler grid.Enter, Sub() Host.CurrentTable = Table
             AddHandler grid.CellDoubleClick, Sub(s, e) RaiseCell("DoubleClick", e.ColumnIndex)
             AddHandler grid.CellEndEdit, Sub(s, e) RaiseCell("AfterEdit", e.ColumnIndex)
+            AddHandler grid.CellFormatting, Sub(s, e) DrawCell(e)
+            AddHandler grid.CellPainting, Sub(s, e) PaintButton(e)
+            AddHandler grid.CellMouseClick, Sub(s, e) ClickButton(e)
+        End Sub
+
+        ''' <summary>DrawCell: the cell is painted with the project's style that the handler names.</summary>
+        Private Sub DrawCell(ByVal e As SWF.DataGridViewCellFormattingEventArgs)
+            If Table.EventsPart Is Nothing OrElse e.RowIndex < 0 OrElse e.RowIndex >= Table.Count OrElse e.ColumnIndex < 0 Then Return
+            Dim args As New DrawCellEventArgs With {.Table = Table, .Row = Table.Rows(e.RowIndex), .Col = New Col(Table.Grid.Columns(e.ColumnIndex).DataPropertyName)}
+            Host.RaiseTableEvent(Table, "DrawCell", args)
+            Dim style As CellStyle = Nothing
+            If args.Style IsNot Nothing AndAlso Host.Styles.TryGetValue(args.Style, style) Then e.CellStyle.BackColor = style.BackColor
+        End Sub
+
+        Private Function IsButtonCell(ByVal column As Integer, ByVal row As Integer) As Boolean
+            Return buttonColumn IsNot Nothing AndAlso row >= 0 AndAlso column >= 0 AndAlso Table.Grid.Columns(column).DataPropertyName = buttonColumn
+        End Function
+
+        ''' <summary>The cell button of the button column: a small button at the right of each of its cells.</summary>
+        Private Sub PaintButton(ByVal e As SWF.DataGridViewCellPaintingEventArgs)
+            If Not IsButtonCell(e.ColumnIndex, e.RowIndex) Then Return
+            e.Paint(e.ClipBounds, SWF.DataGridViewPaintParts.All)
+            Dim r As New Rectangle(e.CellBounds.Right - ButtonWidth - 1, e.CellBounds.Top + 1, ButtonWidth, e.CellBounds.Height - 3)
+            SWF.ControlPaint.DrawButton(e.Graphics, r, SWF.ButtonState.Normal)
+            SWF.TextRenderer.DrawText(e.Graphics, "...", Table.Grid.Font, r, Color.Black)
+            e.Handled = True
+        End Sub
+
+        ''' <summary>A click on the cell button raises CellButtonClick for that row.</summary>
+        Private Sub ClickButton(ByVal e As SWF.DataGridViewCellMouseEventArgs)
+            If Not IsButtonCell(e.ColumnIndex, e.RowIndex) OrElse e.X < Table.Grid.Columns(e.ColumnIndex).Width - ButtonWidth - 1 Then Return
+            Table.Position = e.RowIndex
+            RaiseCell("CellButtonClick", e.ColumnIndex)
         End Sub
 
         Private Sub RaiseCell(ByVal eventName As String, ByVal column As Integer)

@@ -180,4 +180,31 @@ Public Class TransferTests
         Assert.Equal(1, t.Count)
         Assert.Equal(New Object() {"DB2", 1L}, {t.Rows(0)("单号"), t.Rows(0)("序号")})
     End Sub
+
+    <Fact>
+    Public Sub ExportTransfer()
+        ProjectHost.Start()
+        Seed("DB1", "2024-02-01", 2)
+        Scalar("insert into [调拨明细] (单号,货品编码,品名,单价,数量,金额) values ('DB1','SP001','示例商品',10,3,30)")
+        Login("管理员", "admin")
+        Click("窗口1", "Button26")
+        Click("窗口1", "Button18")
+        Assert.Equal({"当前表无有记录!"}, Answering(Sub() Click("调拨加", "Button4")))
+        Click("调拨加", "Button5")
+        Click("窗口1", "Button19")
+        Check("调拨改", "CheckBox2", True)
+        Dim template As String = GlobalProperties.ProjectPath & "Attachments/货品调拨单.xls"
+        IO.File.Move(template, template & ".bak")
+        Assert.Equal({"找不到""货品调拨单.xls""模板!"}, Answering(Sub() Click("调拨改", "Button6")))
+        IO.File.Move(template & ".bak", template)
+        Assert.Empty(Answering(Sub() Click("调拨改", "Button6")))
+        Using f As New IO.FileStream(GlobalProperties.ProjectPath & "Reports/货品调拨单.xls", IO.FileMode.Open)
+            Dim sheet As NPOI.SS.UserModel.ISheet = New NPOI.HSSF.UserModel.HSSFWorkbook(f).GetSheetAt(0)
+            Assert.Equal("单号：DB1", sheet.GetRow(1).GetCell(0).StringCellValue)
+            Assert.Equal("调出仓库：主仓库", sheet.GetRow(2).GetCell(0).StringCellValue)
+            Assert.Equal({"SP001", "SP001"}, {sheet.GetRow(4).GetCell(0).StringCellValue, sheet.GetRow(5).GetCell(0).StringCellValue})
+            Assert.Equal(30.0, sheet.GetRow(5).GetCell(6).NumericCellValue)
+            Assert.Equal("金额合计：￥ 50", sheet.GetRow(6).GetCell(0).StringCellValue)
+        End Using
+    End Sub
 End Class

@@ -115,7 +115,7 @@ Namespace Foxtable
 
     Public Class FileSysObject
         Public Function FileExists(ByVal path As String) As Boolean
-            Return File.Exists(path)
+            Return File.Exists(path.Replace("\"c, "/"c))
         End Function
 
         Public Sub CopyFile(ByVal source As String, ByVal target As String, Optional ByVal overwrite As Boolean = False)

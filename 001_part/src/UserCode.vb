@@ -26,7 +26,7 @@ Public Module UserCode
                 r("规格") = r1("规格型号")
                 r("单价") = r1("入库参考价")
                 ' Only stocktake lines get book stock.
-                If Vars.Var("表").name = "盘点明细" Then r("账面数量") = r1("当前库存")
+                If Vars.Var("表").name = "查询表.盘点明细" Then r("账面数量") = r1("当前库存")
             End If
             Forms("货品选择").Close()
         End If

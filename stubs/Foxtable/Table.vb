@@ -38,6 +38,11 @@ Namespace Foxtable
                 _filter = Nothing
                 Binding.DataSource = If(value Is Nothing, Nothing, New System.Data.DataView(value.Base))
                 ApplyFilter()
+                ' Mono's grid does not take new columns from its binding source: bind it again.
+                If Grid IsNot Nothing Then
+                    Grid.DataSource = Nothing
+                    Grid.DataSource = Binding
+                End If
             End Set
         End Property
 

@@ -77,6 +77,7 @@ Namespace Foxtable
         End Function
 
         Private Shared menu As SWF.MenuStrip
+        Friend Shared Styles As New Dictionary(Of String, CellStyle)
 
         ''' <summary>Puts the menu and status bar on the main window; they leave it when it closes, as the code may open it again.</summary>
         Friend Shared Sub Frame(ByVal window As SWF.Form)
@@ -92,6 +93,7 @@ Namespace Foxtable
         ''' <summary>Reads project.txt: data tables, forms with their controls, ribbon buttons and context commands.</summary>
         Private Shared Sub ReadDefinitions(ByVal file As String)
             menu = New SWF.MenuStrip
+            Styles = New Dictionary(Of String, CellStyle)
             Dim form As WinForm.Form = Nothing
             For Each line As String In IO.File.ReadAllLines(file)
                 If line.Trim() = "" OrElse line.TrimStart().StartsWith("#") Then Continue For
@@ -128,6 +130,9 @@ Namespace Foxtable
                         Dim size As String = f.FirstOrDefault(Function(x) x.StartsWith("size="))
                         If size IsNot Nothing Then form.Size = SizeOf(size.Substring(5))
                         Forms.Items(form.Name) = form
+                    Case "style"
+                        ' style NAME BACKCOLOR: a grid style that DrawCell gives a cell by name.
+                        Styles(f(1)) = New CellStyle With {.BackColor = System.Drawing.ColorTranslator.FromHtml(f(2))}
                     Case "menu"
                         ' menu GROUP TEXT ID: a ribbon button whose Click_ID is in 006.
                         Dim group As SWF.ToolStripMenuItem = menu.Items.OfType(Of SWF.ToolStripMenuItem).FirstOrDefault(Function(m) m.Text = f(1))

@@ -186,7 +186,7 @@ Namespace Foxtable
 
         Private Sub SortBy(ByVal direction As String)
             Dim t As Table = CurrentTable
-            If t IsNot Nothing AndAlso t.CurrentColumn IsNot Nothing Then t.Sort = "[" & t.CurrentColumn & "]" & direction
+            If t IsNot Nothing AndAlso t.CurrentColumn IsNot Nothing Then t.Sort = t.CurrentColumn & direction
         End Sub
     End Class
 

@@ -15,13 +15,45 @@ Namespace Foxtable
         Friend Shared Tables As New TableCollection
         Friend Shared DataTables As New DataTableCollection
         Friend Shared Forms As New WinForm.FormCollection
-        Friend Shared CurrentTable As Table
+        Private Shared _currentTable As Table
         Private Shared ReadOnly Parts As New Dictionary(Of String, Type)
         Private Shared status As SWF.StatusStrip
 
         Public Shared Sub Main(ByVal args As String())
-            SWF.Application.Run(Open(If(args.Length > 0, args(0), "project")))
+            Open(If(args.Length > 0, args(0), "project"))
+            SWF.Application.Run(New MainContext)
         End Sub
+
+        ''' <summary>Runs the message loop while the main window is open; a handler that closes it and opens it
+        ''' again (restore, initialize) keeps the program running.</summary>
+        Private Class MainContext
+            Inherits SWF.ApplicationContext
+
+            Friend Sub New()
+                MainForm = MainWindow
+            End Sub
+
+            Protected Overrides Sub OnMainFormClosed(ByVal sender As Object, ByVal e As EventArgs)
+                Dim check As New SWF.Timer With {.Interval = 1}
+                AddHandler check.Tick, Sub()
+                                           check.Dispose()
+                                           If MainWindow IsNot Nothing AndAlso Not MainWindow.IsDisposed Then MainForm = MainWindow Else ExitThread()
+                                       End Sub
+                check.Start()
+            End Sub
+        End Class
+
+        ''' <summary>The current table; a change raises the menu part's CurrentTableChanged event.</summary>
+        Friend Shared Property CurrentTable As Table
+            Get
+                Return _currentTable
+            End Get
+            Set(ByVal value As Table)
+                If value Is _currentTable Then Return
+                _currentTable = value
+                If value IsNot Nothing AndAlso MenuEvents.ContainsKey("CurrentTableChanged") Then RaiseMenu(MenuEvents("CurrentTableChanged"))
+            End Set
+        End Property
 
         ''' <summary>The window of the first form that opens with the project.</summary>
         Public Shared ReadOnly Property MainWindow As SWF.Form
@@ -44,7 +76,7 @@ Namespace Foxtable
             Tables = New TableCollection
             DataTables = New DataTableCollection
             Forms = New WinForm.FormCollection
-            CurrentTable = Nothing
+            _currentTable = Nothing
             MainTable = Nothing
             Dim folder As String = Path.GetDirectoryName(New Uri(GetType(Host).Assembly.CodeBase).LocalPath)
             For Each file As String In Directory.GetFiles(folder, "0??_*.dll").OrderBy(Function(f) f)
@@ -61,23 +93,40 @@ Namespace Foxtable
             For Each f As WinForm.Form In Forms.Items.Values.Where(Function(x) x.OpensWithProject).ToList()
                 f.Open()
             Next
-            If MainWindow IsNot Nothing Then
-                status = New SWF.StatusStrip
-                For i As Integer = 1 To 3
-                    status.Items.Add(New SWF.ToolStripStatusLabel)
-                Next
-                MainWindow.Controls.Add(status)
-                If menu.Items.Count > 0 Then MainWindow.Controls.Add(menu)
-            End If
             RaiseProjectEvent("AfterOpenProject")
             Return MainWindow
         End Function
 
-        Private Shared menu As SWF.MenuStrip
+        ''' <summary>Gives the main window, each time it is built, the status bar and the ribbon menu.</summary>
+        Friend Shared Sub Dress(ByVal window As SWF.Form)
+            status = New SWF.StatusStrip
+            Dim bar As StatusBar = GlobalProperties.RibbonMenu.StatusBar
+            For Each text As String In {bar.Message1, bar.Message2, bar.Message3}
+                status.Items.Add(New SWF.ToolStripStatusLabel(text))
+            Next
+            window.Controls.Add(status)
+            Dim menu As New SWF.MenuStrip
+            For Each item As String() In MenuItems
+                Dim group As SWF.ToolStripMenuItem = menu.Items.OfType(Of SWF.ToolStripMenuItem).FirstOrDefault(Function(m) m.Text = item(0))
+                If group Is Nothing Then
+                    group = New SWF.ToolStripMenuItem(item(0))
+                    menu.Items.Add(group)
+                End If
+                Dim handler As String = "Click_" & item(2)
+                group.DropDownItems.Add(item(1), Nothing, Sub() RaiseMenu(handler, New RibbonButtonEventArgs))
+            Next
+            If menu.Items.Count > 0 Then window.Controls.Add(menu)
+        End Sub
+
+        Private Shared ReadOnly MenuItems As New List(Of String())
+        Friend Shared ReadOnly ContextCommands As New List(Of String())
+        Private Shared ReadOnly MenuEvents As New Dictionary(Of String, String)
 
         ''' <summary>Reads project.txt: data tables, forms with their controls, ribbon buttons and context commands.</summary>
         Private Shared Sub ReadDefinitions(ByVal file As String)
-            menu = New SWF.MenuStrip
+            MenuItems.Clear()
+            ContextCommands.Clear()
+            MenuEvents.Clear()
             Dim form As WinForm.Form = Nothing
             For Each line As String In IO.File.ReadAllLines(file)
                 If line.Trim() = "" OrElse line.TrimStart().StartsWith("#") Then Continue For
@@ -115,20 +164,20 @@ Namespace Foxtable
                         Forms.Items(form.Name) = form
                     Case "menu"
                         ' menu GROUP TEXT ID: a ribbon button whose Click_ID is in 006.
-                        Dim group As SWF.ToolStripMenuItem = menu.Items.OfType(Of SWF.ToolStripMenuItem).FirstOrDefault(Function(m) m.Text = f(1))
-                        If group Is Nothing Then
-                            group = New SWF.ToolStripMenuItem(f(1))
-                            menu.Items.Add(group)
-                        End If
-                        Dim handler As String = "Click_" & f(3)
-                        group.DropDownItems.Add(f(2), Nothing, Sub() RaiseMenu(handler, New RibbonButtonEventArgs))
+                        MenuItems.Add(f.Skip(1).ToArray())
+                    Case "context"
+                        ' context TEXT ID: a command of every grid's context menu, whose Click_ID is in 006.
+                        ContextCommands.Add(f.Skip(1).ToArray())
+                    Case "event"
+                        ' event NAME ID: a host event handled by NAME_ID of 006.
+                        MenuEvents(f(1)) = f(1) & "_" & f(2)
                 End Select
             Next
         End Sub
 
-        ''' <summary>A ribbon button: runs Click_id of 006.</summary>
-        Friend Shared Sub RaiseMenu(ByVal handler As String, ByVal e As EventArgs)
-            Invoke(Parts("006_My").GetMethod(handler, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static), e)
+        ''' <summary>A ribbon button, context command or host event: runs its handler in 006.</summary>
+        Friend Shared Sub RaiseMenu(ByVal handler As String, ParamArray ByVal args As Object())
+            Invoke(Parts("006_My").GetMethod(handler, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static), args)
         End Sub
 
         ''' <summary>Runs Event_id of the control, or else the form-level Event_formid, from 002's handlers.</summary>

@@ -58,8 +58,9 @@ Namespace Foxtable.WinForm
                 Return
             End If
             Build()
-            Host.Dispatch(Me, Nothing, "AfterLoad", New FormEventArgs With {.Form = Me})
             Dim main As SWF.Form = Host.MainWindow
+            If main Is Window Then Host.Dress(Window)
+            Host.Dispatch(Me, Nothing, "AfterLoad", New FormEventArgs With {.Form = Me})
             If main IsNot Nothing AndAlso main IsNot Window AndAlso Not main.IsDisposed Then Window.Show(main) Else Window.Show()
         End Sub
 
@@ -159,6 +160,7 @@ Namespace Foxtable.WinForm
             Dim size As String = Nothing
             If d.Settings.TryGetValue("size", size) Then base.Size = Host.SizeOf(size)
             If d.Settings.ContainsKey("hidden") Then Visible = False
+            If d.Settings.ContainsKey("disabled") Then Enabled = False
         End Sub
 
         Friend Shared Function Create(ByVal form As Form, ByVal d As ControlDefinition) As ControlBase
@@ -345,7 +347,7 @@ Namespace Foxtable.WinForm
         Inherits ControlBase
 
         Friend Sub New(ByVal form As Form, ByVal d As ControlDefinition)
-            MyBase.New(form, d, New SWF.Label With {.AutoSize = True})
+            MyBase.New(form, d, New SWF.Label With {.AutoSize = Not d.Settings.ContainsKey("size")})
         End Sub
     End Class
 
@@ -814,6 +816,14 @@ Namespace Foxtable.WinForm
             MyBase.Wire()
             Dim grid As SWF.DataGridView = Table.Grid
             AddHandler grid.Enter, Sub() Host.CurrentTable = Table
+            If Host.ContextCommands.Count > 0 Then grid.ContextMenuStrip = New SWF.ContextMenuStrip
+            For Each command As String() In Host.ContextCommands
+                Dim handler As String = "Click_" & command(1)
+                grid.ContextMenuStrip.Items.Add(command(0), Nothing, Sub()
+                                                                         Host.CurrentTable = Table
+                                                                         Host.RaiseMenu(handler, New ContextCommandEventArgs)
+                                                                     End Sub)
+            Next
             AddHandler grid.CellDoubleClick, Sub(s, e) RaiseCell("DoubleClick", e.ColumnIndex)
             AddHandler grid.CellEndEdit, Sub(s, e) RaiseCell("AfterEdit", e.ColumnIndex)
         End Sub

@@ -21,27 +21,10 @@ Namespace Foxtable
 
         Public Shared Sub Main(ByVal args As String())
             Open(If(args.Length > 0, args(0), "project"))
-            SWF.Application.Run(New MainContext)
+            ' Runs until the main window is closed and the code has not opened it again.
+            AddHandler SWF.Application.Idle, Sub() If Not Forms.Items.Values.Any(Function(f) f.OpensWithProject AndAlso f.Opened) Then SWF.Application.ExitThread()
+            SWF.Application.Run()
         End Sub
-
-        ''' <summary>Runs the message loop while the main window is open; a handler that closes it and opens it
-        ''' again (restore, initialize) keeps the program running.</summary>
-        Private Class MainContext
-            Inherits SWF.ApplicationContext
-
-            Friend Sub New()
-                MainForm = MainWindow
-            End Sub
-
-            Protected Overrides Sub OnMainFormClosed(ByVal sender As Object, ByVal e As EventArgs)
-                Dim check As New SWF.Timer With {.Interval = 1}
-                AddHandler check.Tick, Sub()
-                                           check.Dispose()
-                                           If MainWindow IsNot Nothing AndAlso Not MainWindow.IsDisposed Then MainForm = MainWindow Else ExitThread()
-                                       End Sub
-                check.Start()
-            End Sub
-        End Class
 
         ''' <summary>The current table; a change raises the menu part's CurrentTableChanged event.</summary>
         Friend Shared Property CurrentTable As Table
@@ -77,6 +60,7 @@ Namespace Foxtable
             DataTables = New DataTableCollection
             Forms = New WinForm.FormCollection
             _currentTable = Nothing
+            status = Nothing
             MainTable = Nothing
             Dim folder As String = Path.GetDirectoryName(New Uri(GetType(Host).Assembly.CodeBase).LocalPath)
             For Each file As String In Directory.GetFiles(folder, "0??_*.dll").OrderBy(Function(f) f)
@@ -93,38 +77,35 @@ Namespace Foxtable
             For Each f As WinForm.Form In Forms.Items.Values.Where(Function(x) x.OpensWithProject).ToList()
                 f.Open()
             Next
+            If MainWindow IsNot Nothing Then
+                status = New SWF.StatusStrip
+                For i As Integer = 1 To 3
+                    status.Items.Add(New SWF.ToolStripStatusLabel)
+                Next
+                Frame(MainWindow)
+            End If
             RaiseProjectEvent("AfterOpenProject")
             Return MainWindow
         End Function
 
-        ''' <summary>Gives the main window, each time it is built, the status bar and the ribbon menu.</summary>
-        Friend Shared Sub Dress(ByVal window As SWF.Form)
-            status = New SWF.StatusStrip
-            Dim bar As StatusBar = GlobalProperties.RibbonMenu.StatusBar
-            For Each text As String In {bar.Message1, bar.Message2, bar.Message3}
-                status.Items.Add(New SWF.ToolStripStatusLabel(text))
-            Next
-            window.Controls.Add(status)
-            Dim menu As New SWF.MenuStrip
-            For Each item As String() In MenuItems
-                Dim group As SWF.ToolStripMenuItem = menu.Items.OfType(Of SWF.ToolStripMenuItem).FirstOrDefault(Function(m) m.Text = item(0))
-                If group Is Nothing Then
-                    group = New SWF.ToolStripMenuItem(item(0))
-                    menu.Items.Add(group)
-                End If
-                Dim handler As String = "Click_" & item(2)
-                group.DropDownItems.Add(item(1), Nothing, Sub() RaiseMenu(handler, New RibbonButtonEventArgs))
-            Next
-            If menu.Items.Count > 0 Then window.Controls.Add(menu)
-        End Sub
-
-        Private Shared ReadOnly MenuItems As New List(Of String())
+        Private Shared menu As SWF.MenuStrip
         Friend Shared ReadOnly ContextCommands As New List(Of String())
         Private Shared ReadOnly MenuEvents As New Dictionary(Of String, String)
 
+        ''' <summary>Puts the menu and status bar on the main window; they leave it when it closes, as the code may open it again.</summary>
+        Friend Shared Sub Frame(ByVal window As SWF.Form)
+            If status Is Nothing Then Return
+            window.Controls.Add(status)
+            If menu.Items.Count > 0 Then window.Controls.Add(menu)
+            AddHandler window.FormClosed, Sub()
+                                              window.Controls.Remove(status)
+                                              window.Controls.Remove(menu)
+                                          End Sub
+        End Sub
+
         ''' <summary>Reads project.txt: data tables, forms with their controls, ribbon buttons and context commands.</summary>
         Private Shared Sub ReadDefinitions(ByVal file As String)
-            MenuItems.Clear()
+            menu = New SWF.MenuStrip
             ContextCommands.Clear()
             MenuEvents.Clear()
             Dim form As WinForm.Form = Nothing
@@ -147,15 +128,16 @@ Namespace Foxtable
                 End If
                 Select Case f(0)
                     Case "datatable"
-                        ' datatable NAME [PARENT] [EVENTS-PART]: loaded whole; with a parent, also shown as PARENT.NAME.
+                        ' datatable NAME [PARENT] [EVENTS-PART] [load=FILTER]: loaded whole, or where FILTER; with a parent, also shown as PARENT.NAME.
                         Dim dt As New DataTable(f(1), "ckgl", New System.Data.DataTable(f(1)))
                         DataTables.Items(f(1)) = dt
+                        dt.LoadFilter = f.Where(Function(x) x.StartsWith("load=")).Select(Function(x) x.Substring(5)).FirstOrDefault()
                         dt.Load(False)
                         Tables.Items(f(1)) = New Table(f(1), dt, Nothing)
                         If f.Length > 2 AndAlso f(2) <> "-" Then
                             Dim t As New Table(f(2) & "." & f(1), dt, Tables(f(2)))
                             Tables.Items(t.Name) = t
-                            If f.Length > 3 Then t.EventsPart = Parts(f(3))
+                            If f.Length > 3 AndAlso Not f(3).StartsWith("load=") Then t.EventsPart = Parts(f(3))
                         End If
                     Case "form"
                         form = New WinForm.Form(f(1), If(f(2) = "-", Nothing, f(2)), f.Contains("open"))
@@ -164,7 +146,13 @@ Namespace Foxtable
                         Forms.Items(form.Name) = form
                     Case "menu"
                         ' menu GROUP TEXT ID: a ribbon button whose Click_ID is in 006.
-                        MenuItems.Add(f.Skip(1).ToArray())
+                        Dim group As SWF.ToolStripMenuItem = menu.Items.OfType(Of SWF.ToolStripMenuItem).FirstOrDefault(Function(m) m.Text = f(1))
+                        If group Is Nothing Then
+                            group = New SWF.ToolStripMenuItem(f(1))
+                            menu.Items.Add(group)
+                        End If
+                        Dim handler As String = "Click_" & f(3)
+                        group.DropDownItems.Add(f(2), Nothing, Sub() RaiseMenu(handler, New RibbonButtonEventArgs))
                     Case "context"
                         ' context TEXT ID: a command of every grid's context menu, whose Click_ID is in 006.
                         ContextCommands.Add(f.Skip(1).ToArray())

@@ -58,9 +58,9 @@ Namespace Foxtable.WinForm
                 Return
             End If
             Build()
-            Dim main As SWF.Form = Host.MainWindow
-            If main Is Window Then Host.Dress(Window)
+            If OpensWithProject Then Host.Frame(Window)
             Host.Dispatch(Me, Nothing, "AfterLoad", New FormEventArgs With {.Form = Me})
+            Dim main As SWF.Form = Host.MainWindow
             If main IsNot Nothing AndAlso main IsNot Window AndAlso Not main.IsDisposed Then Window.Show(main) Else Window.Show()
         End Sub
 
@@ -160,7 +160,7 @@ Namespace Foxtable.WinForm
             Dim size As String = Nothing
             If d.Settings.TryGetValue("size", size) Then base.Size = Host.SizeOf(size)
             If d.Settings.ContainsKey("hidden") Then Visible = False
-            If d.Settings.ContainsKey("disabled") Then Enabled = False
+            If d.Settings.ContainsKey("disabled") Then base.Enabled = False
         End Sub
 
         Friend Shared Function Create(ByVal form As Form, ByVal d As ControlDefinition) As ControlBase

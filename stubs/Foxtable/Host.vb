@@ -15,7 +15,7 @@ Namespace Foxtable
         Friend Shared Tables As New TableCollection
         Friend Shared DataTables As New DataTableCollection
         Friend Shared Forms As New WinForm.FormCollection
-        Friend Shared CurrentTable As Table
+        Private Shared _currentTable As Table
         Private Shared ReadOnly Parts As New Dictionary(Of String, Type)
         Private Shared status As SWF.StatusStrip
 
@@ -25,6 +25,18 @@ Namespace Foxtable
             AddHandler SWF.Application.Idle, Sub() If Not Forms.Items.Values.Any(Function(f) f.OpensWithProject AndAlso f.Opened) Then SWF.Application.ExitThread()
             SWF.Application.Run()
         End Sub
+
+        ''' <summary>The current table; a change raises the menu part's CurrentTableChanged event.</summary>
+        Friend Shared Property CurrentTable As Table
+            Get
+                Return _currentTable
+            End Get
+            Set(ByVal value As Table)
+                If value Is _currentTable Then Return
+                _currentTable = value
+                If value IsNot Nothing AndAlso MenuEvents.ContainsKey("CurrentTableChanged") Then RaiseMenu(MenuEvents("CurrentTableChanged"))
+            End Set
+        End Property
 
         ''' <summary>The window of the first form that opens with the project.</summary>
         Public Shared ReadOnly Property MainWindow As SWF.Form
@@ -47,7 +59,7 @@ Namespace Foxtable
             Tables = New TableCollection
             DataTables = New DataTableCollection
             Forms = New WinForm.FormCollection
-            CurrentTable = Nothing
+            _currentTable = Nothing
             status = Nothing
             MainTable = Nothing
             Dim folder As String = Path.GetDirectoryName(New Uri(GetType(Host).Assembly.CodeBase).LocalPath)
@@ -78,6 +90,8 @@ Namespace Foxtable
 
         Private Shared menu As SWF.MenuStrip
         Friend Shared Styles As New Dictionary(Of String, CellStyle)
+        Friend Shared ReadOnly ContextCommands As New List(Of String())
+        Private Shared ReadOnly MenuEvents As New Dictionary(Of String, String)
 
         ''' <summary>Puts the menu and status bar on the main window; they leave it when it closes, as the code may open it again.</summary>
         Friend Shared Sub Frame(ByVal window As SWF.Form)
@@ -94,6 +108,8 @@ Namespace Foxtable
         Private Shared Sub ReadDefinitions(ByVal file As String)
             menu = New SWF.MenuStrip
             Styles = New Dictionary(Of String, CellStyle)
+            ContextCommands.Clear()
+            MenuEvents.Clear()
             Dim form As WinForm.Form = Nothing
             For Each line As String In IO.File.ReadAllLines(file)
                 If line.Trim() = "" OrElse line.TrimStart().StartsWith("#") Then Continue For
@@ -142,13 +158,19 @@ Namespace Foxtable
                         End If
                         Dim handler As String = "Click_" & f(3)
                         group.DropDownItems.Add(f(2), Nothing, Sub() RaiseMenu(handler, New RibbonButtonEventArgs))
+                    Case "context"
+                        ' context TEXT ID: a command of every grid's context menu, whose Click_ID is in 006.
+                        ContextCommands.Add(f.Skip(1).ToArray())
+                    Case "event"
+                        ' event NAME ID: a host event handled by NAME_ID of 006.
+                        MenuEvents(f(1)) = f(1) & "_" & f(2)
                 End Select
             Next
         End Sub
 
-        ''' <summary>A ribbon button: runs Click_id of 006.</summary>
-        Friend Shared Sub RaiseMenu(ByVal handler As String, ByVal e As EventArgs)
-            Invoke(Parts("006_My").GetMethod(handler, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static), e)
+        ''' <summary>A ribbon button, context command or host event: runs its handler in 006.</summary>
+        Friend Shared Sub RaiseMenu(ByVal handler As String, ParamArray ByVal args As Object())
+            Invoke(Parts("006_My").GetMethod(handler, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static), args)
         End Sub
 
         ''' <summary>Runs Event_id of the control, or else the form-level Event_formid, from 002's handlers.</summary>

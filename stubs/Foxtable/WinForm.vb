@@ -347,7 +347,7 @@ Namespace Foxtable.WinForm
         Inherits ControlBase
 
         Friend Sub New(ByVal form As Form, ByVal d As ControlDefinition)
-            MyBase.New(form, d, New SWF.Label With {.AutoSize = True})
+            MyBase.New(form, d, New SWF.Label With {.AutoSize = Not d.Settings.ContainsKey("size")})
         End Sub
     End Class
 
@@ -819,6 +819,14 @@ Namespace Foxtable.WinForm
             MyBase.Wire()
             Dim grid As SWF.DataGridView = Table.Grid
             AddHandler grid.Enter, Sub() Host.CurrentTable = Table
+            If Host.ContextCommands.Count > 0 Then grid.ContextMenuStrip = New SWF.ContextMenuStrip
+            For Each command As String() In Host.ContextCommands
+                Dim handler As String = "Click_" & command(1)
+                grid.ContextMenuStrip.Items.Add(command(0), Nothing, Sub()
+                                                                         Host.CurrentTable = Table
+                                                                         Host.RaiseMenu(handler, New ContextCommandEventArgs)
+                                                                     End Sub)
+            Next
             AddHandler grid.CellDoubleClick, Sub(s, e) RaiseCell("DoubleClick", e.ColumnIndex)
             AddHandler grid.CellEndEdit, Sub(s, e) RaiseCell("AfterEdit", e.ColumnIndex)
             AddHandler grid.CellFormatting, Sub(s, e) DrawCell(e)

@@ -135,7 +135,7 @@ Partial Public Module UserCode
     End Sub
 
     Sub Click_bad3354f(ByVal e As Foxtable.ControlEventArgs)
-        Dim tb As Foxtable.Table = GlobalProperties.Tables("窗口1_Table1")
+        Dim tb As Foxtable.Table = GlobalProperties.Tables("货品选择_Table1")
         Dim row As Foxtable.Row = tb.Current
         Dim name As String = GlobalProperties.CurrentTable.Name
         If tb.Count = 0 Then

@@ -98,15 +98,23 @@ Namespace Foxtable
                 End If
                 Select Case f(0)
                     Case "datatable"
-                        ' datatable NAME [PARENT] [EVENTS-PART]: loaded whole; with a parent, also shown as PARENT.NAME.
+                        ' datatable NAME [PARENT] [EVENTS-PART] [loadfilter=WHERE] [COLUMN=EXPRESSION]: loaded whole, or
+                        ' as the load filter says; a COLUMN=EXPRESSION setting computes that column; with a parent,
+                        ' also shown as PARENT.NAME.
+                        Dim settings As String()() = f.Where(Function(x) x.Contains("=")).Select(Function(x) x.Split({"="c}, 2)).ToArray()
+                        f = f.Where(Function(x) Not x.Contains("=")).ToArray()
                         Dim dt As New DataTable(f(1), "ckgl", New System.Data.DataTable(f(1)))
                         DataTables.Items(f(1)) = dt
+                        dt.LoadFilter = settings.Where(Function(kv) kv(0) = "loadfilter").Select(Function(kv) kv(1)).FirstOrDefault()
                         dt.Load(False)
+                        For Each kv As String() In settings.Where(Function(x) x(0) <> "loadfilter")
+                            dt.Base.Columns(kv(0)).Expression = kv(1)
+                        Next
                         Tables.Items(f(1)) = New Table(f(1), dt, Nothing)
                         If f.Length > 2 AndAlso f(2) <> "-" Then
                             Dim t As New Table(f(2) & "." & f(1), dt, Tables(f(2)))
                             Tables.Items(t.Name) = t
-                            If f.Length > 3 Then t.EventsPart = Parts(f(3))
+                            If f.Length > 3 AndAlso f(3) <> "-" Then t.EventsPart = Parts(f(3))
                         End If
                     Case "form"
                         form = New WinForm.Form(f(1), If(f(2) = "-", Nothing, f(2)), f.Contains("open"))

@@ -33,9 +33,16 @@ Namespace Foxtable
                 Return _dataTable
             End Get
             Set(ByVal value As DataTable)
+                ' Nothing empties the grid and keeps its columns.
+                If value Is Nothing AndAlso _dataTable IsNot Nothing Then value = New DataTable(Nothing, _dataTable.ConnectionName, _dataTable.Base.Clone())
                 _dataTable = value
                 Binding.DataSource = If(value Is Nothing, Nothing, New System.Data.DataView(value.Base))
                 ApplyFilter()
+                If Grid IsNot Nothing Then
+                    ' A shown grid takes the new columns only when it is bound again.
+                    Grid.DataSource = Nothing
+                    Grid.DataSource = Binding
+                End If
             End Set
         End Property
 

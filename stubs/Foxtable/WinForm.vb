@@ -813,7 +813,8 @@ Namespace Foxtable.WinForm
         Friend Overrides Sub Wire()
             MyBase.Wire()
             Dim grid As SWF.DataGridView = Table.Grid
-            AddHandler grid.Enter, Sub() Host.CurrentTable = Table
+            ' A grid of a data table becomes the current table; a grid of a query result only shows it.
+            AddHandler grid.Enter, Sub() If Table.DataTable.Name IsNot Nothing Then Host.CurrentTable = Table
             AddHandler grid.CellDoubleClick, Sub(s, e) RaiseCell("DoubleClick", e.ColumnIndex)
             AddHandler grid.CellEndEdit, Sub(s, e) RaiseCell("AfterEdit", e.ColumnIndex)
         End Sub

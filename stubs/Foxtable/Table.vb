@@ -33,9 +33,10 @@ Namespace Foxtable
                 Return _dataTable
             End Get
             Set(ByVal value As DataTable)
-                ' Nothing empties the grid and keeps its columns.
+                ' New data shows unfiltered; Nothing empties the grid and keeps its columns.
                 If value Is Nothing AndAlso _dataTable IsNot Nothing Then value = New DataTable(Nothing, _dataTable.ConnectionName, _dataTable.Base.Clone())
                 _dataTable = value
+                _filter = Nothing
                 Binding.DataSource = If(value Is Nothing, Nothing, New System.Data.DataView(value.Base))
                 ApplyFilter()
                 If Grid IsNot Nothing Then

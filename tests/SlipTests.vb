@@ -133,6 +133,31 @@ Public Class SlipTests
         Assert.Equal(1, GlobalProperties.Tables("窗口1_Table4").Count)
     End Sub
 
+    <Fact>
+    Public Sub ExportSlip()
+        ProjectHost.Start()
+        Slip("RK1", "入库", "2024-01-01", 3)
+        Login("管理员", "admin")
+        Dim nav As NavBar = GlobalProperties.Forms("窗口1").Controls("NavBar1")
+        nav.SelectedIndex = 1
+        Click("窗口1", "Button10")
+        Assert.Equal({"当前表无有记录!"}, Answering(Sub() Click("出入库加", "Button4")))
+        Click("出入库加", "Button5")
+        Click("窗口1", "Button11")
+        Assert.Empty(Answering(Sub() Click("出入库改", "Button7")))
+        Dim sheet As NPOI.SS.UserModel.ISheet
+        Using file As New IO.FileStream(GlobalProperties.ProjectPath & "Reports/采购入库单.xls", IO.FileMode.Open)
+            sheet = New NPOI.HSSF.UserModel.HSSFWorkbook(file).GetSheetAt(0)
+        End Using
+        Assert.Equal({"2024-01-01", "RK1", "SP001", "￥ 30"}, {sheet.GetRow(1).GetCell(1).StringCellValue, sheet.GetRow(1).GetCell(3).StringCellValue, sheet.GetRow(4).GetCell(0).StringCellValue, sheet.GetRow(5).GetCell(1).StringCellValue})
+        Assert.Equal(30.0, sheet.GetRow(4).GetCell(6).NumericCellValue)
+        Click("出入库改", "Button8")
+        IO.File.Delete(GlobalProperties.ProjectPath & "Attachments/领用出库单.xls")
+        nav.SelectedIndex = 2
+        Click("窗口1", "Button14")
+        Assert.Equal({"找不到""领用出库单.xls""模板!"}, Answering(Sub() Click("出入库加", "Button4")))
+    End Sub
+
     ''' <summary>Adds a user with only these rights and logs in as that user.</summary>
     Private Shared Sub LoginWith(ByVal rights As String)
         Scalar("insert into [权限] (名称,密码,权限) values ('只看',?,?)", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText(rights, "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))

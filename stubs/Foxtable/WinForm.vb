@@ -818,7 +818,8 @@ Namespace Foxtable.WinForm
         Friend Overrides Sub Wire()
             MyBase.Wire()
             Dim grid As SWF.DataGridView = Table.Grid
-            AddHandler grid.Enter, Sub() Host.CurrentTable = Table
+            ' A grid of a data table becomes the current table; a grid of a query result only shows it.
+            AddHandler grid.Enter, Sub() If Table.DataTable.Name IsNot Nothing Then Host.CurrentTable = Table
             If Host.ContextCommands.Count > 0 Then grid.ContextMenuStrip = New SWF.ContextMenuStrip
             For Each command As String() In Host.ContextCommands
                 Dim handler As String = "Click_" & command(1)

@@ -72,7 +72,7 @@ Namespace Foxtable
                     Else
                         cmd.CommandText = Translate(sql)
                         For i As Integer = 0 To args.Count - 1
-                            cmd.Parameters.AddWithValue("@q" & (i + 1), If(args(i), DBNull.Value))
+                            cmd.Parameters.AddWithValue("@q" & (i + 1), If(TypeOf args(i) Is Date, DateText(CDate(args(i))), If(args(i), DBNull.Value)))
                         Next
                     End If
                     Return work(cmd)
@@ -107,6 +107,11 @@ Namespace Foxtable
             End While
             Dim result As String = Regex.Replace(sb.ToString(), "^\s*DELETE\s+\*\s+FROM", "DELETE FROM", RegexOptions.IgnoreCase)
             Return Regex.Replace(result, "\bISNULL\s*\(", "JETISNULL(", RegexOptions.IgnoreCase)
+        End Function
+
+        ''' <summary>A date as SQLite keeps it: the day alone where there is no time, as the #date# literals are written, so that a day compares with #day# as in Jet.</summary>
+        Friend Shared Function DateText(ByVal d As Date) As String
+            Return d.ToString(If(d.TimeOfDay.Ticks = 0, "yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss"), CultureInfo.InvariantCulture)
         End Function
 
         ''' <summary>Reads a result into a System.Data table: declared column types, else the values' common type.</summary>

@@ -232,4 +232,32 @@ Public Class ReportTests
         Assert.Contains("<td rowspan=""2"" style=""border:1px solid Red;"">示例供应商</td>", html)
         Assert.Contains(">第1页,共1页</td>", html)
     End Sub
+
+    <Fact>
+    Public Sub ExportAListToExcel()
+        StartWithSlips()
+        Choose("采购汇总表")
+        Run()
+        Click("窗口1", "Button30")
+        Dim list As Foxtable.WinForm.CheckedListBox = ProjectHost.Control("窗口1", "CheckListBox1")
+        list.SetItemChecked(12, False)
+        Type("窗口1", "NumericComboBox1", "99")
+        Assert.Equal({"合并列数不能大于表列数!"}, Answering(Sub() Click("窗口1", "Button32")))
+        Type("窗口1", "NumericComboBox1", "2")
+        Type("窗口1", "NumericComboBox2", "30")
+        Dim file As String = Path.Combine(GlobalProperties.ProjectPath, "Reports", "list.xls")
+        Assert.Equal({"导出完成!是否打开导出的Excel文件?"}, Saving(Sub() Click("窗口1", "Button32"), file))
+        Assert.Equal(2, GlobalProperties.Tables("窗口1_Table7").Count)
+        Using stream As New FileStream(file, FileMode.Open, FileAccess.Read)
+            Dim sheet As NPOI.SS.UserModel.ISheet = New NPOI.HSSF.UserModel.HSSFWorkbook(stream).GetSheetAt(0)
+            Dim merged As String() = Enumerable.Range(0, sheet.NumMergedRegions).Select(Function(i) sheet.GetMergedRegion(i).FormatAsString()).ToArray()
+            Assert.Equal({"采购", "数量", "示例供应商", "SP002"}, {sheet.GetRow(0).GetCell(6).StringCellValue, sheet.GetRow(1).GetCell(6).StringCellValue, sheet.GetRow(2).GetCell(1).StringCellValue, sheet.GetRow(3).GetCell(2).StringCellValue})
+            Assert.Contains("G1:H1", merged)
+            Assert.Contains("A1:A2", merged)
+            Assert.Contains("B3:B4", merged)
+            Assert.Equal(3, sheet.LastRowNum)
+            Assert.Equal(22.5F, sheet.GetRow(0).HeightInPoints)
+            Assert.True(sheet.IsColumnHidden(12))
+        End Using
+    End Sub
 End Class

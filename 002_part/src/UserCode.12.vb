@@ -501,7 +501,7 @@ Partial Public Module UserCode
                 LeftAMerge = 0
                 m = m + 1
             Next
-            sheet.Rows.RemoveAt(last1 + MaxSCount)
+            sheet.Rows.RemoveAt(last1)
             ' The trailing blank row has no 序号, so this filter hides it from the on-screen table.
             t.Filter = "[序号] > 0"
             Dim file As String = dlg.FileName

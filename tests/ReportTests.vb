@@ -36,8 +36,8 @@ Public Class ReportTests
 
     ''' <summary>Opens page 报表图表, floats 报表查找 and selects the report's node in TreeView4.</summary>
     Private Shared Sub Choose(ByVal report As String)
-        CType(ProjectHost.Control("窗口1", "NavBar1"), Foxtable.WinForm.NavBar).SelectedIndex = 4
-        CType(ProjectHost.Control("窗口1", "CheckBox4"), Foxtable.WinForm.CheckBox).Checked = True
+        W("NavBar1").SelectedIndex = 4
+        W("CheckBox4").Checked = True
         Dim tree As TreeView = ProjectHost.Control("窗口1", "TreeView4").BaseControl
         Dim all As Func(Of TreeNodeCollection, IEnumerable(Of TreeNode)) = Nothing
         all = Function(nodes) nodes.Cast(Of TreeNode)().SelectMany(Function(n) {n}.Concat(all(n.Nodes)))
@@ -69,15 +69,16 @@ Public Class ReportTests
         Return seen
     End Function
 
-    Private Shared Function Panel4() As Foxtable.WinForm.ControlBase
-        Return ProjectHost.Control("窗口1", "Panel4")
+    ''' <summary>A control of an open form, late bound.</summary>
+    Private Shared Function W(ByVal name As String, Optional ByVal form As String = "窗口1") As Object
+        Return ProjectHost.Control(form, name)
     End Function
 
-    ''' <summary>Runs the chosen report with 报表查找's conditions; returns each row's cells joined with |.</summary>
-    Private Shared Function Run(ParamArray ByVal columns As String()) As String()
+    ''' <summary>Runs the chosen report with 报表查找's conditions; returns each row's cells of the columns (a,b) joined with |.</summary>
+    Private Shared Function Run(Optional ByVal columns As String = "序号") As String()
         Click("报表查找", "Button1")
         Dim t As Table = GlobalProperties.Tables("窗口1_Table7")
-        Return Enumerable.Range(0, t.Count).Select(Function(i) String.Join("|", columns.Select(Function(c) CStr(t.Rows(i)(c))))).ToArray()
+        Return Enumerable.Range(0, t.Count).Select(Function(i) String.Join("|", columns.Split(","c).Select(Function(c) CStr(t.Rows(i)(c))))).ToArray()
     End Function
 
     <Fact>
@@ -85,8 +86,8 @@ Public Class ReportTests
         StartWithSlips()
         Choose("仓库汇总表")
         Assert.True(GlobalProperties.Forms("报表查找").Opened)
-        Assert.Equal(6, CType(ProjectHost.Control("窗口1", "TabControl1"), Foxtable.WinForm.TabControl).SelectedIndex)
-        Assert.Equal({"1|主仓库|2|5|96|4|64|1|0|1|10|0|", "2|分仓库|2|3|42.5|0||1|1|0|10|1|2.5"}, Run("序号", "库名", "商品种类", "本期入库_笔数", "本期入库_金额", "本期出库_笔数", "本期出库_金额", "本期调拨_笔数", "本期调拨_调入笔数", "本期调拨_调出笔数", "本期调拨_金额", "本期盘点_盘盈笔数", "本期盘点_金额"))
+        Assert.Equal(6, W("TabControl1").SelectedIndex)
+        Assert.Equal({"1|主仓库|2|5|96|4|64|1|0|1|10|0|", "2|分仓库|2|3|42.5|0||1|1|0|10|1|2.5"}, Run("序号,库名,商品种类,本期入库_笔数,本期入库_金额,本期出库_笔数,本期出库_金额,本期调拨_笔数,本期调拨_调入笔数,本期调拨_调出笔数,本期调拨_金额,本期盘点_盘盈笔数,本期盘点_金额"))
         For Each line As String In {
                 "入库汇总表;货品编码,数量,金额,笔数;SP001|17|92|3;SP002|10|34|3",
                 "入库明细表;类型,货品编码,入库数量;采购入库|SP001|10;采购入库|SP002|4;采购入库|SP001|6;销售退货|SP001|1;生产入库|SP002|5;领用还回|SP002|1",
@@ -105,7 +106,7 @@ Public Class ReportTests
                 "领用明细表;类型,部门,数量;领用出库|车间|2;领用还回|车间|1"}
             Dim report As String() = line.Split(";"c)
             Choose(report(0))
-            Assert.Equal(report.Skip(2).ToArray(), Run(report(1).Split(","c)))
+            Assert.Equal(report.Skip(2).ToArray(), Run(report(1)))
         Next
     End Sub
 
@@ -113,34 +114,28 @@ Public Class ReportTests
     Public Sub ConditionsNarrowAReport()
         StartWithSlips()
         Choose("入库明细表")
-        ProjectHost.Control("报表查找", "DateTimePicker1").Value = #2024-02-01#
-        ProjectHost.Control("报表查找", "DateTimePicker2").Value = #2024-02-16#
-        Assert.Equal({"采购入库|6", "销售退货|1"}, Run("类型", "入库数量"))
+        W("DateTimePicker1", "报表查找").Value = #2024-02-01#
+        W("DateTimePicker2", "报表查找").Value = #2024-02-16#
+        Assert.Equal({"采购入库|6", "销售退货|1"}, Run("类型,入库数量"))
         Type("报表查找", "ComboBox3", "主仓库")
-        Assert.Equal({"销售退货|1"}, Run("类型", "入库数量"))
-        Click("报表查找", "Button2")
-        Type("报表查找", "ComboBox4", "采购入库")
-        Type("报表查找", "ComboBox6", "李四")
-        Assert.Equal({"采购入库|6"}, Run("类型", "入库数量"))
-        Click("报表查找", "Button2")
-        Type("报表查找", "ComboBox5", "示例客户")
-        Assert.Equal({"销售退货|1"}, Run("类型", "入库数量"))
-        Click("报表查找", "Button2")
-        Type("报表查找", "TextBox3", "车间")
-        Assert.Equal({"生产入库|5", "领用还回|1"}, Run("类型", "入库数量"))
-        Click("报表查找", "Button2")
-        Type("报表查找", "TextBox4", "K")
-        Assert.Empty(Run("类型"))
-        CType(ProjectHost.Control("报表查找", "CheckBox1"), Foxtable.WinForm.CheckBox).Checked = True
+        Assert.Equal({"销售退货|1"}, Run("类型,入库数量"))
+        For Each c As String In {"ComboBox4=采购入库,ComboBox6=李四;采购入库|6", "ComboBox5=示例客户;销售退货|1", "TextBox3=车间;生产入库|5,领用还回|1", "TextBox4=K;"}
+            Click("报表查找", "Button2")
+            For Each kv As String In c.Split(";"c)(0).Split(","c)
+                Type("报表查找", kv.Split("="c)(0), kv.Split("="c)(1))
+            Next
+            Assert.Equal(c.Split(";"c)(1).Split({","c}, StringSplitOptions.RemoveEmptyEntries), Run("类型,入库数量"))
+        Next
+        W("CheckBox1", "报表查找").Checked = True
         Assert.Equal(6, Run("类型").Length)
         Click("报表查找", "Button2")
         Choose("入库汇总表")
         Type("报表查找", "TextBox1", "SP002")
-        Assert.Equal({"SP002|10|34|3"}, Run("货品编码", "数量", "金额", "笔数"))
+        Assert.Equal({"SP002|10|34|3"}, Run("货品编码,数量,金额,笔数"))
         Click("报表查找", "Button2")
         Choose("仓库汇总表")
-        ProjectHost.Control("报表查找", "DateTimePicker1").Value = #2024-03-01#
-        Assert.Equal({"主仓库|24|2|1|0", "分仓库|12.5|2|1|1"}, Run("库名", "本期入库_金额", "本期入库_笔数", "本期调拨_笔数", "本期盘点_盘盈笔数"))
+        W("DateTimePicker1", "报表查找").Value = #2024-03-01#
+        Assert.Equal({"主仓库|24|2|1|0", "分仓库|12.5|2|1|1"}, Run("库名,本期入库_金额,本期入库_笔数,本期调拨_笔数,本期盘点_盘盈笔数"))
         Click("报表查找", "Button6")
         Assert.False(GlobalProperties.Forms("报表查找").Opened)
     End Sub
@@ -148,9 +143,8 @@ Public Class ReportTests
     <Fact>
     Public Sub ReportsRefusedWithoutTheirRight()
         StartWithSlips("商品信息查看,Excel")
-        Dim nav As Foxtable.WinForm.NavBar = ProjectHost.Control("窗口1", "NavBar1")
-        Assert.Contains("无查看权限,请联系管理员!", Answering(Sub() nav.SelectedIndex = 4))
-        Assert.Equal(3, nav.SelectedIndex)
+        Assert.Contains("无查看权限,请联系管理员!", Answering(Sub() W("NavBar1").SelectedIndex = 4))
+        Assert.Equal(3, W("NavBar1").SelectedIndex)
     End Sub
 
     <Fact>
@@ -186,27 +180,24 @@ Public Class ReportTests
     <Fact>
     Public Sub ChooseTheColumnsOfEachList()
         StartWithSlips("入库信息查看")
-        Dim nav As Foxtable.WinForm.NavBar = ProjectHost.Control("窗口1", "NavBar1")
-        nav.SelectedIndex = 1
+        W("NavBar1").SelectedIndex = 1
         Assert.Equal({"无操作权限,请联系管理员!"}, Answering(Sub() Click("窗口1", "Button13")))
-        Assert.False(Panel4().Visible)
+        Assert.False(W("Panel4").Visible)
         StartWithSlips()
-        CType(ProjectHost.Control("窗口1", "TabControl1"), Foxtable.WinForm.TabControl).SelectedIndex = 6
+        W("TabControl1").SelectedIndex = 6
         Assert.Equal({"表中无有数据!"}, Answering(Sub() Click("窗口1", "Button30")))
-        nav = ProjectHost.Control("窗口1", "NavBar1")
-        nav.SelectedIndex = 1
+        W("NavBar1").SelectedIndex = 1
         For Each page As String In {"0 Button8 Table1", "1 Button13 Table3", "2 Button17 Table4", "3 Button21 Table6", "3 Button25 Table5", "4 Button30 Table7"}
             Dim p As String() = page.Split(" "c)
-            nav.SelectedIndex = CInt(p(0))
+            W("NavBar1").SelectedIndex = CInt(p(0))
             If p(2) = "Table5" Then Click("窗口1", "Button27")
             If p(2) = "Table7" Then Choose("仓库汇总表") : Run()
             Click("窗口1", p(1))
-            Assert.True(Panel4().Visible)
+            Assert.True(W("Panel4").Visible)
             Assert.Equal(p(2), GlobalProperties.Vars("str4"))
-            Dim list As Foxtable.WinForm.CheckedListBox = ProjectHost.Control("窗口1", "CheckListBox1")
-            Assert.Equal(String.Join(",", GlobalProperties.Tables("窗口1_" & p(2)).DataTable.DataCols.Select(Function(c) c.Name)), list.Value)
+            Assert.Equal(String.Join(",", GlobalProperties.Tables("窗口1_" & p(2)).DataTable.DataCols.Select(Function(c) c.Name)), W("CheckListBox1").Value)
             Click("窗口1", "Button33")
-            Assert.False(Panel4().Visible)
+            Assert.False(W("Panel4").Visible)
         Next
     End Sub
 
@@ -223,7 +214,7 @@ Public Class ReportTests
         Assert.Equal({"合并列数不能大于表列数!"}, Answering(Sub() Click("窗口1", "Button31")))
         Assert.Empty(Directory.GetFiles(reports, "*.html"))
         Type("窗口1", "NumericComboBox1", "2")
-        CType(ProjectHost.Control("窗口1", "ColorLabel2"), Foxtable.WinForm.ColorLabel).Color = Drawing.Color.Red
+        W("ColorLabel2").Color = Drawing.Color.Red
         Click("窗口1", "Button31")
         Dim html As String = IO.File.ReadAllText(Directory.GetFiles(reports, "*.html").Single())
         Assert.Contains(">采购汇总表</div>", html)
@@ -239,8 +230,7 @@ Public Class ReportTests
         Choose("采购汇总表")
         Run()
         Click("窗口1", "Button30")
-        Dim list As Foxtable.WinForm.CheckedListBox = ProjectHost.Control("窗口1", "CheckListBox1")
-        list.SetItemChecked(12, False)
+        W("CheckListBox1").SetItemChecked(12, False)
         Type("窗口1", "NumericComboBox1", "99")
         Assert.Equal({"合并列数不能大于表列数!"}, Answering(Sub() Click("窗口1", "Button32")))
         Type("窗口1", "NumericComboBox1", "2")

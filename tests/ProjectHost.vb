@@ -25,14 +25,26 @@ Public Module ProjectHost
 
     ''' <summary>Runs the action, answering every message box it shows; returns the messages in order.</summary>
     Public Function Answering(ByVal action As Action, Optional ByVal answer As DialogResult = DialogResult.OK) As List(Of String)
+        Return AnsweringFile(action, Nothing, answer)
+    End Function
+
+    ''' <summary>Runs the action, answering message boxes with the answer and a file dialog with the file (Cancel where
+    ''' Nothing): Mono's dialog is a form whose owner is the FileDialog; its name box is typed into, its button pressed.</summary>
+    Public Function AnsweringFile(ByVal action As Action, ByVal file As String, Optional ByVal answer As DialogResult = DialogResult.OK) As List(Of String)
         Dim seen As New List(Of String)
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Using timer As New Timer With {.Interval = 50}
             AddHandler timer.Tick,
                 Sub()
-                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                        If f.Modal Then
-                            seen.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
+                    For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList()
+                        Dim owner As Reflection.FieldInfo = f.GetType().GetField("owner", flags)
+                        If owner Is Nothing Then
+                            seen.Add(CStr(f.GetType().GetField("msgbox_text", flags).GetValue(f)))
                             f.DialogResult = answer
+                        Else
+                            Dim dialog As Object = owner.GetValue(f)
+                            If file IsNot Nothing Then CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), ComboBox).Text = file
+                            CType(GetType(FileDialog).GetField(If(file Is Nothing, "cancelButton", "openSaveButton"), flags).GetValue(dialog), Button).PerformClick()
                         End If
                     Next
                 End Sub
@@ -68,9 +80,14 @@ Public Module Steps
 
     ''' <summary>Clicks a ribbon button of the main window's menu; returns the messages shown.</summary>
     Public Function Ribbon(ByVal text As String) As List(Of String)
-        Dim menu As MenuStrip = Host.MainWindow.Controls.OfType(Of MenuStrip)().Single()
-        Dim item As ToolStripItem = menu.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(g) g.DropDownItems.Cast(Of ToolStripItem)()).Single(Function(i) i.Text = text)
+        Dim item As ToolStripItem = RibbonItem(text)
         Return Answering(Sub() item.PerformClick())
+    End Function
+
+    ''' <summary>A ribbon button of the main window's menu.</summary>
+    Public Function RibbonItem(ByVal text As String) As ToolStripItem
+        Dim menu As MenuStrip = Host.MainWindow.Controls.OfType(Of MenuStrip)().Single()
+        Return menu.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(g) g.DropDownItems.Cast(Of ToolStripItem)()).Single(Function(i) i.Text = text)
     End Function
 
     Public Function Scalar(ByVal sql As String, ParamArray ByVal values As Object()) As Object

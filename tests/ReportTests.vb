@@ -44,31 +44,6 @@ Public Class ReportTests
         tree.SelectedNode = all(tree.Nodes).Single(Function(n) n.Text = report)
     End Sub
 
-    ''' <summary>Runs the action, answering a file dialog with the file (Cancel where Nothing) and message boxes with OK; returns the messages.</summary>
-    Private Shared Function Saving(ByVal action As Action, ByVal file As String) As List(Of String)
-        Dim seen As New List(Of String)
-        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-        Using timer As New Timer With {.Interval = 50}
-            AddHandler timer.Tick,
-                Sub()
-                    For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList()
-                        Dim owner As Reflection.FieldInfo = f.GetType().GetField("owner", flags)
-                        If owner Is Nothing Then
-                            seen.Add(CStr(f.GetType().GetField("msgbox_text", flags).GetValue(f)))
-                            f.DialogResult = DialogResult.OK
-                        Else
-                            Dim dialog As Object = owner.GetValue(f)
-                            If file IsNot Nothing Then CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), ComboBox).Text = file
-                            CType(GetType(FileDialog).GetField(If(file Is Nothing, "cancelButton", "openSaveButton"), flags).GetValue(dialog), Button).PerformClick()
-                        End If
-                    Next
-                End Sub
-            timer.Start()
-            action()
-        End Using
-        Return seen
-    End Function
-
     ''' <summary>A control of an open form, late bound.</summary>
     Private Shared Function W(ByVal name As String, Optional ByVal form As String = "窗口1") As Object
         Return ProjectHost.Control(form, name)
@@ -168,9 +143,9 @@ Public Class ReportTests
         Assert.NotEqual(inverted, chart.Inverted)
         Click("窗口1", "Button28")
         Dim file As String = Path.Combine(GlobalProperties.ProjectPath, "Reports", "chart.png")
-        Saving(Sub() Click("窗口1", "Button29"), Nothing)
+        AnsweringFile(Sub() Click("窗口1", "Button29"), Nothing)
         Assert.False(IO.File.Exists(file))
-        Saving(Sub() Click("窗口1", "Button29"), file)
+        AnsweringFile(Sub() Click("窗口1", "Button29"), file)
         Using picture As New Drawing.Bitmap(file)
             Assert.Equal(chart.BaseControl.Size, picture.Size)
             Assert.Contains(Drawing.Color.SteelBlue.ToArgb(), Enumerable.Range(0, picture.Width).SelectMany(Function(x) Enumerable.Range(0, picture.Height).Select(Function(y) picture.GetPixel(x, y).ToArgb())))
@@ -236,7 +211,7 @@ Public Class ReportTests
         Type("窗口1", "NumericComboBox1", "2")
         Type("窗口1", "NumericComboBox2", "30")
         Dim file As String = Path.Combine(GlobalProperties.ProjectPath, "Reports", "list.xls")
-        Assert.Equal({"导出完成!是否打开导出的Excel文件?"}, Saving(Sub() Click("窗口1", "Button32"), file))
+        Assert.Equal({"导出完成!是否打开导出的Excel文件?"}, AnsweringFile(Sub() Click("窗口1", "Button32"), file))
         Assert.Equal(2, GlobalProperties.Tables("窗口1_Table7").Count)
         Using stream As New FileStream(file, FileMode.Open, FileAccess.Read)
             Dim sheet As NPOI.SS.UserModel.ISheet = New NPOI.HSSF.UserModel.HSSFWorkbook(stream).GetSheetAt(0)

@@ -6,38 +6,6 @@ Imports Foxtable.WinForm
 Public Class SystemTests
     Private Shared ReadOnly Refused As String() = {"无操作权限,请联系管理员!"}
 
-    ''' <summary>Runs the action, answering message boxes with the answer and file dialogs with the file; returns the messages.</summary>
-    Private Shared Function AnsweringFile(ByVal action As Action, ByVal file As String, Optional ByVal answer As DialogResult = DialogResult.OK) As List(Of String)
-        Dim seen As New List(Of String)
-        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-        Using timer As New Timer With {.Interval = 50}
-            AddHandler timer.Tick,
-                Sub()
-                    For Each f As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form)().Where(Function(x) x.Modal).ToList()
-                        Dim owner As Reflection.FieldInfo = f.GetType().GetField("owner", flags)
-                        If owner IsNot Nothing Then
-                            ' Mono's file dialog: type the name into its name box and press its Open/Save button.
-                            Dim dialog As Object = owner.GetValue(f)
-                            CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), System.Windows.Forms.ComboBox).Text = file
-                            CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), System.Windows.Forms.Button).PerformClick()
-                        Else
-                            seen.Add(CStr(f.GetType().GetField("msgbox_text", flags).GetValue(f)))
-                            f.DialogResult = answer
-                        End If
-                    Next
-                End Sub
-            timer.Start()
-            action()
-        End Using
-        Return seen
-    End Function
-
-    ''' <summary>A ribbon item of the main window's menu, to click inside AnsweringFile.</summary>
-    Private Shared Function Item(ByVal text As String) As ToolStripItem
-        Dim menu As MenuStrip = Host.MainWindow.Controls.OfType(Of MenuStrip)().Single()
-        Return menu.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(g) g.DropDownItems.Cast(Of ToolStripItem)()).Single(Function(i) i.Text = text)
-    End Function
-
     Private Shared Function StartAsAdmin() As String
         ProjectHost.Start()
         Login("管理员", "admin")
@@ -57,7 +25,7 @@ Public Class SystemTests
     Public Sub BackupCopiesTheDatabase()
         Dim folder As String = StartAsAdmin()
         Dim bak As String = Path.Combine(folder, "one.bak")
-        Assert.Equal({"备份完毕!"}, AnsweringFile(Sub() Item("数据备份").PerformClick(), bak))
+        Assert.Equal({"备份完毕!"}, AnsweringFile(Sub() RibbonItem("数据备份").PerformClick(), bak))
         Assert.Equal(File.ReadAllBytes(folder & "storage.db"), File.ReadAllBytes(bak))
     End Sub
 
@@ -67,9 +35,9 @@ Public Class SystemTests
         Dim bak As String = Path.Combine(folder, "one.bak")
         File.Copy(folder & "storage.db", bak)
         AddProduct("SP900")
-        Assert.Equal({"进行数据还原会丢失当前的所有数据,是否进行还原?"}, AnsweringFile(Sub() Item("数据恢复").PerformClick(), bak, DialogResult.Cancel))
+        Assert.Equal({"进行数据还原会丢失当前的所有数据,是否进行还原?"}, AnsweringFile(Sub() RibbonItem("数据恢复").PerformClick(), bak, DialogResult.Cancel))
         Assert.Equal(2L, Products())
-        Assert.Equal({"进行数据还原会丢失当前的所有数据,是否进行还原?", "数据还原完毕!"}, AnsweringFile(Sub() Item("数据恢复").PerformClick(), bak))
+        Assert.Equal({"进行数据还原会丢失当前的所有数据,是否进行还原?", "数据还原完毕!"}, AnsweringFile(Sub() RibbonItem("数据恢复").PerformClick(), bak))
         Assert.Equal(1L, Products())
         Assert.True(GlobalProperties.Forms("窗口1").Opened)
         Assert.Equal(1, GlobalProperties.Tables("窗口1_Table1").Count)

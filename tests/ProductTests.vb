@@ -201,7 +201,7 @@ Public Class ProductTests
     Public Sub EditProduct()
         StartWithProducts()
         Const F As String = "库存商品改"
-        Scalar("insert into [权限] (名称,密码,权限) values (?,?,?)", "查看员", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText("商品信息查看", "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
+        AddUser("查看员", "pw", "商品信息查看")
         Ribbon("登录")
         Login("查看员", "pw")
         Dim grid As DataGridView = ProjectHost.Control(Main, "Table1").BaseControl

@@ -90,6 +90,11 @@ Public Module Steps
         Return menu.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(g) g.DropDownItems.Cast(Of ToolStripItem)()).Single(Function(i) i.Text = text)
     End Function
 
+    ''' <summary>Adds a user with the password and the rights, encrypted as 权限's save button writes them.</summary>
+    Public Sub AddUser(ByVal name As String, ByVal password As String, ByVal rights As String)
+        Scalar("insert into [权限] (名称,密码,权限) values (?,?,?)", name, EncryptFunction.EncryptText(password, "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText(rights, "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
+    End Sub
+
     Public Function Scalar(ByVal sql As String, ParamArray ByVal values As Object()) As Object
         Dim cmd As New SQLCommand With {.ConnectionName = "ckgl", .CommandText = sql}
         For Each v As Object In values

@@ -21,7 +21,7 @@ Public Class ReportTests
         If rights Is Nothing Then
             Login("管理员", "admin")
         Else
-            Scalar("insert into [权限] (名称,密码,权限) values ('u1',?,?)", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText(rights, "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
+            AddUser("u1", "pw", rights)
             Login("u1", "pw")
         End If
     End Sub

@@ -27,7 +27,7 @@ Public Class SettingsTests
     Public Sub RibbonItemsNeedTheRight()
         Dim items As String(,) = {{"仓库信息", "仓库信息"}, {"仓库", "仓库信息"}, {"员工信息", "员工信息"}, {"员工", "员工信息"}, {"往来单位", "往来单位"}, {"单位", "往来单位"}, {"企业信息", "企业信息"}, {"企业", "企业信息"}, {"参数设置", "参数设置"}, {"参数", "参数设置"}}
         ProjectHost.Start()
-        Scalar("insert into [权限] (名称,密码,权限) values (?,?,?)", "只导出", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText("商品信息查看", "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
+        AddUser("只导出", "pw", "商品信息查看")
         Login("只导出", "pw")
         For i As Integer = 0 To items.GetLength(0) - 1
             Assert.Equal({"无操作权限,请联系管理员!"}, Ribbon(items(i, 0)))

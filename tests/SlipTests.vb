@@ -166,7 +166,7 @@ Public Class SlipTests
 
     ''' <summary>Adds a user with only these rights and logs in as that user.</summary>
     Private Shared Sub LoginWith(ByVal rights As String)
-        Scalar("insert into [权限] (名称,密码,权限) values ('只看',?,?)", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText(rights, "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
+        AddUser("只看", "pw", rights)
         Login("只看", "pw")
     End Sub
 

@@ -31,7 +31,7 @@ Public Class StocktakeTests
         Type("窗口1", "ComboBox4", "全部")
         Assert.Equal(2, t.Count)
         ' The page asks for the transfer view right, as the code checks it.
-        Scalar("insert into [权限] (名称,密码,权限) values ('只看盘点',?,?)", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText("商品信息查看,盘点信息查看", "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
+        AddUser("只看盘点", "pw", "商品信息查看,盘点信息查看")
         Ribbon("登录")
         Login("只看盘点", "pw")
         Assert.Equal({"无查看权限,请联系管理员!"}, Answering(Sub() Click("窗口1", "Button27")))

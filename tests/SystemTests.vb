@@ -86,7 +86,7 @@ Public Class SystemTests
     <Fact>
     Public Sub RibbonItemsAskForTheirRights()
         ProjectHost.Start()
-        Scalar("insert into [权限] (名称,密码,权限) values (?,?,?)", "只看", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText("商品信息查看", "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
+        AddUser("只看", "pw", "商品信息查看")
         Login("只看", "pw")
         For Each item As String In {"数据备份", "数据恢复", "初始化数据", "期末结存"}
             Assert.Equal(Refused, Ribbon(item))

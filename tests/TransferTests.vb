@@ -66,7 +66,7 @@ Public Class TransferTests
         Type("窗口1", "ComboBox5", "全部")
         Assert.Equal(2, t.Count)
         ' A user without the view right sees the message and no list, by the button or the page.
-        Scalar("insert into [权限] (名称,密码,权限) values ('只看商品',?,?)", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText("商品信息查看", "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
+        AddUser("只看商品", "pw", "商品信息查看")
         Ribbon("登录")
         Login("只看商品", "pw")
         Assert.Equal({"无查看权限,请联系管理员!"}, Answering(Sub() Click("窗口1", "Button26")))

@@ -7,10 +7,6 @@ Public Class UserTests
         Return EncryptFunction.DecryptText(CStr(Scalar("select 权限 from [权限] where 名称 = ?", user)), "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2")
     End Function
 
-    Private Shared Sub AddUser(ByVal name As String, ByVal password As String, ByVal rights As String)
-        Scalar("insert into [权限] (名称,密码,权限) values (?,?,?)", name, EncryptFunction.EncryptText(password, "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"), EncryptFunction.EncryptText(rights, "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2"))
-    End Sub
-
     Private Shared Function Users() As CheckedListBox
         Return GlobalProperties.Forms("权限").Controls("CheckListBox1")
     End Function

@@ -39,7 +39,9 @@ Public Module ProjectHost
                     For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList()
                         Dim owner As Reflection.FieldInfo = f.GetType().GetField("owner", flags)
                         If owner Is Nothing Then
-                            seen.Add(CStr(f.GetType().GetField("msgbox_text", flags).GetValue(f)))
+                            ' Any other modal form (an error dialog, say) is closed and its title kept, so a test fails and never waits.
+                            Dim text As Reflection.FieldInfo = f.GetType().GetField("msgbox_text", flags)
+                            seen.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
                             f.DialogResult = answer
                         Else
                             Dim dialog As Object = owner.GetValue(f)

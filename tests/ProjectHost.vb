@@ -20,7 +20,10 @@ Public Module ProjectHost
         For Each file As String In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
             IO.File.Copy(file, file.Replace(source, target))
         Next
-        Return Host.Open(target)
+        Dim main As Form = Host.Open(target)
+        ' What the program opens through xdg-open gets no display, so that no viewer puts a window on the tests' screen.
+        Environment.SetEnvironmentVariable("DISPLAY", Nothing)
+        Return main
     End Function
 
     ''' <summary>Runs the action, answering every message box it shows; returns the messages in order.</summary>

@@ -4,8 +4,21 @@ Imports System.IO
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Module ProjectHost
+    Private watchdog As Threading.Timer
+    Private currentTest As String
+
     ''' <summary>Opens a fresh copy of the project folder; returns the main window.</summary>
     Public Function Start() As Form
+        ' The whole run takes well under a minute: past ten, the test that hangs is named and the run ends.
+        currentTest = New Diagnostics.StackTrace().GetFrame(1).GetMethod().Name
+        If watchdog Is Nothing Then watchdog = New Threading.Timer(
+            Sub()
+                Try
+                    Console.Error.WriteLine("The test run hangs in " & currentTest & "; open forms: " & String.Join(", ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.Text)))
+                Finally
+                    Diagnostics.Process.GetCurrentProcess().Kill()
+                End Try
+            End Sub, Nothing, 600000, Threading.Timeout.Infinite)
         Host.Shutdown()
         Dim source As String = AppDomain.CurrentDomain.BaseDirectory
         While Not IO.File.Exists(Path.Combine(source, "project", "project.txt"))

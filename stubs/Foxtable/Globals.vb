@@ -226,7 +226,7 @@ Namespace Foxtable
         ' The viewer gets pipes of its own with its input closed, so a text browser that xdg-open may pick
         ' ends at once and holds none of this program's pipes. Backslashes in the path become slashes.
         Public Shadows Sub Start()
-            Dim viewer As System.Diagnostics.Process = System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo("xdg-open", """" & File.Replace("\", "/") & """") With {
+            Dim viewer As System.Diagnostics.Process = System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo("xdg-open", """" & File.Replace("\"c, "/"c) & """") With {
                 .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True})
             viewer.StandardInput.Close()
             viewer.BeginOutputReadLine()

@@ -107,6 +107,16 @@ Public Class ReportTests
         Choose("入库汇总表")
         Type("报表查找", "TextBox1", "SP002")
         Assert.Equal({"SP002|10|34|3"}, Run("货品编码,数量,金额,笔数"))
+        ' A product picked in 报表查找 narrows the reports that join 库存商品, 明细 and 汇总 alike.
+        Choose("入库明细表")
+        Click("报表查找", "Button3")
+        Dim picker As Foxtable.WinForm.TreeView = GlobalProperties.Forms("货品选择").Controls("TreeView1")
+        picker.SelectedNode = picker.Nodes(0).Nodes(0)
+        Click("货品选择", "Button1")
+        Assert.Equal({"SP001", "示例商品"}, {W("TextBox1", "报表查找").Text, W("TextBox2", "报表查找").Text})
+        Assert.Equal({"采购入库|10", "采购入库|6", "销售退货|1"}, Run("类型,入库数量"))
+        Choose("采购汇总表")
+        Assert.Equal({"示例供应商|SP001|16|2|14|70"}, Run("供应商,货品编码,采购_数量,退货_数量,合计数量,合计金额"))
         Click("报表查找", "Button2")
         Choose("仓库汇总表")
         W("DateTimePicker1", "报表查找").Value = #2024-03-01#

@@ -22,7 +22,7 @@ Public Class SlipTests
         Dim lines As Table = GlobalProperties.Tables("查询表.出入库明细")
         Assert.Equal({"确认删除选中的货品?"}, Answering(Sub() Click("出入库加", "Button3")))
         Assert.Equal(1, lines.Count)
-        GlobalProperties.Forms("货品选择").Open()
+        TransferTests.ClickCellButton("出入库加", "货品编码", 0)
         Dim picker As TreeView = GlobalProperties.Forms("货品选择").Controls("TreeView1")
         picker.SelectedNode = picker.Nodes(0).Nodes(0)
         Dim products As Table = GlobalProperties.Tables("货品选择_Table1")
@@ -34,13 +34,21 @@ Public Class SlipTests
         grid.GetType().GetMethod("OnCellDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, {New DataGridViewCellEventArgs(1, 0)})
         Assert.False(GlobalProperties.Forms("货品选择").Opened)
         Assert.Equal({no, "SP001"}, {lines.Current("单号"), lines.Current("货品编码")})
-        lines.Current("数量") = 5
+        TransferTests.TypeCell("出入库加", "数量", "5")
         Assert.Equal(50.0, lines.Current("金额"))
+        ' A typed code is looked up: an unknown one is refused, a known one fills the line and its slip number.
+        Click("出入库加", "Button2")
+        Assert.Equal({"录入的货品编码不存在!"}, TransferTests.TypeCell("出入库加", "货品编码", "NOPE"))
+        Assert.Equal("", lines.Current("货品编码"))
+        Assert.Empty(TransferTests.TypeCell("出入库加", "货品编码", "SP001"))
+        Assert.Equal({no, "示例商品", "个"}, {lines.Current("单号"), lines.Current("品名"), lines.Current("单位")})
+        TransferTests.TypeCell("出入库加", "数量", "2")
+        Assert.Equal("￥ 70 元", f.Controls("TextBox4").Text)
         Assert.Empty(Answering(Sub() Click("出入库加", "Button1")))
         Assert.False(f.Opened)
-        Assert.Equal(50.0, Scalar("select 总金额 from XPCKA where 单号 = ?", no))
-        Assert.Equal("示例商品", GlobalProperties.Tables("窗口1_Table3").Rows(0)("商品名称"))
-        Assert.Equal(5.0, Scalar("select 当前库存 from CKXP where 货品编码 = 'SP001'"))
+        Assert.Equal(70.0, Scalar("select 总金额 from XPCKA where 单号 = ?", no))
+        Assert.Equal("示例商品,示例商品", GlobalProperties.Tables("窗口1_Table3").Rows(0)("商品名称"))
+        Assert.Equal(7.0, Scalar("select 当前库存 from CKXP where 货品编码 = 'SP001'"))
     End Sub
 
     <Fact>
@@ -51,11 +59,14 @@ Public Class SlipTests
         Login("管理员", "admin")
         Dim nav As NavBar = GlobalProperties.Forms("窗口1").Controls("NavBar1")
         nav.SelectedIndex = 1
+        ' Closing 单位树名 sets str100 to 节; 修改入库 still opens an inbound slip.
+        GlobalProperties.Forms("单位树名").Open()
+        GlobalProperties.Forms("单位树名").Close()
         Click("窗口1", "Button11")
         Dim f As Form = GlobalProperties.Forms("出入库改")
-        Assert.Equal({"RK2", "主仓库", "￥ 30"}, {f.Controls("TextBox2").Text, f.Controls("ComboBox2").Text, f.Controls("TextBox4").Text})
+        Assert.Equal({"商品入库单-修改", "RK2", "主仓库", "￥ 30"}, {f.Text, f.Controls("TextBox2").Text, f.Controls("ComboBox2").Text, f.Controls("TextBox4").Text})
         Click("出入库改", "Button6")
-        Assert.Equal("RK1", f.Controls("TextBox2").Text)
+        Assert.Equal({"RK1", "￥ 10 元"}, {f.Controls("TextBox2").Text, f.Controls("TextBox4").Text})
         Click("出入库改", "Button5")
         Assert.Equal("RK2", f.Controls("TextBox2").Text)
         Dim lines As Table = GlobalProperties.Tables("查询表.出入库明细")
@@ -160,7 +171,10 @@ Public Class SlipTests
         Click("出入库改", "Button8")
         IO.File.Delete(GlobalProperties.ProjectPath & "Attachments/领用出库单.xls")
         nav.SelectedIndex = 2
+        GlobalProperties.Forms("单位树名").Open()
+        GlobalProperties.Forms("单位树名").Close()
         Click("窗口1", "Button14")
+        Assert.Equal("商品出库单-添加", GlobalProperties.Forms("出入库加").Text)
         Assert.Equal({"找不到""领用出库单.xls""模板!"}, Answering(Sub() Click("出入库加", "Button4")))
     End Sub
 

@@ -142,9 +142,9 @@ Partial Public Module UserCode
             Exit Sub
         End If
         Dim r2 As Foxtable.Row
-        ' For 出入库查找 only its two search boxes are filled. Otherwise the picked goods are copied
-        ' into the current row of the current table, and 账面数量 is set only for 盘点明细.
-        If GlobalProperties.Vars("str101") = "出入库查找" Then
+        ' For 出入库查找 and 报表查找 only their two search boxes are filled. Otherwise the picked goods are
+        ' copied into the current row of the current table, and 账面数量 is set only for 盘点明细.
+        If GlobalProperties.Vars("str101") = "出入库查找" Or GlobalProperties.Vars("str101") = "报表查找" Then
             GlobalProperties.Forms(GlobalProperties.Vars("str101")).Controls("TextBox1").value = row("货品编码")
             GlobalProperties.Forms(GlobalProperties.Vars("str101")).Controls("TextBox2").value = row("货品名称")
         Else

@@ -371,6 +371,7 @@ Partial Public Module UserCode
             Return
         End If
         '打开编辑窗体
+        Vars("str100") = "入库"
         Forms("出入库改").Open()
     End Sub
 #End Region

@@ -291,6 +291,7 @@ Partial Public Module UserCode
         If GlobalProperties.Vars.Var("权限").Contains("出库信息添加") = False Then
             MsgBox("无操作权限,请联系管理员!", vbInformation, "提示")
         Else
+            GlobalProperties.Vars.Var("str100") = "出库"
             GlobalProperties.Forms("出入库加").Open()
         End If
     End Sub

@@ -108,12 +108,12 @@ Partial Public Module UserCode
                         ' marker left in place, so whatever reads str2 must replace all of them,
                         ' including those inside each correlated subquery, or those counts and
                         ' sums ignore the filter.
-                        Dim strSql As String = "SELECT '0' AS 序号, 库名, (SELECT COUNT(*) FROM (SELECT DISTINCT 库名,货品编码 FROM CKKC,仓库信息 WHERE 仓库 = 库名) WHERE 库名 = M.库名) AS 商品种类, (SELECT COUNT(*) FROM CYMX WHERE 方向='入库' AND 仓库 = M.库名 @#$) AS 本期入库_笔数, (SELECT SUM(金额) FROM CYMX WHERE 方向='入库' AND 仓库 = M.库名 @#$) AS 本期入库_金额, (SELECT COUNT(*) FROM CYMX WHERE 方向='出库' AND 仓库 = M.库名 @#$) AS 本期出库_笔数, (SELECT Round(SUM(金额),2) FROM CYMX WHERE 方向='出库' AND 仓库 = M.库名 @#$) AS 本期出库_金额, (SELECT COUNT(*) FROM CYMX WHERE 仓库 = M.库名 AND (类型='调拨入库' OR 类型='调拨出库') @#$) AS 本期调拨_笔数, (SELECT COUNT(*) FROM CYMX WHERE 仓库 = M.库名 AND 类型='调拨入库' @#$) AS 本期调拨_调入笔数, (SELECT COUNT(*) FROM CYMX WHERE 仓库 = M.库名 AND 类型='调拨出库' @#$) AS 本期调拨_调出笔数, Round((SELECT SUM(金额) FROM CYMX WHERE 仓库 = M.库名 AND (类型='调拨入库' OR 类型='调拨出库') @#$),2) AS 本期调拨_金额, (SELECT COUNT(*) FROM CYMX WHERE 仓库 = M.库名 AND (类型='盘盈' OR 类型='盘亏') @#$) AS 本期盘点_笔数, (SELECT COUNT(*) FROM CYMX WHERE 仓库 = M.库名 AND 类型='盘盈' @#$) AS 本期盘点_盘盈笔数, (SELECT COUNT(*) FROM CYMX WHERE 仓库 = M.库名 AND 类型='盘亏' @#$) AS 本期盘点_盘亏笔数, Round((SELECT SUM(金额) FROM CYMX WHERE 仓库 = M.库名 AND (类型='盘盈' OR 类型='盘亏') @#$),2) AS 本期盘点_金额, '' AS 备注 FROM 仓库信息 AS M"
+                        Dim strSql As String = "SELECT '0' AS 序号, 库名, (SELECT COUNT(*) FROM (SELECT DISTINCT 库名,货品编码 FROM CKKC,仓库信息 WHERE 仓库 = 库名) WHERE 库名 = W.库名) AS 商品种类, (SELECT COUNT(*) FROM CYMX AS M WHERE 方向='入库' AND 仓库 = W.库名 @#$) AS 本期入库_笔数, (SELECT SUM(金额) FROM CYMX AS M WHERE 方向='入库' AND 仓库 = W.库名 @#$) AS 本期入库_金额, (SELECT COUNT(*) FROM CYMX AS M WHERE 方向='出库' AND 仓库 = W.库名 @#$) AS 本期出库_笔数, (SELECT Round(SUM(金额),2) FROM CYMX AS M WHERE 方向='出库' AND 仓库 = W.库名 @#$) AS 本期出库_金额, (SELECT COUNT(*) FROM CYMX AS M WHERE 仓库 = W.库名 AND (类型='调拨入库' OR 类型='调拨出库') @#$) AS 本期调拨_笔数, (SELECT COUNT(*) FROM CYMX AS M WHERE 仓库 = W.库名 AND 类型='调拨入库' @#$) AS 本期调拨_调入笔数, (SELECT COUNT(*) FROM CYMX AS M WHERE 仓库 = W.库名 AND 类型='调拨出库' @#$) AS 本期调拨_调出笔数, Round((SELECT SUM(金额) FROM CYMX AS M WHERE 仓库 = W.库名 AND (类型='调拨入库' OR 类型='调拨出库') @#$),2) AS 本期调拨_金额, (SELECT COUNT(*) FROM CYMX AS M WHERE 仓库 = W.库名 AND (类型='盘盈' OR 类型='盘亏') @#$) AS 本期盘点_笔数, (SELECT COUNT(*) FROM CYMX AS M WHERE 仓库 = W.库名 AND 类型='盘盈' @#$) AS 本期盘点_盘盈笔数, (SELECT COUNT(*) FROM CYMX AS M WHERE 仓库 = W.库名 AND 类型='盘亏' @#$) AS 本期盘点_盘亏笔数, Round((SELECT SUM(金额) FROM CYMX AS M WHERE 仓库 = W.库名 AND (类型='盘盈' OR 类型='盘亏') @#$),2) AS 本期盘点_金额, '' AS 备注 FROM 仓库信息 AS W"
                         GlobalProperties.Vars.Var("str2") = strSql
 
                     Case "入库汇总表" 
 
-                        Dim strSql As String = "SELECT '0' AS 序号,M.货品编码, N.货品名称, N.规格型号, N.计量单位, 数量,金额,笔数,备注 FROM (SELECT 货品编码,SUM(入库数量) AS 数量,Round(SUM(金额),2) AS 金额,COUNT(*) AS 笔数 FROM CYMX WHERE 方向='入库' AND 类型 NOT IN ('调拨入库','盘盈') @#$ GROUP BY 货品编码) AS M INNER JOIN 库存商品 AS N ON M.货品编码=N.货品编码 ORDER BY M.货品编码"
+                        Dim strSql As String = "SELECT '0' AS 序号,M.货品编码, N.货品名称, N.规格型号, N.计量单位, 数量,金额,笔数,备注 FROM (SELECT 货品编码,SUM(入库数量) AS 数量,Round(SUM(金额),2) AS 金额,COUNT(*) AS 笔数 FROM CYMX AS M WHERE 方向='入库' AND 类型 NOT IN ('调拨入库','盘盈') @#$ GROUP BY 货品编码) AS M INNER JOIN 库存商品 AS N ON M.货品编码=N.货品编码 ORDER BY M.货品编码"
                         GlobalProperties.Vars.Var("str2") = strSql        
                         
                     Case "入库明细表" 
@@ -124,7 +124,7 @@ Partial Public Module UserCode
                     Case "出库汇总表" 
                     
                         
-                        Dim strSql As String = "SELECT '0' AS 序号,M.货品编码, N.货品名称, N.规格型号, N.计量单位, 数量,金额,笔数,备注 FROM (SELECT 货品编码,SUM(出库数量) AS 数量,Round(SUM(金额),2) AS 金额,COUNT(*) AS 笔数 FROM CYMX WHERE 方向='出库' AND 类型 NOT IN ('调拨出库','盘亏') @#$ GROUP BY 货品编码) AS M INNER JOIN 库存商品 AS N ON M.货品编码=N.货品编码 ORDER BY M.货品编码"
+                        Dim strSql As String = "SELECT '0' AS 序号,M.货品编码, N.货品名称, N.规格型号, N.计量单位, 数量,金额,笔数,备注 FROM (SELECT 货品编码,SUM(出库数量) AS 数量,Round(SUM(金额),2) AS 金额,COUNT(*) AS 笔数 FROM CYMX AS M WHERE 方向='出库' AND 类型 NOT IN ('调拨出库','盘亏') @#$ GROUP BY 货品编码) AS M INNER JOIN 库存商品 AS N ON M.货品编码=N.货品编码 ORDER BY M.货品编码"
                         GlobalProperties.Vars.Var("str2") = strSql          
         
                     Case "出库明细表" 
@@ -169,12 +169,12 @@ Partial Public Module UserCode
                         
                     Case "部门生产汇总表"         
 
-                        Dim strSql As String = "SELECT '0' AS 序号, M.部门, M.货品编码, 货品名称, 规格型号, 计量单位, 数量, 金额, '' AS 备注 FROM (SELECT 部门,货品编码,SUM(入库数量) AS 数量,Round(SUM(金额),2) AS 金额 FROM CYMX WHERE 类型 ='生产入库' @#$ GROUP BY 部门,货品编码) AS M INNER JOIN 库存商品 AS N ON M.货品编码=N.货品编码 ORDER BY M.部门,M.货品编码"
+                        Dim strSql As String = "SELECT '0' AS 序号, M.部门, M.货品编码, 货品名称, 规格型号, 计量单位, 数量, 金额, '' AS 备注 FROM (SELECT 部门,货品编码,SUM(入库数量) AS 数量,Round(SUM(金额),2) AS 金额 FROM CYMX AS M WHERE 类型 ='生产入库' @#$ GROUP BY 部门,货品编码) AS M INNER JOIN 库存商品 AS N ON M.货品编码=N.货品编码 ORDER BY M.部门,M.货品编码"
                         GlobalProperties.Vars.Var("str2") = strSql  
                         
                     Case "商品生产汇总表"         
 
-                        Dim strSql As String = "SELECT '0' AS 序号, M.货品编码, 货品名称, 规格型号, 计量单位, 数量, 金额, '' AS 备注 FROM (SELECT 货品编码,SUM(入库数量) AS 数量,Round(SUM(金额),2) AS 金额 FROM CYMX WHERE 类型 ='生产入库' @#$ GROUP BY 货品编码) AS M INNER JOIN 库存商品 AS N ON M.货品编码=N.货品编码 ORDER BY M.货品编码"
+                        Dim strSql As String = "SELECT '0' AS 序号, M.货品编码, 货品名称, 规格型号, 计量单位, 数量, 金额, '' AS 备注 FROM (SELECT 货品编码,SUM(入库数量) AS 数量,Round(SUM(金额),2) AS 金额 FROM CYMX AS M WHERE 类型 ='生产入库' @#$ GROUP BY 货品编码) AS M INNER JOIN 库存商品 AS N ON M.货品编码=N.货品编码 ORDER BY M.货品编码"
                         GlobalProperties.Vars.Var("str2") = strSql    
                         
                     Case "生产明细表"         

@@ -63,7 +63,7 @@ Partial Public Module UserCode
         Dim yy As Integer
 
         控件 = "TextBox4,ComboBox4,ComboBox3,ComboBox5,ComboBox6,TextBox1,TextBox3,DateTimePicker1,DateTimePicker2"
-        語句 = "单号='@$0',类型= '@$1',仓库= '@$2',供应单位= '@$3',经办人= '@$4',货品编码 = '@$5',部门= '@$6',日期 >= #@$7#,日期 <= #@$8#"
+        語句 = "单号='@$0',类型= '@$1',仓库= '@$2',供应单位= '@$3',经办人= '@$4',M.货品编码 = '@$5',部门= '@$6',日期 >= #@$7#,日期 <= #@$8#"
         ' yy is the index into 語句 and grows even for empty controls, so each control stays paired
         ' with its own condition.
         For Each 數組 In 控件.Split(",")

@@ -130,15 +130,12 @@ Namespace Foxtable
                 End If
                 Select Case f(0)
                     Case "datatable"
-                        ' datatable NAME [PARENT] [EVENTS-PART] [load=FILTER] [COLUMN=EXPRESSION]: loaded whole, or where FILTER;
-                        ' COLUMN=EXPRESSION computes that column; with a parent, also shown as PARENT.NAME.
+                        ' datatable NAME [PARENT] [EVENTS-PART] [load=FILTER]: loaded whole, or where FILTER; with a parent,
+                        ' also shown as PARENT.NAME.
                         Dim dt As New DataTable(f(1), "ckgl", New System.Data.DataTable(f(1)))
                         DataTables.Items(f(1)) = dt
                         dt.LoadFilter = f.Where(Function(x) x.StartsWith("load=")).Select(Function(x) x.Substring(5)).FirstOrDefault()
                         dt.Load(False)
-                        For Each kv As String() In f.Skip(2).Where(Function(x) x.Contains("=") AndAlso Not x.StartsWith("load=")).Select(Function(x) x.Split({"="c}, 2))
-                            dt.Base.Columns(kv(0)).Expression = kv(1)
-                        Next
                         Tables.Items(f(1)) = New Table(f(1), dt, Nothing)
                         If f.Length > 2 AndAlso f(2) <> "-" Then
                             Dim t As New Table(f(2) & "." & f(1), dt, Tables(f(2)))

@@ -234,5 +234,8 @@ Public Class ReportTests
             Assert.Equal(22.5F, sheet.GetRow(0).HeightInPoints)
             Assert.True(sheet.IsColumnHidden(12))
         End Using
+        ' The export leaves the list filtered; the next report shows its own rows.
+        Choose("入库汇总表")
+        Assert.Equal({"SP001", "SP002"}, Run("货品编码"))
     End Sub
 End Class

@@ -64,7 +64,7 @@ Public Class SystemTests
     <Fact>
     Public Sub PeriodEndDeletesDocumentsUpToTheDate()
         StartAsAdmin()
-        For Each d As String() In {New String() {"A1", "2024-01-10"}, New String() {"A2", "2024-01-31"}, New String() {"A3", "2024-02-01"}}
+        For Each d As String() In {New String() {"A1", Today.AddDays(-21).ToString("yyyy-MM-dd")}, New String() {"A2", Today.ToString("yyyy-MM-dd")}, New String() {"A3", Today.AddDays(1).ToString("yyyy-MM-dd")}}
             Scalar("insert into [出入库] (出入库, 日期, 单号) values ('入库', ?, ?)", d(1), d(0))
             Scalar("insert into [出入库明细] (单号, 数量) values (?, 1)", d(0))
             Scalar("insert into [库存调拨] (日期, 单号) values (?, ?)", d(1), "D" & d(0))
@@ -75,7 +75,8 @@ Public Class SystemTests
         Ribbon("期末结存")
         Assert.Equal({"请选择期末结存日期!"}, Answering(Sub() Click("期末结存", "Button1")))
         Assert.Equal(3L, Scalar("select count(*) from [出入库]"))
-        CType(GlobalProperties.Forms("期末结存").Controls("DateTimePicker1"), DateTimePicker).Value = #1/31/2024#
+        ' Ticking the box keeps the date it shows, today.
+        CType(ProjectHost.Control("期末结存", "DateTimePicker1").BaseControl, System.Windows.Forms.DateTimePicker).Checked = True
         Assert.Equal({"操作完毕!"}, Answering(Sub() Click("期末结存", "Button1")))
         For Each t As String In {"出入库", "出入库明细", "库存调拨", "调拨明细", "库存盘点", "盘点明细"}
             Assert.Equal("A3", Scalar("select group_concat(replace(replace(单号, 'D', ''), 'P', '')) from [" & t & "]"))

@@ -123,6 +123,8 @@ Namespace Foxtable
                     Dim values(rd.FieldCount - 1) As Object
                     For c As Integer = 0 To rd.FieldCount - 1
                         values(c) = rd.GetValue(c)
+                        ' A REAL column comes as Single: it is read again at the precision it is stored with.
+                        If TypeOf values(c) Is Single Then values(c) = rd.GetDouble(c)
                     Next
                     rows.Add(values)
                 End While

@@ -21,6 +21,8 @@ Namespace Foxtable
 
         Public Shared Sub Main(ByVal args As String())
             Open(If(args.Length > 0, args(0), "project"))
+            ' An error in the project's code is shown, and the program goes on.
+            AddHandler SWF.Application.ThreadException, Sub(s, e) SWF.MessageBox.Show(e.Exception.Message, e.Exception.GetType().Name, SWF.MessageBoxButtons.OK, SWF.MessageBoxIcon.Error)
             ' Runs until the main window is closed and the code has not opened it again.
             AddHandler SWF.Application.Idle, Sub() If Not Forms.Items.Values.Any(Function(f) f.OpensWithProject AndAlso f.Opened) Then SWF.Application.ExitThread()
             SWF.Application.Run()

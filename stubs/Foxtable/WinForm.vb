@@ -591,7 +591,6 @@ Namespace Foxtable.WinForm
     ''' <summary>A date box that can be empty (Value Nothing).</summary>
     Public Class DateTimePicker
         Inherits ControlBase
-        Private empty As Boolean = True
 
         Friend Sub New(ByVal form As Form, ByVal d As ControlDefinition)
             MyBase.New(form, d, New SWF.DateTimePicker With {.Format = SWF.DateTimePickerFormat.Short, .ShowCheckBox = True, .Checked = False})
@@ -605,19 +604,17 @@ Namespace Foxtable.WinForm
 
         Friend Overrides Sub Wire()
             MyBase.Wire()
-            AddHandler Picker.ValueChanged, Sub()
-                                                empty = Not Picker.Checked
-                                                Raise("ValueChanged")
-                                            End Sub
+            AddHandler Picker.ValueChanged, Sub() Raise("ValueChanged")
         End Sub
 
         Public Overrides Property Value As Object
             Get
-                Return If(empty, Nothing, CObj(Picker.Value.Date))
+                ' A ticked box is a value, whether or not ticking it raised ValueChanged.
+                Return If(Picker.Checked, CObj(Picker.Value.Date), Nothing)
             End Get
             Set(ByVal value As Object)
-                Dim wasEmpty As Boolean = empty
-                empty = value Is Nothing OrElse (TypeOf value Is String AndAlso CStr(value) = "")
+                Dim wasEmpty As Boolean = Not Picker.Checked
+                Dim empty As Boolean = value Is Nothing OrElse (TypeOf value Is String AndAlso CStr(value) = "")
                 If empty Then
                     Picker.Checked = False
                     If Not wasEmpty Then Raise("ValueChanged")
@@ -813,6 +810,8 @@ Namespace Foxtable.WinForm
             Table = Host.Tables(name)
             Table.Grid = CType(BaseControl, SWF.DataGridView)
             Table.Grid.DataSource = Table.Binding
+            ' A closed form's grid lets go of the table, which the grid of its next opening shows alone.
+            AddHandler Table.Grid.Disposed, Sub(s, e) CType(s, SWF.DataGridView).DataSource = Nothing
         End Sub
 
         Friend Overrides Sub Wire()

@@ -3,13 +3,14 @@ Option Compare Text
 ' The table events of 出入库明细 on the slip forms 出入库加 and 出入库改, as 004_part gives them to 调拨明细.
 Public Module UserCode
 
+    ''' <summary>The open slip form: 出入库加, or else 出入库改.</summary>
+    Private Function 单据窗口() As Foxtable.WinForm.Form
+        If GlobalProperties.Forms("出入库加").Opened = True Then Return GlobalProperties.Forms("出入库加")
+        Return GlobalProperties.Forms("出入库改")
+    End Function
+
     Sub AfterEdit(ByVal e As Foxtable.RowColEventArgs)
-        Dim fo As Foxtable.WinForm.Form
-        If GlobalProperties.Forms("出入库加").Opened = True Then
-            fo = GlobalProperties.Forms("出入库加")
-        Else
-            fo = GlobalProperties.Forms("出入库改")
-        End If
+        Dim fo As Foxtable.WinForm.Form = 单据窗口()
 
         If e.Col.Name = "货品编码" Then
             Dim command As New Foxtable.SQLCommand
@@ -43,13 +44,7 @@ Public Module UserCode
     Sub CurrentChanged(ByVal e As Foxtable.TableEventArgs)
         ' The total is written only while one of the two slip forms is open.
         If GlobalProperties.Forms("出入库加").Opened = True Or GlobalProperties.Forms("出入库改").Opened = True Then
-            Dim fo As Foxtable.WinForm.Form
-            If GlobalProperties.Forms("出入库加").Opened = True Then
-                fo = GlobalProperties.Forms("出入库加")
-            Else
-                fo = GlobalProperties.Forms("出入库改")
-            End If
-            fo.Controls("TextBox4").value = "￥ " & e.Table.Compute("Sum(金额)") & " 元"
+            单据窗口().Controls("TextBox4").value = "￥ " & e.Table.Compute("Sum(金额)") & " 元"
         End If
     End Sub
 

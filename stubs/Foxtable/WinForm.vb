@@ -808,10 +808,10 @@ Namespace Foxtable.WinForm
             If Not d.Settings.TryGetValue("table", name) Then name = form.Name & "_" & d.Name
             d.Settings.TryGetValue("button", buttonColumn)
             Table = Host.Tables(name)
+            ' The grid of a closed form lets go of the table, which the grid of this opening shows alone.
+            If Table.Grid IsNot Nothing Then Table.Grid.DataSource = Nothing
             Table.Grid = CType(BaseControl, SWF.DataGridView)
             Table.Grid.DataSource = Table.Binding
-            ' A closed form's grid lets go of the table, which the grid of its next opening shows alone.
-            AddHandler Table.Grid.Disposed, Sub(s, e) CType(s, SWF.DataGridView).DataSource = Nothing
         End Sub
 
         Friend Overrides Sub Wire()

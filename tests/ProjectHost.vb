@@ -20,6 +20,9 @@ Public Module ProjectHost
                 End Try
             End Sub, Nothing, 600000, Threading.Timeout.Infinite)
         Host.Shutdown()
+        ' The last test's windows and pictures are finalized now, not on the finalizer thread while this test draws.
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
         Dim source As String = AppDomain.CurrentDomain.BaseDirectory
         While Not IO.File.Exists(Path.Combine(source, "project", "project.txt"))
             source = Path.GetDirectoryName(source.TrimEnd(Path.DirectorySeparatorChar))

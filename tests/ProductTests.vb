@@ -160,6 +160,7 @@ Public Class ProductTests
     Public Sub AddProduct()
         StartWithProducts()
         Const F As String = "库存商品加"
+        Scalar("insert into 仓库信息 (库名) values ('三号库')")
         Click(Main, "Button5")
         Assert.Equal({"货品编码不能为空!"}, Answering(Sub() Click(F, "Button3")))
         Type(F, "TextBox2", "SP002")
@@ -175,7 +176,10 @@ Public Class ProductTests
         Type(F, "NumericComboBox1", "20")
         Dim stock As Table = GlobalProperties.Tables("查询表.库存")
         Click(F, "Button4")
-        stock.Current("仓库名称") = "分仓库"
+        Dim grid As DataGridView = ProjectHost.Control(F, "Table1").BaseControl
+        Dim warehouses As DataGridViewComboBoxColumn = grid.Columns("仓库名称")
+        Assert.Equal({"主仓库", "分仓库", "三号库"}, warehouses.Items.Cast(Of String)())
+        grid.Rows(0).Cells("仓库名称").Value = warehouses.Items(2)
         stock.Current("初始库存") = 7
         Click(F, "Button4")
         Assert.Equal(2, stock.Count)
@@ -187,7 +191,7 @@ Public Class ProductTests
         Assert.Null(Dialog(F, "TextBox2"))
         Assert.Equal(0, stock.Count)
         Assert.Equal("垫片|默认类别|件|20.0|0.0", Scalar("select 货品名称||'|'||货品类型||'|'||计量单位||'|'||库存上限||'|'||库存下限 from 库存商品 where 货品编码 = 'SP010'"))
-        Assert.Equal("分仓库|7.0", Scalar("select group_concat(仓库名称||'|'||初始库存) from 库存 where 货品编码 = 'SP010'"))
+        Assert.Equal("三号库|7.0", Scalar("select group_concat(仓库名称||'|'||初始库存) from 库存 where 货品编码 = 'SP010'"))
         Assert.Equal({"SP001", "SP002", "SP003", "SP010"}, Column("窗口1_Table1", "货品编码"))
         Assert.Equal("7", Column("窗口1_Table1", "当前库存")(3))
         CType(ProjectHost.Control(F, "CheckBox1"), CheckBox).Checked = False

@@ -11,6 +11,8 @@ Namespace Foxtable
         Friend ReadOnly Parent As Table
         Friend Grid As DataGridView
         Friend EventsPart As Type
+        ''' <summary>The items each column's cells offer (Col.ComboList), kept for a grid that makes its columns later.</summary>
+        Friend ReadOnly ComboLists As New Dictionary(Of String, String)
 
         Friend Sub New(ByVal name As String, ByVal data As DataTable, ByVal parent As Table)
             Me.Name = name
@@ -248,19 +250,24 @@ Namespace Foxtable
             Me.table = table
         End Sub
 
-        ''' <summary>The items (a|b) that the column's cells offer: a shown grid gets a drop-down column of them.</summary>
+        ''' <summary>The items (a|b) that the column's cells offer: the grid gets a drop-down column of them, now or once it has that column.</summary>
         Public WriteOnly Property ComboList As String
             Set(ByVal value As String)
-                Dim grid As DataGridView = If(table Is Nothing, Nothing, table.Grid)
-                If grid Is Nothing OrElse Not grid.Columns.Contains(Name) Then Return
-                Dim old As DataGridViewColumn = grid.Columns(Name)
-                Dim combo As New DataGridViewComboBoxColumn With {.Name = Name, .DataPropertyName = old.DataPropertyName, .HeaderText = old.HeaderText}
-                combo.Items.AddRange(If(value, "").Split("|"c).Where(Function(x) x <> "").ToArray())
-                Dim index As Integer = old.Index
-                grid.Columns.RemoveAt(index)
-                grid.Columns.Insert(index, combo)
+                If table Is Nothing Then Return
+                table.ComboLists(Name) = value
+                ShowComboList(table.Grid, Name, value)
             End Set
         End Property
+
+        Friend Shared Sub ShowComboList(ByVal grid As DataGridView, ByVal name As String, ByVal value As String)
+            If grid Is Nothing OrElse Not grid.Columns.Contains(name) Then Return
+            Dim old As DataGridViewColumn = grid.Columns(name)
+            Dim combo As New DataGridViewComboBoxColumn With {.Name = name, .DataPropertyName = old.DataPropertyName, .HeaderText = old.HeaderText}
+            combo.Items.AddRange(If(value, "").Split("|"c).Where(Function(x) x <> "").ToArray())
+            Dim index As Integer = old.Index
+            grid.Columns.RemoveAt(index)
+            grid.Columns.Insert(index, combo)
+        End Sub
     End Class
 
     Public Class TableCollection

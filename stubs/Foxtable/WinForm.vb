@@ -832,6 +832,12 @@ Namespace Foxtable.WinForm
             AddHandler grid.CellFormatting, Sub(s, e) DrawCell(e)
             AddHandler grid.CellPainting, Sub(s, e) PaintButton(e)
             AddHandler grid.CellMouseClick, Sub(s, e) ClickButton(e)
+            ' A grid makes its columns once it is shown: the ComboLists set before then are offered now.
+            AddHandler grid.DataBindingComplete, Sub()
+                                                     For Each list As KeyValuePair(Of String, String) In Table.ComboLists
+                                                         If Not TypeOf grid.Columns(list.Key) Is SWF.DataGridViewComboBoxColumn Then Col.ShowComboList(grid, list.Key, list.Value)
+                                                     Next
+                                                 End Sub
         End Sub
 
         ''' <summary>DrawCell: the cell is painted with the project's style that the handler names.</summary>

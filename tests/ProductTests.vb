@@ -152,6 +152,11 @@ Public Class ProductTests
         Type(F, "NumericComboBox3", "9")
         Click(F, "Button1")
         Assert.Equal({"SP001", "SP003"}, Column("窗口1_Table1", "货品编码"))
+        ' A quantity with no operator picked asks for that quantity.
+        Type(F, "ComboBox4", "")
+        Type(F, "NumericComboBox3", "9")
+        Click(F, "Button1")
+        Assert.Equal({"SP002"}, Column("窗口1_Table1", "货品编码"))
         Click(F, "Button4")
         Assert.False(GlobalProperties.Forms(F).Opened)
     End Sub

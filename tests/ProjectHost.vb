@@ -6,6 +6,8 @@ Imports System.IO
 Public Module ProjectHost
     Private watchdog As Threading.Timer
     Private currentTest As String
+    ''' <summary>The display the tests started with, before Start takes it from the viewers.</summary>
+    Public ReadOnly Display As String = Environment.GetEnvironmentVariable("DISPLAY")
 
     ''' <summary>Opens a fresh copy of the project folder; returns the main window.</summary>
     Public Function Start() As Form

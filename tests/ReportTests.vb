@@ -207,6 +207,14 @@ Public Class ReportTests
         Assert.Contains("<td colspan=""2"" style=""border:1px solid Red;"">采购</td>", html)
         Assert.Contains("<td rowspan=""2"" style=""border:1px solid Red;"">示例供应商</td>", html)
         Assert.Contains(">第1页,共1页</td>", html)
+        ' Each column's runs of equal cells start afresh: 采购_金额 merges its first two 4s, though 采购_数量 ends in a 4.
+        Slip("RK6", "入库", "2024-03-10", "采购入库", "主仓库", "乙供应商", "", "张三", "SP001", 2, 2, "SP002", 1, 4)
+        Choose("采购汇总表")
+        Assert.Equal({"2|4", "1|4", "16|80", "4|10"}, Run("采购_数量,采购_金额"))
+        Type("窗口1", "NumericComboBox1", "7")
+        Click("窗口1", "Button31")
+        html = IO.File.ReadAllText(Directory.GetFiles(reports, "*.html").Max())
+        Assert.Contains("<td rowspan=""2"" style=""border:1px solid Red;"">4</td>", html)
     End Sub
 
     <Fact>
@@ -237,5 +245,21 @@ Public Class ReportTests
         ' The export leaves the list filtered; the next report shows its own rows.
         Choose("入库汇总表")
         Assert.Equal({"SP001", "SP002"}, Run("货品编码"))
+        ' A cancelled export leaves the list as it was.
+        Assert.Empty(AnsweringFile(Sub() Click("窗口1", "Button32"), Nothing))
+        Assert.Equal(2, GlobalProperties.Tables("窗口1_Table7").Count)
+        Assert.Equal(2, GlobalProperties.Tables("窗口1_Table7").DataTable.DataRows.Count)
+        ' A top header over four columns is merged once, over those four.
+        Choose("仓库汇总表")
+        Run()
+        Click("窗口1", "Button33")
+        Click("窗口1", "Button30")
+        file = Path.Combine(GlobalProperties.ProjectPath, "Reports", "stores.xls")
+        AnsweringFile(Sub() Click("窗口1", "Button32"), file)
+        Using stream As New FileStream(file, FileMode.Open, FileAccess.Read)
+            Dim sheet As NPOI.SS.UserModel.ISheet = New NPOI.HSSF.UserModel.HSSFWorkbook(stream).GetSheetAt(0)
+            Dim merged As String() = Enumerable.Range(0, sheet.NumMergedRegions).Select(Function(i) sheet.GetMergedRegion(i).FormatAsString()).Where(Function(m) m.EndsWith("1")).ToArray()
+            Assert.Equal({"D1:E1", "F1:G1", "H1:K1", "L1:O1"}, merged.OrderBy(Function(m) m.Length).ThenBy(Function(m) m).ToArray())
+        End Using
     End Sub
 End Class

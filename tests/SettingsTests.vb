@@ -169,6 +169,7 @@ Public Class SettingsTests
         tv.SelectedNode = tv.Nodes(0)
         Assert.Equal({"确认删除类型:" & seedRoot & " ?"}, Answering(Sub() Click("参数设置", button(3))))
         Assert.Equal(0, tv.Nodes.Count)
+        Assert.Empty(Answering(Sub() Click("参数设置", button(3))))
         Assert.Equal({"请先增加根节点,再添加子节点!"}, Answering(Sub() Click("参数设置", button(1))))
         Assert.False(GlobalProperties.Forms(nameForm).Opened)
         Click("参数设置", button(0))
@@ -227,6 +228,12 @@ Public Class SettingsTests
         Click("参数设置", "Button14")
         Assert.Equal({"个", "台"}, Column("select 单据前缀 from [设置] where 名称 = '计量单位'"))
         Assert.Equal({"标准"}, Column("select 单据前缀 from [设置] where 名称 = '规格型号'"))
-        Assert.Equal({"采购入库 1", "生产入库 2", "销售退货 3", "领用还回 4", "销售出库 5", "采购退货 6", "借用出库 9"}, Column("select 名称 || ' ' || ord from [设置] where 方向 in ('入库','出库') order by ord"))
+        Assert.Equal({"采购入库 1", "生产入库 2", "销售退货 3", "领用还回 4", "销售出库 5", "采购退货 6", "借用出库 8"}, Column("select 名称 || ' ' || ord from [设置] where 方向 in ('入库','出库') order by ord"))
+        ' With no slip type left there is nothing to delete.
+        Scalar("delete from [设置] where 方向 in ('入库','出库')")
+        Ribbon("参数设置")
+        CType(ProjectHost.Control("参数设置", "TabControl1"), Foxtable.WinForm.TabControl).SelectedIndex = 1
+        Assert.Equal(0, t.Count)
+        Assert.Empty(Answering(Sub() Click("参数设置", "Button3")))
     End Sub
 End Class

@@ -49,6 +49,12 @@ Public Class SlipTests
         Assert.Equal(70.0, Scalar("select 总金额 from XPCKA where 单号 = ?", no))
         Assert.Equal("示例商品,示例商品", GlobalProperties.Tables("窗口1_Table3").Rows(0)("商品名称"))
         Assert.Equal(7.0, Scalar("select 当前库存 from CKXP where 货品编码 = 'SP001'"))
+        ' The next number follows the day's highest, not the day's count: with 001 gone and 002 kept, it is 003.
+        Scalar("update [出入库] set 单号 = ? where 单号 = ?", "CG" & Today.ToString("yyyyMMdd") & "002", no)
+        Click("窗口1", "Button10")
+        Host.Dispatch(f, "2983a5c0", "MouseEnter", New Foxtable.ControlEventArgs With {.Form = f})
+        CType(f.Controls("ComboBox4"), ComboBox).SelectedIndex = 0
+        Assert.Equal("CG" & Today.ToString("yyyyMMdd") & "003", ProjectHost.Control("出入库加", "TextBox2").Text)
     End Sub
 
     <Fact>

@@ -30,6 +30,14 @@ Public Class StocktakeTests
         Assert.Equal(1, t.Count)
         Type("窗口1", "ComboBox4", "全部")
         Assert.Equal(2, t.Count)
+        ' 近10笔 shows the ten newest of eleven.
+        For i As Integer = 3 To 11
+            Seed("PD" & i, Date.Today.ToString("yyyy-MM-dd"), 1)
+        Next
+        Click("窗口1", "Button27")
+        Type("窗口1", "ComboBox4", "近10笔")
+        Assert.Equal(10, t.Count)
+        Assert.DoesNotContain("PD1", Enumerable.Range(0, t.Count).Select(Function(i) CStr(t.Rows(i)("单号"))))
         ' The page asks for the transfer view right, as the code checks it.
         AddUser("只看盘点", "pw", "商品信息查看,盘点信息查看")
         Ribbon("登录")
@@ -133,10 +141,14 @@ Public Class StocktakeTests
         Dim t As Table = GlobalProperties.Tables("窗口1_Table5")
         Assert.Equal({"确认删除选中的记录?"}, Answering(Sub() Click("窗口1", "Button24"), DialogResult.Cancel))
         Assert.Equal(2L, Scalar("select count(*) from [库存盘点]"))
+        t.Position = 1
         Answering(Sub() Click("窗口1", "Button24"))
-        Assert.Equal(0L, Scalar("select count(*) from [盘点明细] where 单号 = 'PD2'"))
-        Assert.Equal(0L, Scalar("select count(*) from [库存盘点] where 单号 = 'PD2'"))
-        Assert.Equal(New Object() {"PD1", 1L}, {t.Rows(0)("单号"), t.Rows(0)("序号")})
+        Assert.Equal(0L, Scalar("select count(*) from [盘点明细] where 单号 = 'PD1'"))
+        Assert.Equal(0L, Scalar("select count(*) from [库存盘点] where 单号 = 'PD1'"))
+        Assert.Equal(New Object() {"PD2", 1L}, {t.Rows(0)("单号"), t.Rows(0)("序号")})
+        ' A new stocktake's number follows the highest record, not the count: PD2 took the second number.
+        Click("窗口1", "Button22")
+        Assert.Equal("PD" & Date.Today.ToString("yyyyMMdd") & "003", Text("盘点加", "TextBox2"))
     End Sub
 
     <Fact>

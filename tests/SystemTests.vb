@@ -141,46 +141,54 @@ Public Class SystemTests
         Assert.Equal("SP001", table.Rows(0)("货品编码"))
     End Sub
 
-    ''' <summary>Starts a harmless program under the name foxtable, the name the exit items kill.</summary>
+    ''' <summary>Starts a harmless program under the name foxtable, another program's that the exit items must not end.</summary>
     Private Shared Function FakeHost() As Diagnostics.Process
         Dim folder As String = Path.Combine(Path.GetTempPath(), "fake-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         File.Copy("/bin/sleep", Path.Combine(folder, "foxtable"))
-        Dim fake As Diagnostics.Process = Diagnostics.Process.Start(Path.Combine(folder, "foxtable"), "60")
-        ' Only the fake may carry the name, so that no other foxtable on the machine is ended.
-        Assert.Equal({fake.Id}, Diagnostics.Process.GetProcessesByName("foxtable").Select(Function(p) p.Id))
-        Return fake
+        Return Diagnostics.Process.Start(Path.Combine(folder, "foxtable"), "60")
     End Function
 
     ''' <summary>Shows the 商品 page, where the exit button is, and clicks it.</summary>
-    Private Shared Sub ExitButton()
+    Friend Shared Sub ExitButton()
         CType(GlobalProperties.Forms("窗口1").Controls("TabControl1"), TabControl).SelectedIndex = 0
         Click("窗口1", "Button3")
     End Sub
 
     <Fact>
-    Public Sub ExitEndsTheProcessNamedFoxtable()
+    Public Sub ExitEndsThisProgramOnly()
         ProjectHost.Start()
         Scalar("insert into [权限] (名称,密码,权限) select 'devuser', ?, 权限 from [权限] where 名称 = '管理员'", EncryptFunction.EncryptText("pw", "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1"))
         Assert.Empty(Login("devuser", "pw"))
-        Dim fake As Diagnostics.Process = FakeHost()
-        Try
-            ExitButton()
-            Assert.False(GlobalProperties.Forms("窗口1").Opened)
-            Assert.False(fake.WaitForExit(300))
-            GlobalProperties.Forms("窗口1").Open()
-            Ribbon("登录")
-            Login("管理员", "admin")
-            ExitButton()
-            Assert.True(fake.WaitForExit(5000))
-            For Each item As String In {"退出", "退出系统"}
-                GlobalProperties.Forms("窗口1").Open()
-                fake = FakeHost()
-                Ribbon(item)
-                Assert.True(fake.WaitForExit(5000))
-            Next
-        Finally
-            If Not fake.HasExited Then fake.Kill()
-        End Try
+        ' devuser only closes the window.
+        ExitButton()
+        Assert.False(GlobalProperties.Forms("窗口1").Opened)
+        ' Any other user's exit ends the program itself, so it runs in a program of its own (ExitDriver), beside another
+        ' program named foxtable that must go on.
+        For Each item As String In {"button", "退出", "退出系统"}
+            Dim fake As Diagnostics.Process = FakeHost()
+            Try
+                Dim start As New Diagnostics.ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tests.exe") & """ " & item) With {.UseShellExecute = False}
+                start.EnvironmentVariables("DISPLAY") = ProjectHost.Display
+                Dim program As Diagnostics.Process = Diagnostics.Process.Start(start)
+                Assert.True(program.WaitForExit(120000), item)
+                ' 137: ended by SIGKILL, the kill of its own process.
+                Assert.Equal(137, program.ExitCode)
+                Assert.False(fake.HasExited, item)
+            Finally
+                If Not fake.HasExited Then fake.Kill()
+            End Try
+        Next
     End Sub
 End Class
+
+''' <summary>The test assembly run as a program (mono Tests.exe ITEM): opens the project, logs in as 管理员 and leaves
+''' through the exit button ("button") or the ribbon item named.</summary>
+Public Module ExitDriver
+    Public Sub Main(ByVal args As String())
+        ProjectHost.Start()
+        Login("管理员", "admin")
+        If args(0) = "button" Then SystemTests.ExitButton() Else Ribbon(args(0))
+        Environment.Exit(3)
+    End Sub
+End Module

@@ -179,6 +179,9 @@ Public Class TransferTests
         Assert.Equal(0L, Scalar("select count(*) from [库存调拨] where 单号 = 'DB1'"))
         Assert.Equal(1, t.Count)
         Assert.Equal(New Object() {"DB2", 1L}, {t.Rows(0)("单号"), t.Rows(0)("序号")})
+        ' A new transfer's number follows the highest record, not the count: DB2 took the second number.
+        Click("窗口1", "Button18")
+        Assert.Equal("DB" & TodayText & "003", ProjectHost.Control("调拨加", "TextBox2").Text)
     End Sub
 
     <Fact>

@@ -7,7 +7,7 @@ Partial Public Module UserCode
         If Array.IndexOf(New String() {"=", "<>", "!=", ">", ">=", "<", "<=", "!>", "!<"}, op) >= 0 Then
             Return op
         End If
-        Return ""
+        Return "="
     End Function
 
 #Region "窗口1.TreeView1事件"
@@ -273,7 +273,7 @@ Partial Public Module UserCode
             Dim gz1 As String = cmd.ExecuteScalar
             cmd.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
             Dim gz2 As String = cmd.ExecuteScalar
-            cmd.CommandText = "select COUNT(*) From [库存调拨]"
+            cmd.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存调拨]"
             Dim num As String = cmd.ExecuteScalar
             e.Form.Controls("TextBox2").value = yy & Format(e.Form.Controls("DateTimePicker1").value, gz1) & Format(num + 1, gz2)
         End If
@@ -304,6 +304,7 @@ Partial Public Module UserCode
 
         '生成调拨记录
         t = Foxtable.GlobalProperties.Tables("窗口1_Table6")
+        If t.Position = 0 Then Exit Sub
         t.Position = t.Position - 1
         row = t.Current
         Foxtable.GlobalProperties.Vars("str1") = row("单号")                              '将单号写入全局变量
@@ -346,7 +347,7 @@ Partial Public Module UserCode
             name = A.Item(A.Position, "名称")
             AA = A.Item(A.Position + 1, "名称")
 
-            If name IsNot Nothing And AA IsNot Nothing Then
+            If name <> "" And AA <> "" Then
                 i = A.FindRow("[名称] = '" & Replace(name, "'", "''") & "'", 0, True)
                 A.Item(i, "ord") = ord + 1
 

@@ -314,6 +314,7 @@ Partial Public Module UserCode
         End If
         With e.Form
             Dim dx As Table = GlobalProperties.Tables("窗口1_" & s)
+            If dx.Position = dx.Count - 1 Then Exit Sub
             dx.Position += 1
             Dim rx As Row = dx.Current
             GlobalProperties.Vars.var("str1") = rx("单号")

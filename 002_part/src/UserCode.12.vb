@@ -71,10 +71,10 @@ Partial Public Module UserCode
                     s2 = sqlcommand1.ExecuteScalar()
                     sqlcommand1.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
                     s3 = sqlcommand1.ExecuteScalar()
-                    sqlcommand1.CommandText = "select COUNT(*) From [库存盘点]"
+                    sqlcommand1.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存盘点]"
                     s4 = sqlcommand1.ExecuteScalar()
-                    ' The number is the prefix, then the date in pattern s2, then the record count
-                    ' plus one in pattern s3. For example, a count of "41" with pattern "000"
+                    ' The number is the prefix, then the date in pattern s2, then the highest row ID
+                    ' plus one in pattern s3. For example, a highest ID of "41" with pattern "000"
                     ' gives "042".
                     f.Controls("TextBox2").value = s1 & Format(f.Controls("DateTimePicker1").value, s2) & Format(s4 + 1, s3)
                 End If
@@ -407,7 +407,7 @@ Partial Public Module UserCode
                     For i = 0 To MaxSCount   '以最大号数循环
                         '-----------设置行可见区域
                         If RowHeight1 > 0 Then
-                            sheet.Rows(last1).Height = RowHeight1 '设置行可见高度
+                            sheet.Rows(i).Height = RowHeight1 '设置行可见高度
                         End If
                         sheet(i, m).Value = aSplit.Split("_")(i)
                         sheet(i, m).Style = Tg1style
@@ -416,11 +416,12 @@ Partial Public Module UserCode
                         ' non-empty match merges across; the span is how often that text occurs in
                         ' strSplit. For example, "入库_数量" followed by "入库_金额" merges "入库" over two
                         ' columns.
-                        If (heji.Split("_")(i) = aSplit.Split("_")(i) And heji.Split("_")(i) <> "") And m < dt.DataCols.Count Then
+                        If (heji.Split("_")(i) = aSplit.Split("_")(i) And heji.Split("_")(i) <> "") And m < dt.DataCols.Count And (m < 2 OrElse sheet(i, m - 2).Value <> aSplit.Split("_")(i)) Then
                             s = strSplit.Replace(aSplit.Split("_")(i), "@")
                             ' The span is found by replacing the text with "@" in the comma-joined
                             ' names and counting the removed characters. Because this matches
-                            ' substrings, the text can also be counted inside longer names.
+                            ' substrings, the text can also be counted inside longer names. Only the
+                            ' group's second column merges, where the group starts.
                             sheet.MergeCell(i, m - 1, 1, Len(s) - Len(s.Replace("@", ""))) '以最大号数限定合并数
                         End If
                     Next
@@ -486,10 +487,10 @@ Partial Public Module UserCode
                         End If
                         last2 = 0
                     Next
-                    ' A name with fewer levels leaves the bottom header cell empty. Its top cell
-                    ' is then merged down through all MaxSCount + 1 header rows.
+                    ' A name with fewer levels leaves the bottom header cell empty. Its last
+                    ' header cell is then merged down to header row MaxSCount.
                     If sheet(MaxSCount, m).Value = "" Then
-                        sheet.MergeCell(0, m, MaxSCount + 1, 1)
+                        sheet.MergeCell(col.Name.Split("_").Length - 1, m, MaxSCount + 2 - col.Name.Split("_").Length, 1)
                     End If
                     sheet.Cols(m).Width = MaxACount * 9.3
                 Else
@@ -511,6 +512,9 @@ Partial Public Module UserCode
                 p.File = file
                 p.Start()
             End If
+        Else
+            ' Without a file the blank row added above is taken out again.
+            dt.DataRows(dt.DataRows.Count - 1).Delete()
         End If
     End Sub
 

@@ -263,6 +263,8 @@ Partial Public Module UserCode
             Dim r = t.Current
             Dim m As String = r.Item("货品编码")
             cmd.CommandText = "execute CYMXB '" + Replace(m, "'", "''") + "'"
+        Else
+            cmd.CommandText = "execute CYMXA '1800-1-1',''"
         End If
 
         c.DataSource = cmd.ExecuteReader

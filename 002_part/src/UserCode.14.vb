@@ -33,18 +33,17 @@ Partial Public Module UserCode
         Dim N3 As String = C1.ExecuteScalar
         
         
-         ' The sequence is the count of existing 出入库 numbers that contain prefix plus date part
-         ' anywhere, since the pattern has % on both sides.
-         C1.CommandText = "select COUNT(*) From [出入库] where 单号 like '%" & Replace(N1 & "", "'", "''") & Format(e.Form.Controls("DateTimePicker1").value, N2) & "%'"
+         ' The sequence follows the highest existing 出入库 number that contains prefix plus date
+         ' part anywhere, since the pattern has % on both sides.
+         C1.CommandText = "select IIF(ISNULL(MAX(单号)),'',MAX(单号)) From [出入库] where 单号 like '%" & Replace(N1 & "", "'", "''") & Format(e.Form.Controls("DateTimePicker1").value, N2) & "%'"
         
         Dim CountNo1 As String = C1.ExecuteScalar
         
         ' Under Option Compare Text this match ignores case; a null or any other value leaves
         ' TextBox2 as it was.
         If A1 = "True" Then
-            ' Example: count 4 with N3 = "000" gives a sequence part of "005". The string count is
-            ' converted to a number by the + 1.
-            e.Form.Controls("TextBox2").value = N1 & Format(e.Form.Controls("DateTimePicker1").value, N2) & Format(CountNo1 + 1, N3)
+            ' Example: highest number ending in 004 with N3 = "000" gives a sequence part of "005".
+            e.Form.Controls("TextBox2").value = N1 & Format(e.Form.Controls("DateTimePicker1").value, N2) & Format(Val(Right(CountNo1, Len(N3))) + 1, N3)
         End If
     End Sub
 
@@ -135,6 +134,7 @@ Partial Public Module UserCode
       	      
          With Tables("窗口1_Table5")
              ' Steps back one stocktake record, then shows its header and reloads its detail rows.
+             If .Position = 0 Then Exit Sub
              .Position = .Position - 1
              Dim SRow As Row = .Current
              Vars.Var("str1") = SRow("单号")
@@ -243,11 +243,12 @@ Partial Public Module UserCode
 
     ''' <summary>
     ''' Fills the history grid for the current product over the period chosen in ComboBox1; any
-    ''' other text leaves the command empty.
+    ''' other text leaves the command empty. With no current product it does nothing.
     ''' </summary>
     Public Sub TextChanged_a10481a7(ByVal e As Foxtable.ControlEventArgs)
         With Tables("窗口1_Table1")
             Dim R As Row = .Current
+            If R Is Nothing Then Exit Sub
             With Tables("窗口1_Table2")
                 
 
@@ -367,9 +368,9 @@ Partial Public Module UserCode
         C.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
 
         Dim N3 As String = C.ExecuteScalar
-        ' Unlike transfers, the stocktake sequence counts all 库存盘点 rows, not only those with the
-        ' same prefix and date.
-        C.CommandText = "select COUNT(*) From [库存盘点]"
+        ' Unlike slips, the stocktake sequence follows the highest ID of all 库存盘点 rows, not only
+        ' those with the same prefix and date.
+        C.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存盘点]"
 
         Dim N4 As String = C.ExecuteScalar
 
@@ -390,6 +391,7 @@ Partial Public Module UserCode
     With e.Form
       	      
          With Tables("窗口1_Table5")
+             If .Position = .Count - 1 Then Exit Sub
              .Position = .Position + 1
              Dim SRow As Row = .Current
              Vars.Var("str1") = SRow("单号")
@@ -420,11 +422,12 @@ Partial Public Module UserCode
 
     End Sub
     ''' <summary>
-    ''' Needs a selected node in TreeView2 of form 参数设置.
+    ''' Deletes the selected node of TreeView2 of form 参数设置; with none selected it does nothing.
     ''' </summary>
     Public Sub Click_a97f2df6(ByVal e As Foxtable.ControlEventArgs)
 		Dim TV2 As Foxtable.WinForm.TreeView = Forms("参数设置").Controls("TreeView2")
 		Dim Node As Foxtable.WinForm.TreeNode = TV2.SelectedNode
+		If Node Is Nothing Then Exit Sub
 		If MsgBox("确认删除类型:" & Node.Text & " ?", MsgBoxStyle.Information + MsgBoxStyle.OkCancel ,"提示") <> MsgBoxResult.Ok Then
 			Exit Sub
 		End If

@@ -128,11 +128,11 @@ Partial Public Module UserCode
             s2 = s.ExecuteScalar
             s.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
             s3 = s.ExecuteScalar
-            s.CommandText = "select COUNT(*) From [库存盘点]"
+            s.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存盘点]"
             s4 = s.ExecuteScalar
             ' The number is the count prefix, then the picker date in the pattern from rule 1,
-            ' then the row count plus one in the pattern from rule 2. For example, 41 existing
-            ' rows with pattern "000" give "042". s4 arrives as text and VB converts it for the
+            ' then the highest row ID plus one in the pattern from rule 2. For example, highest
+            ' ID 41 with pattern "000" gives "042". s4 arrives as text and VB converts it for the
             ' addition.
             e.Form.Controls("TextBox2").value = s1 & Format(e.Form.Controls("DateTimePicker1").value, s2) & Format(s4 + 1, s3)
         End If
@@ -282,10 +282,10 @@ Partial Public Module UserCode
                         Dim s2 As String = s.ExecuteScalar
                         s.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
                         Dim s3 As String = s.ExecuteScalar
-                        s.CommandText = "select COUNT(*) From [库存调拨]"
+                        s.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存调拨]"
                         Dim s4 As String = s.ExecuteScalar
 
-                        ' Same scheme as the count number, but the row count comes from 库存调拨. The
+                        ' Same scheme as the count number, but the highest ID comes from 库存调拨. The
                         ' new number is the one after the row just inserted.
                         .Controls("TextBox2").value = s1 & Format(.Controls("DateTimePicker1").value, s2) & Format(s4 + 1, s3)
                     End If

@@ -265,6 +265,7 @@ Partial Public Module UserCode
         Dim f As Foxtable.WinForm.Form = e.Form
         Dim ta As Foxtable.Table = GlobalProperties.Tables("窗口1_Table6")
         ' The row read is the one after the current position, not the current one.
+        If ta.Position = ta.Count - 1 Then Exit Sub
         ta.Position = ta.Position + 1
         Dim row As Foxtable.Row = ta.Current
         GlobalProperties.Vars("str1") = row("单号")

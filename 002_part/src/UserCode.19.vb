@@ -373,8 +373,8 @@ Public Module UserCode
     Public Sub Click_f0e402ec(ByVal e As Foxtable.ControlEventArgs) '请勿修改或删除此行
         '您的代码： 
         Dim r As Foxtable.Row = GlobalProperties.Tables("查询表.设置").Rows.AddNew(1)
-        ' Gives the new row the next ord after the current row count.
-        r("ord") = GlobalProperties.Tables("查询表.设置").Count() + 1
+        ' Gives the new row the next ord: the row count, which already includes the new row.
+        r("ord") = GlobalProperties.Tables("查询表.设置").Count()
     End Sub
 
     '入库单添加保存

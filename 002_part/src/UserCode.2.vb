@@ -150,16 +150,17 @@ Partial Public Module UserCode
                 For i = 0 To intLinesCount
                     '设置固定行高
                     If maxheight > 0 Then
-                        tableTest.Rows(intActualRows).Height = maxheight
+                        tableTest.Rows(i).Height = maxheight
                     End If
 
                     tableTest.Cells(i, tempArrary).Text = strText.Split("_")(i) '添加标题各cell值
                     ' 如果一个单元格为空，则于上行合并。
                     If nextarrary.Split("_")(i) = strText.Split("_")(i) And
-                        nextarrary.Split("_")(i) <> "" And tempArrary < newDt.DataCols.Count Then
+                        nextarrary.Split("_")(i) <> "" And tempArrary < newDt.DataCols.Count And
+                        (tempArrary < 2 OrElse tableTest.Cells(i, tempArrary - 2).Text <> strText.Split("_")(i)) Then
                         ' The span is the number of times this text appears in all column names.
                         ' For example, "入库_数量" and "入库_金额" give "入库" a span of 2 on the previous
-                        ' column's cell.
+                        ' column's cell. Only the group's second column sets it, where the group starts.
                         strSplit = strPrinthead.Replace(strText.Split("_")(i), "@")
                         tableTest.Cells(i, tempArrary - 1).SpanCols = Len(strSplit) - Len(strSplit.Replace("@", ""))
                     End If
@@ -216,10 +217,10 @@ Partial Public Module UserCode
                     End If
                     gcbox = 0
                 Next
-                ' A column with no text on the last header row has its top header cell spanning
-                ' every header row.
+                ' A column with no text on the last header row has its last header cell spanning
+                ' down to the last header row.
                 If tableTest.Cells(intLinesCount, tempArrary).Text = "" Then
-                    tableTest.Cells(0, tempArrary).SpanRows = intLinesCount + 1
+                    tableTest.Cells(tmpCol.Name.Split("_").Length - 1, tempArrary).SpanRows = intLinesCount + 2 - tmpCol.Name.Split("_").Length
                 End If
                 ' Width is derived from the longest header or cell. For example, 4 units gives (4
                 ' + 2.5) * 1.8 = 11.7.
@@ -231,9 +232,12 @@ Partial Public Module UserCode
 
             nextarrary = strText & nextarrary
 
-            ' These are reset per column so widths do not carry over to the next column.
+            ' These are reset per column so widths and runs of equal cells do not carry over to the
+            ' next column.
             intPos = 0
             t = 0
+            strCmp = ""
+            intMaxRows = 0
             tempArrary = tempArrary + 1
             intActualRows = intLinesCount
         Next

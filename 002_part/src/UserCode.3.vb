@@ -65,13 +65,13 @@ Partial Public Module UserCode
             Dim StrL2 As String = command.ExecuteScalar()
             command.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
             Dim StrL3 As String = command.ExecuteScalar()
-            ' This counts every row in 库存调拨, not just rows for the picked date, so the sequence
-            ' part never restarts.
-            command.CommandText = "select COUNT(*) From [库存调拨]"
+            ' This takes the highest row ID in 库存调拨, not just rows for the picked date, so the sequence
+            ' part never restarts, and a deleted record's number is not given again.
+            command.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存调拨]"
             Dim strT As String = command.ExecuteScalar()
-            ' The slip number is the prefix, then the date in format StrL2, then the row count
+            ' The slip number is the prefix, then the date in format StrL2, then the highest ID
             ' plus one in format StrL3. strT is a numeric string, and VB converts it for the
-            ' addition: with 5 rows and StrL3 "000", the tail is Format(6, "000") = "006".
+            ' addition: with highest ID 5 and StrL3 "000", the tail is Format(6, "000") = "006".
             e.Form.Controls("TextBox2").value = StrL1 & Format(e.Form.Controls("DateTimePicker1").value, StrL2) & Format(strT + 1, StrL3)
         End If
     End Sub
@@ -116,6 +116,7 @@ Partial Public Module UserCode
             Dim table1 As Table = GlobalProperties.Tables("窗口1_Table1")
             ' This moves the grid back one row before reading, so currow is the row above the one
             ' that was current.
+            If table1.Position = 0 Then Exit Sub
             table1.Position -= 1
             Dim currow As Foxtable.Row = table1.Current
 
@@ -496,13 +497,13 @@ Partial Public Module UserCode
         command.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
         Dim StrL3 As String = command.ExecuteScalar()
         '后进行自动增加的 得到自动增加的字符串
-        command.CommandText = "select COUNT(*) From [出入库] where 单号 like '%" & (StrL1 _
+        command.CommandText = "select IIF(ISNULL(MAX(单号)),'',MAX(单号)) From [出入库] where 单号 like '%" & (StrL1 _
             & Format(e.Form.Controls("DateTimePicker1").value, StrL2)).Replace("'", "''") & "%'"
         Dim strT As String = command.ExecuteScalar()
         ' All the lookups above run even when numbering is off. Only the assignment depends on the
         ' flag.
         If StrL = "True" Then
-            e.Form.Controls("TextBox2").Value = StrL1 & Format(e.Form.Controls("DateTimePicker1").value, StrL2) & Format(strT + 1, StrL3)
+            e.Form.Controls("TextBox2").Value = StrL1 & Format(e.Form.Controls("DateTimePicker1").value, StrL2) & Format(Val(Right(strT, Len(StrL3))) + 1, StrL3)
         End If
     End Sub
 #End Region

@@ -39,8 +39,8 @@ Partial Public Module UserCode
                 ' This matches only positive 序号 values rather than clearing the filter.
                 tbl.Filter = "[序号] > 0"
             Case "近10笔"
-                ' This keeps rows numbered below 10.
-                tbl.Filter = "[序号] < 10"
+                ' This keeps the rows numbered 1 to 10.
+                tbl.Filter = "[序号] <= 10"
             Case "近一月"
                 ' AddMonths keeps the day of the month and clamps it to the month's end when
                 ' needed, so the 31st becomes the 30th.
@@ -155,7 +155,7 @@ Partial Public Module UserCode
             Case "全部"
                 tbl.Filter = "[序号] > 0"
             Case "近10笔"
-                tbl.Filter = "[序号] < 10"
+                tbl.Filter = "[序号] <= 10"
             Case "近一月"
                 tbl.Filter = "[日期] >= '" & Today.AddMonths(-1) & "'"
             Case "近三月"

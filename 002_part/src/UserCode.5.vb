@@ -364,7 +364,7 @@ Partial Public Module UserCode
             Case "全部"
                 t.Filter = "[序号] > 0"
             Case "近10笔"
-                t.Filter = "[序号] < 10"
+                t.Filter = "[序号] <= 10"
             Case "近一月"
                 ' The cutoff is computed from today when the item is chosen.
                 t.Filter = "[日期] >= '" & Today.AddMonths(-1) & "'"
@@ -407,12 +407,12 @@ Partial Public Module UserCode
             sql.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
             Dim s3 As String = CStr(sql.ExecuteScalar)
 
-            sql.CommandText = "select COUNT(*) From [库存盘点]"
+            sql.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存盘点]"
             Dim s4 As String = CStr(sql.ExecuteScalar)
 
 
-            ' Number = 盘点 prefix + date formatted by rule 1 + (stocktake row count + 1) formatted
-            ' by rule 2; with rule 2 "000" and 12 rows the tail is "013".
+            ' Number = 盘点 prefix + date formatted by rule 1 + (highest stocktake row ID + 1) formatted
+            ' by rule 2; with rule 2 "000" and highest ID 12 the tail is "013".
             e.Form.Controls("TextBox2").value = s & Format(e.Form.Controls("DateTimePicker1").value, s2) & Format(s4 + 1, s3)
         End If
     End Sub
@@ -423,6 +423,7 @@ Partial Public Module UserCode
 
         Dim t As Table = Tables("窗口1_Table1")
 
+        If t.Position = t.Count - 1 Then Exit Sub
         t.Position = t.Position + 1
 
         Dim r As Row = t.Current

@@ -255,7 +255,7 @@ Partial Public Module UserCode
         
         ' Rows are located again by 名称, so an empty name cannot be looked up and the move is
         ' refused.
-        If y1 Is Nothing Or y2 Is Nothing Then 
+        If y1 = "" Or y2 = "" Then 
 
             MsgBox("名称字段存在为空的记录,请更正!", MsgBoxStyle.Information, "提示")
             Exit Sub

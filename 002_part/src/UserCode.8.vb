@@ -28,6 +28,7 @@ Partial Public Module UserCode
         With Tables("窗口1_" & t)
             ' Moves to the previous row before reading, so Current is that row and not the one
             ' that was selected.
+            If .Position = 0 Then Exit Sub
             .Position -= 1
             Dim row = .Current
             ' The key is "str1", which the LoadFilter below reads back.

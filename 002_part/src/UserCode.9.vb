@@ -116,7 +116,7 @@ Partial Public Module UserCode
         If Str = "全部" Then
             dt.Filter = "[序号] > 0"
         ElseIf Str = "近10笔" Then
-            dt.Filter = "[序号] < 10"
+            dt.Filter = "[序号] <= 10"
         ElseIf Str = "近一月" Then
             ' The date is joined into the filter in the local date format.
             dt.Filter = "[日期] >= '" & Today.AddMonths(-1) & "'"

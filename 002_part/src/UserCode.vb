@@ -80,8 +80,8 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Enter_02610e7f(ByVal e As Foxtable.ControlEventArgs)
-        ' Entering clears the placeholder so the user types into an empty box.
-        e.Sender.value = Nothing
+        ' Entering clears the placeholder so the user types into an empty box; typed text stays.
+        If e.Sender.text = "输入编码或名称查询" Then e.Sender.value = Nothing
     End Sub
 
     Public Sub Leave_02610e7f(ByVal e As Foxtable.ControlEventArgs)

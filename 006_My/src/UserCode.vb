@@ -100,14 +100,13 @@ Public Module UserCode
     End Sub
 
     Public Sub Click_d60508f7(ByVal e As Foxtable.RibbonButtonEventArgs)
-        ' GetProcessesByName matches the name without the .exe extension, and only the first match
-        ' is killed.
-        Dim nam As System.Diagnostics.Process() = System.Diagnostics.Process.GetProcessesByName("foxtable")
+        ' The program's own process is killed, not another program's of the same name.
+        Dim nam As System.Diagnostics.Process() = {System.Diagnostics.Process.GetCurrentProcess()}
         nam(0).Kill()
     End Sub
 
     Public Sub Click_9f6dfbe0(ByVal e As Foxtable.RibbonButtonEventArgs)
-        Dim nam As System.Diagnostics.Process() = System.Diagnostics.Process.GetProcessesByName("foxtable")
+        Dim nam As System.Diagnostics.Process() = {System.Diagnostics.Process.GetCurrentProcess()}
         nam(0).Kill()
     End Sub
 

@@ -321,6 +321,11 @@ Namespace Foxtable
             If value Is Nothing OrElse (column.DataType IsNot GetType(String) AndAlso TypeOf value Is String AndAlso CStr(value) = "") Then Return DBNull.Value
             Return value
         End Function
+
+        ''' <summary>Deletes the row at the next save; a row not yet saved goes at once.</summary>
+        Public Sub Delete()
+            Base.Delete()
+        End Sub
     End Class
 
     Public Class DataCol

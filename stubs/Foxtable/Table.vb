@@ -234,11 +234,6 @@ Namespace Foxtable
         Friend Sub New(ByVal base As System.Data.DataRow)
             MyBase.New(base)
         End Sub
-
-        ''' <summary>Deletes the row at the next save.</summary>
-        Public Sub Delete()
-            Base.Delete()
-        End Sub
     End Class
 
     Public Class Col

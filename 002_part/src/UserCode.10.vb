@@ -45,9 +45,8 @@ Partial Public Module UserCode
                 Foxtable.GlobalProperties.Forms("货品查找").Open(Integer.MaxValue, Integer.MaxValue)
 
             Case Else
-                Dim u = Mid(t, 2, 1)
 
-                Select Case u
+                Select Case Mid(t, 2, 1)
                     Case "仓"
                         cmd.CommandText = "execute CKXPB '" & s & "'"
                     Case Else
@@ -117,16 +116,16 @@ Partial Public Module UserCode
             cmd.CommandText = "Select * From [单位树] where 标题ID like '" & Replace(parentNode.Name, "'", "''") & "__' "
             Dim tb As Foxtable.DataTable = cmd.ExecuteReader
             For Each rw As Foxtable.DataRow In tb.DataRows
-                Dim TID As String = rw("标题ID")
-                Dim TTEM As String = rw("标题")
-                Dim childNode As Foxtable.WinForm.TreeNode = parentNode.Nodes.Add(TID, TTEM)
+                Dim titleId As String = rw("标题ID")
+                Dim title As String = rw("标题")
+                Dim childNode As Foxtable.WinForm.TreeNode = parentNode.Nodes.Add(titleId, title)
                 '其次循环添加子节点下的子节点 
-                cmd.CommandText = "Select * From [单位树] where 标题ID like '" & Replace(TID, "'", "''") & "__' "
+                cmd.CommandText = "Select * From [单位树] where 标题ID like '" & Replace(titleId, "'", "''") & "__' "
                 Dim atb As Foxtable.DataTable = cmd.ExecuteReader
                 For Each arw As Foxtable.DataRow In atb.DataRows
-                    Dim ataTID As String = arw("标题ID")
-                    Dim ataTTEM As String = arw("标题")
-                    childNode.Nodes.Add(ataTID, ataTTEM)
+                    Dim subTitleId As String = arw("标题ID")
+                    Dim subTitle As String = arw("标题")
+                    childNode.Nodes.Add(subTitleId, subTitle)
                 Next
             Next
 
@@ -156,8 +155,8 @@ Partial Public Module UserCode
     Public Sub Click_705c61bc(ByVal e As Foxtable.ControlEventArgs) '单击后
         Dim f As Foxtable.WinForm.Form = e.Form
 
-        Dim inNot As String = CType(",NOT", String).Split(",")(f.Controls.Item("ComboBox5").Selectedindex)
-        Dim outNot As String = CType(",NOT", String).Split(",")(f.Controls.Item("ComboBox6").Selectedindex)
+        Dim inNot As String = ",NOT".Split(",")(f.Controls.Item("ComboBox5").Selectedindex)
+        Dim outNot As String = ",NOT".Split(",")(f.Controls.Item("ComboBox6").Selectedindex)
 
         '基础SQL
         Dim B As String = "SELECT * FROM CKXP WHERE 货品编码 <> ''"
@@ -265,17 +264,17 @@ Partial Public Module UserCode
 
         '是否自动生成单号
         cmd.CommandText = "select 单据前缀 From [设置] where 名称 = '全局参数' and 方向 = '生成单号'"
-        Dim zdhy As String = cmd.ExecuteScalar
-        If zdhy = "True" Then
+        Dim autoNumber As String = cmd.ExecuteScalar
+        If autoNumber = "True" Then
             cmd.CommandText = "select 单据前缀 From [设置] where 方向 = '调拨'"
-            Dim yy As String = cmd.ExecuteScalar
+            Dim prefix As String = cmd.ExecuteScalar
             cmd.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
-            Dim gz1 As String = cmd.ExecuteScalar
+            Dim datePattern As String = cmd.ExecuteScalar
             cmd.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
-            Dim gz2 As String = cmd.ExecuteScalar
+            Dim seqPattern As String = cmd.ExecuteScalar
             cmd.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存调拨]"
             Dim num As String = cmd.ExecuteScalar
-            e.Form.Controls("TextBox2").value = yy & Format(e.Form.Controls("DateTimePicker1").value, gz1) & Format(num + 1, gz2)
+            e.Form.Controls("TextBox2").value = prefix & Format(e.Form.Controls("DateTimePicker1").value, datePattern) & Format(num + 1, seqPattern)
         End If
     End Sub
 
@@ -297,8 +296,8 @@ Partial Public Module UserCode
         '定义变量
         Dim W As Foxtable.WinForm.Form = e.Form
         Dim i As Integer
-        Dim p As String
-        Dim ar As String
+        Dim controlNames As String
+        Dim columnNames As String
         Dim t As Foxtable.Table
         Dim row As Foxtable.Row
 
@@ -321,10 +320,10 @@ Partial Public Module UserCode
         Foxtable.GlobalProperties.DataTables("调拨明细").LoadFilter = "[单号] = '" & Replace("" & Foxtable.GlobalProperties.Vars("str1"), "'", "''") & "'"
         Foxtable.GlobalProperties.DataTables("调拨明细").Load(True)
 
-        p = "DateTimePicker1,TextBox2,ComboBox2,ComboBox4,ComboBox3,TextBox1"          '控件
-        ar = "日期,单号,原仓库,目的仓库,经办人,商品摘要"                               '表头
-        For Each urc As String In p.Split(",")
-            W.Controls(urc).Value = row(ar.Split(",")(i))
+        controlNames = "DateTimePicker1,TextBox2,ComboBox2,ComboBox4,ComboBox3,TextBox1"          '控件
+        columnNames = "日期,单号,原仓库,目的仓库,经办人,商品摘要"                               '表头
+        For Each controlName As String In controlNames.Split(",")
+            W.Controls(controlName).Value = row(columnNames.Split(",")(i))
             i = i + 1
         Next
 
@@ -340,18 +339,18 @@ Partial Public Module UserCode
         Dim i As Integer
         Dim ord As Integer
         Dim name As String
-        Dim AA As String
+        Dim nextName As String
 
         If A.Position <> A.Count - 1 Then
             ord = A.Item(A.Position, "ord")
             name = A.Item(A.Position, "名称")
-            AA = A.Item(A.Position + 1, "名称")
+            nextName = A.Item(A.Position + 1, "名称")
 
-            If name <> "" And AA <> "" Then
+            If name <> "" And nextName <> "" Then
                 i = A.FindRow("[名称] = '" & Replace(name, "'", "''") & "'", 0, True)
                 A.Item(i, "ord") = ord + 1
 
-                i = A.FindRow("[名称] = '" & Replace(AA, "'", "''") & "'", 0, True)
+                i = A.FindRow("[名称] = '" & Replace(nextName, "'", "''") & "'", 0, True)
                 A.Item(i, "ord") = ord
 
                 i = A.FindRow("[名称] = '" & Replace(name, "'", "''") & "'", 0, True)

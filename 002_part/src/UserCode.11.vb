@@ -261,8 +261,7 @@ Partial Public Module UserCode
         ' With no rows in the out-bill list, nothing happens.
         If dt.Count = 0 Then
         Else
-            Dim form As WinForm.Form = GlobalProperties.Forms("出入库改")
-            form.Open
+            GlobalProperties.Forms("出入库改").Open
 
         End If
     End Sub

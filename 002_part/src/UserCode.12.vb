@@ -13,7 +13,7 @@ Partial Public Module UserCode
         '-----------------------------------------------------------------------------------------
         '在此处添加代码
         If Vars("权限").Contains("盘点信息添加") = False Then
-            MsgBox("无操作权限,请联系管理员!", 64, "提示")
+            MsgBox("无操作权限,请联系管理员!", MsgBoxStyle.Information, "提示")
         Else
             Forms("盘点加").Open()
         End If
@@ -30,11 +30,11 @@ Partial Public Module UserCode
         Dim sqlcommand1 As New Foxtable.SQLCommand
         sqlcommand1.ConnectionName = "ckgl"
         Dim i As Integer
-        Dim str, sql, v, t, s, s1, s2, s3, s4 As String
+        Dim str, sql, autoNumber, t, s, prefix, datePattern, seqPattern, maxId As String
         Dim f As Foxtable.WinForm.Form = e.Form
         ' Value is Nothing while no warehouse is selected.
         If f.Controls("ComboBox2").Value Is Nothing Then
-            MsgBox("请选择仓库!", 64, "提示")
+            MsgBox("请选择仓库!", MsgBoxStyle.Information, "提示")
             f.Controls("ComboBox2").Select()
         Else
             '开始保存
@@ -62,21 +62,21 @@ Partial Public Module UserCode
                 Next
                 '设置单号
                 sqlcommand1.CommandText = "select 单据前缀 From [设置] where 名称 = '全局参数' and 方向 = '生成单号'"
-                v = sqlcommand1.ExecuteScalar()
+                autoNumber = sqlcommand1.ExecuteScalar()
                 ' The setting is stored as text, so it is compared with the string "True".
-                If v = "True" Then
+                If autoNumber = "True" Then
                     sqlcommand1.CommandText = "select 单据前缀 From [设置] where 方向 = '盘点'"
-                    s1 = sqlcommand1.ExecuteScalar()
+                    prefix = sqlcommand1.ExecuteScalar()
                     sqlcommand1.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
-                    s2 = sqlcommand1.ExecuteScalar()
+                    datePattern = sqlcommand1.ExecuteScalar()
                     sqlcommand1.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
-                    s3 = sqlcommand1.ExecuteScalar()
+                    seqPattern = sqlcommand1.ExecuteScalar()
                     sqlcommand1.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存盘点]"
-                    s4 = sqlcommand1.ExecuteScalar()
-                    ' The number is the prefix, then the date in pattern s2, then the highest row ID
-                    ' plus one in pattern s3. For example, a highest ID of "41" with pattern "000"
+                    maxId = sqlcommand1.ExecuteScalar()
+                    ' The number is the prefix, then the date in datePattern, then the highest row ID
+                    ' plus one in seqPattern. For example, a highest ID of "41" with pattern "000"
                     ' gives "042".
-                    f.Controls("TextBox2").value = s1 & Format(f.Controls("DateTimePicker1").value, s2) & Format(s4 + 1, s3)
+                    f.Controls("TextBox2").value = prefix & Format(f.Controls("DateTimePicker1").value, datePattern) & Format(maxId + 1, seqPattern)
                 End If
             Else
                 f.Close()
@@ -150,12 +150,11 @@ Partial Public Module UserCode
         '在此处添加代码
         '-----------------------------------------------------------------------------------------
         If Tables("查询表.出入库明细").Position >= 0 Then
-            ' Style 65 shows OK and Cancel, and OK returns 1.
-            If MsgBox("确认删除选中的货品?", 65, "提示") = 1 Then
+            If MsgBox("确认删除选中的货品?", MsgBoxStyle.Information + MsgBoxStyle.OkCancel, "提示") = MsgBoxResult.Ok Then
                 Tables("查询表.出入库明细").Current.Delete()
             End If
         Else
-            MsgBox("请选定删除记录!", 64, "提示")
+            MsgBox("请选定删除记录!", MsgBoxStyle.Information, "提示")
         End If
     End Sub
 
@@ -325,7 +324,7 @@ Partial Public Module UserCode
 
         ' More merge columns than table columns is rejected before the table is changed.
         If combobox1.Value > t.DataTable.DataCols.Count Then
-            MsgBox("合并列数不能大于表列数!", 64, "提示")
+            MsgBox("合并列数不能大于表列数!", MsgBoxStyle.Information, "提示")
             Exit Sub
         End If
 
@@ -337,11 +336,11 @@ Partial Public Module UserCode
         Dim RowHeight1 As Integer = e.Form.Controls("NumericComboBox2").value
         Dim RowHeight2 As Integer = e.Form.Controls("NumericComboBox3").value
         Dim itm, lastitm As String
-        Dim m, i, mrow, part, MaxSCount, MaxACount, LeftSMerge, LeftAMerge As Integer
+        Dim m, i, mrow, part, MaxSCount, MaxACount, charCode, headerWidth As Integer
         Dim strSplit, s, aSplit, last As String
         Dim last1, last2 As Integer
-        Dim heji As String
-        heji = "__________"
+        Dim prevHeaders As String
+        prevHeaders = "__________"
         Dim dlg As New SaveFileDialog
         '设置
         dlg.Filter = "Excel文件|*.xls"
@@ -393,17 +392,17 @@ Partial Public Module UserCode
                     ' levels beyond the shortest.
                     aSplit = col.Name & "__________"
                     For i = 1 To Len(aSplit.Split("_")(0)) '最后名字里是否有汉语
-                        LeftSMerge = Asc(Mid(aSplit, i, 1))
+                        charCode = Asc(Mid(aSplit, i, 1))
                         ' ASCII characters count as one width unit and all others as two. For
                         ' example, "数量" counts as 4, which gives a column width of 4 * 9.3 = 37.2.
-                        If LeftSMerge >= 0 And LeftSMerge < 128 Then
-                            LeftAMerge = LeftAMerge + 1
+                        If charCode >= 0 And charCode < 128 Then
+                            headerWidth = headerWidth + 1
                         Else
-                            LeftAMerge = LeftAMerge + 2
+                            headerWidth = headerWidth + 2
                         End If
                     Next
 
-                    MaxACount = Math.Max(MaxACount, LeftAMerge)
+                    MaxACount = Math.Max(MaxACount, headerWidth)
                     For i = 0 To MaxSCount   '以最大号数循环
                         '-----------设置行可见区域
                         If RowHeight1 > 0 Then
@@ -411,12 +410,12 @@ Partial Public Module UserCode
                         End If
                         sheet(i, m).Value = aSplit.Split("_")(i)
                         sheet(i, m).Style = Tg1style
-                        ' heji begins with the previous column's padded name, so this compares
+                        ' prevHeaders begins with the previous column's padded name, so this compares
                         ' header level i with the same level of the column to the left. A
                         ' non-empty match merges across; the span is how often that text occurs in
                         ' strSplit. For example, "入库_数量" followed by "入库_金额" merges "入库" over two
                         ' columns.
-                        If (heji.Split("_")(i) = aSplit.Split("_")(i) And heji.Split("_")(i) <> "") And m < dt.DataCols.Count And (m < 2 OrElse sheet(i, m - 2).Value <> aSplit.Split("_")(i)) Then
+                        If (prevHeaders.Split("_")(i) = aSplit.Split("_")(i) And prevHeaders.Split("_")(i) <> "") And m < dt.DataCols.Count And (m < 2 OrElse sheet(i, m - 2).Value <> aSplit.Split("_")(i)) Then
                             s = strSplit.Replace(aSplit.Split("_")(i), "@")
                             ' The span is found by replacing the text with "@" in the comma-joined
                             ' names and counting the removed characters. Because this matches
@@ -429,8 +428,8 @@ Partial Public Module UserCode
                     For Each row As Foxtable.DataRow In dt.DataRows '列的内容写入
                         last = row(col)
                         For i = 1 To Len(last)
-                            LeftSMerge = Asc(Mid(last, i, 1))
-                            If LeftSMerge >= 0 And LeftSMerge < 128 Then
+                            charCode = Asc(Mid(last, i, 1))
+                            If charCode >= 0 And charCode < 128 Then
                                 last2 = last2 + 1
                             Else
                                 last2 = last2 + 2
@@ -497,9 +496,9 @@ Partial Public Module UserCode
                     ' An unchecked column gets no header or data and a width of 0.
                     sheet.Cols(m).Width = 0
                 End If
-                heji = aSplit & heji '缓存表头的值
+                prevHeaders = aSplit & prevHeaders '缓存表头的值
                 MaxACount = 0
-                LeftAMerge = 0
+                headerWidth = 0
                 m = m + 1
             Next
             sheet.Rows.RemoveAt(last1)
@@ -507,7 +506,7 @@ Partial Public Module UserCode
             t.Filter = "[序号] > 0"
             Dim file As String = dlg.FileName
             book.Save(file)
-            If MsgBox("导出完成!是否打开导出的Excel文件?", 65, "提示") = 1 Then
+            If MsgBox("导出完成!是否打开导出的Excel文件?", MsgBoxStyle.Information + MsgBoxStyle.OkCancel, "提示") = MsgBoxResult.Ok Then
                 Dim p As New Foxtable.Process
                 p.File = file
                 p.Start()

@@ -11,13 +11,10 @@ Partial Public Module UserCode
         cmd.ConnectionName = "ckgl"
 
         Dim f As Foxtable.WinForm.Form = e.Form
-        Dim c, s As String
+        Dim c As String
         Dim i As Integer
-        Dim gr As Object
         Dim ctrls As String
         Dim r As String
-        Dim rr As Row
-        Dim q As Integer
         Dim t As Table
         Dim k As Integer
         If f.Controls("TextBox2").value Is Nothing Then
@@ -61,8 +58,8 @@ Partial Public Module UserCode
             f.Close()
         End If
 
-        Dim z As Foxtable.WinForm.TreeView = Forms("窗口1").Controls("TreeView1")
-        Dim tp As String = z.SelectedNode.FullPath
+        Dim treeView As Foxtable.WinForm.TreeView = Forms("窗口1").Controls("TreeView1")
+        Dim tp As String = treeView.SelectedNode.FullPath
         Dim si As String = Mid(tp, 5, 20)
 
         Select Case tp
@@ -75,8 +72,7 @@ Partial Public Module UserCode
             Case "查找"
                 cmd.CommandText = "execute CKXP"
             Case Else
-                Dim tmp As String = Mid(tp, 2, 1)
-                If tmp = "仓" Then
+                If Mid(tp, 2, 1) = "仓" Then
                     cmd.CommandText = "execute CKXPB '" & Replace(si, "'", "''") & "'"
                 Else
                     cmd.CommandText = "execute CKXPA '%" & Replace(si, "'", "''") & "%'"
@@ -131,22 +127,22 @@ Partial Public Module UserCode
     'Click
     Sub Click_97ca097c(ByVal e As Foxtable.ControlEventArgs)
 
-        Dim f As Foxtable.WinForm.CheckBox = e.Form.Controls("CheckBox1")
-        If f.Checked Then
+        Dim ck As Foxtable.WinForm.CheckBox = e.Form.Controls("CheckBox1")
+        If ck.Checked Then
             If MsgBox("确定删除选定记录?", vbInformation + vbOKCancel, "提示") = vbOK Then
                 Tables("查询表.员工信息").Current.Delete()
             End If
         Else
-            f.ForeColor = Color.Red
+            ck.ForeColor = Color.Red
             Application.DoEvents()
             Threading.Thread.Sleep(300)
-            f.ForeColor = Color.Black
+            ck.ForeColor = Color.Black
             Application.DoEvents()
             Threading.Thread.Sleep(300)
-            f.ForeColor = Color.Red
+            ck.ForeColor = Color.Red
             Application.DoEvents()
             Threading.Thread.Sleep(300)
-            f.ForeColor = Color.Black
+            ck.ForeColor = Color.Black
         End If
     End Sub
     '删除选定货品
@@ -213,8 +209,8 @@ Partial Public Module UserCode
     'AfterLoad
     Sub AfterLoad_9a9279d2(ByVal e As Foxtable.FormEventArgs)
         e.Form.Controls("SplitContainer2").SplitterDistance = 400
-        Dim f As Foxtable.WinForm.NavBar = e.Form.Controls("NavBar1")
-        f.SelectedIndex = 0
+        Dim navBar As Foxtable.WinForm.NavBar = e.Form.Controls("NavBar1")
+        navBar.SelectedIndex = 0
 
         Dim tr As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim cmd As New Foxtable.SQLCommand
@@ -261,8 +257,8 @@ Partial Public Module UserCode
         c = Tables("窗口1_Table2")
         If t.Count > 0 Then
             Dim r = t.Current
-            Dim m As String = r.Item("货品编码")
-            cmd.CommandText = "execute CYMXB '" + Replace(m, "'", "''") + "'"
+            Dim itemCode As String = r.Item("货品编码")
+            cmd.CommandText = "execute CYMXB '" + Replace(itemCode, "'", "''") + "'"
         Else
             cmd.CommandText = "execute CYMXA '1800-1-1',''"
         End If
@@ -403,8 +399,8 @@ Partial Public Module UserCode
 
         cmd.CommandText = "select count(*) from CYMX where 货品编码 = '" + Replace(Vars.Var("str1"), "'", "''") + "'"
 
-        Dim a As Integer = cmd.ExecuteScalar
-        If a > 0 Then
+        Dim recordCount As Integer = cmd.ExecuteScalar
+        If recordCount > 0 Then
             Tables("查询表.库存").OpenView("ck2")
         Else
             Tables("查询表.库存").OpenView("ck1")
@@ -413,7 +409,6 @@ Partial Public Module UserCode
         Dim c, i, s As String
         Dim r As Row
         Dim q As Integer
-        Dim t As Table
         Dim k As Integer
         Dim dr As Foxtable.DataRow, dt As Foxtable.DataTable
         With e.Form

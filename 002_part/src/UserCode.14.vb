@@ -18,32 +18,32 @@ Partial Public Module UserCode
             Cbo4 = e.Form.Controls("ComboBox4")
         C1.CommandText = "select 单据前缀 From [设置] where 名称 = '全局参数' and 方向 = '生成单号'"
         
-        Dim A1 As String = C1.ExecuteScalar
+        Dim autoNumber As String = C1.ExecuteScalar
         
            ' Single quotes are doubled so the selected name stays inside the SQL string literal.
            C1.CommandText = "select 单据前缀 From [设置] where 名称 = '" & Replace(Cbo4.Value & "", "'", "''") & "'"
         
-        Dim N1 As String = C1.ExecuteScalar
+        Dim prefix As String = C1.ExecuteScalar
     
         C1.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
         
-        Dim N2 As String = C1.ExecuteScalar
+        Dim datePattern As String = C1.ExecuteScalar
         C1.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
 
-        Dim N3 As String = C1.ExecuteScalar
+        Dim seqPattern As String = C1.ExecuteScalar
         
         
          ' The sequence follows the highest existing 出入库 number that contains prefix plus date
          ' part anywhere, since the pattern has % on both sides.
-         C1.CommandText = "select IIF(ISNULL(MAX(单号)),'',MAX(单号)) From [出入库] where 单号 like '%" & Replace(N1 & "", "'", "''") & Format(e.Form.Controls("DateTimePicker1").value, N2) & "%'"
+         C1.CommandText = "select IIF(ISNULL(MAX(单号)),'',MAX(单号)) From [出入库] where 单号 like '%" & Replace(prefix & "", "'", "''") & Format(e.Form.Controls("DateTimePicker1").value, datePattern) & "%'"
         
-        Dim CountNo1 As String = C1.ExecuteScalar
+        Dim maxNumber As String = C1.ExecuteScalar
         
         ' Under Option Compare Text this match ignores case; a null or any other value leaves
         ' TextBox2 as it was.
-        If A1 = "True" Then
-            ' Example: highest number ending in 004 with N3 = "000" gives a sequence part of "005".
-            e.Form.Controls("TextBox2").value = N1 & Format(e.Form.Controls("DateTimePicker1").value, N2) & Format(Val(Right(CountNo1, Len(N3))) + 1, N3)
+        If autoNumber = "True" Then
+            ' Example: highest number ending in 004 with seqPattern = "000" gives a sequence part of "005".
+            e.Form.Controls("TextBox2").value = prefix & Format(e.Form.Controls("DateTimePicker1").value, datePattern) & Format(Val(Right(maxNumber, Len(seqPattern))) + 1, seqPattern)
         End If
     End Sub
 
@@ -352,29 +352,29 @@ Partial Public Module UserCode
         C.CommandText = "select 单据前缀 From [设置] where 名称 = '全局参数' and 方向 = '生成单号'"
 	
 
-		Dim A1 As String = C.ExecuteScalar
+		Dim autoNumber As String = C.ExecuteScalar
 		
 		
 		
-		If A1 = "True" Then
+		If autoNumber = "True" Then
 
   		C.CommandText = "select 单据前缀 From [设置] where 方向 = '盘点'"
 
-        Dim N1 As String = C.ExecuteScalar
+        Dim prefix As String = C.ExecuteScalar
     
         C.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
 
-        Dim N2 As String = C.ExecuteScalar
+        Dim datePattern As String = C.ExecuteScalar
         C.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
 
-        Dim N3 As String = C.ExecuteScalar
+        Dim seqPattern As String = C.ExecuteScalar
         ' Unlike slips, the stocktake sequence follows the highest ID of all 库存盘点 rows, not only
         ' those with the same prefix and date.
         C.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存盘点]"
 
-        Dim N4 As String = C.ExecuteScalar
+        Dim maxId As String = C.ExecuteScalar
 
-        e.Form.Controls("TextBox2").value = N1 & Format(e.Form.Controls("DateTimePicker1").value, N2) & Format(N4 + 1, N3)	
+        e.Form.Controls("TextBox2").value = prefix & Format(e.Form.Controls("DateTimePicker1").value, datePattern) & Format(maxId + 1, seqPattern)	
 	
 	
 	End If

@@ -35,18 +35,18 @@ Partial Public Module UserCode
         s.CommandText = "Select * From [单位树] where 标题ID like '__' "
         Dim dt As DataTable = s.ExecuteReader
         For Each drTop As DataRow In dt.DataRows '循环节点
-            Dim aa As String = drTop("标题ID")
-            Dim bb As String = drTop("标题")
-            Dim n As WinForm.TreeNode = t.Nodes.Add(aa, bb)
-            s.CommandText = "Select * From [单位树] where 标题ID like '" & Replace(aa, "'", "''") & "__' "
+            Dim parentId As String = drTop("标题ID")
+            Dim parentTitle As String = drTop("标题")
+            Dim n As WinForm.TreeNode = t.Nodes.Add(parentId, parentTitle)
+            s.CommandText = "Select * From [单位树] where 标题ID like '" & Replace(parentId, "'", "''") & "__' "
             ' For Each read the row list once, so reassigning dt here does not change the outer
             ' loop.
             dt = s.ExecuteReader
             For Each dr As DataRow In dt.DataRows
-                Dim a As String = dr("标题ID")
-                Dim b As String = dr("标题")
-                n.Nodes.Add(a, b)
-                s.CommandText = "Select * From [单位树] where 标题ID like '" & Replace(a, "'", "''") & "__' "
+                Dim childId As String = dr("标题ID")
+                Dim childTitle As String = dr("标题")
+                n.Nodes.Add(childId, childTitle)
+                s.CommandText = "Select * From [单位树] where 标题ID like '" & Replace(childId, "'", "''") & "__' "
                 dt = s.ExecuteReader
             Next dr
         Next drTop
@@ -56,16 +56,16 @@ Partial Public Module UserCode
         s.CommandText = "Select * From [货类树] where 标题ID like '__' "
         dt = s.ExecuteReader
         For Each drTop As DataRow In dt.DataRows '循环节点
-            Dim aa As String = drTop("标题ID")
-            Dim bb As String = drTop("标题")
-            Dim n As WinForm.TreeNode = t.Nodes.Add(aa, bb)
-            s.CommandText = "Select * From [货类树] where 标题ID like '" & Replace(aa, "'", "''") & "__' "
+            Dim parentId As String = drTop("标题ID")
+            Dim parentTitle As String = drTop("标题")
+            Dim n As WinForm.TreeNode = t.Nodes.Add(parentId, parentTitle)
+            s.CommandText = "Select * From [货类树] where 标题ID like '" & Replace(parentId, "'", "''") & "__' "
             dt = s.ExecuteReader
             For Each dr As DataRow In dt.DataRows '循环子节点
-                Dim a As String = dr("标题ID")
-                Dim b As String = dr("标题")
-                n.Nodes.Add(a, b)
-                s.CommandText = "Select * From [货类树] where 标题ID like '" & Replace(a, "'", "''") & "__' "
+                Dim childId As String = dr("标题ID")
+                Dim childTitle As String = dr("标题")
+                n.Nodes.Add(childId, childTitle)
+                s.CommandText = "Select * From [货类树] where 标题ID like '" & Replace(childId, "'", "''") & "__' "
                 dt = s.ExecuteReader
             Next dr
         Next drTop
@@ -118,23 +118,23 @@ Partial Public Module UserCode
         End If
         Dim s As New SQLCommand
         s.ConnectionName = "ckgl"
-        Dim r, s1, s2, s3, s4 As String
+        Dim r, prefix, datePattern, seqPattern, maxId As String
         s.CommandText = "select 单据前缀 From [设置] where 名称 = '全局参数' and 方向 = '生成单号'"
         r = s.ExecuteScalar
         If r = "True" Then
             s.CommandText = "select 单据前缀 From [设置] where 方向 = '盘点'"
-            s1 = s.ExecuteScalar
+            prefix = s.ExecuteScalar
             s.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
-            s2 = s.ExecuteScalar
+            datePattern = s.ExecuteScalar
             s.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
-            s3 = s.ExecuteScalar
+            seqPattern = s.ExecuteScalar
             s.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存盘点]"
-            s4 = s.ExecuteScalar
+            maxId = s.ExecuteScalar
             ' The number is the count prefix, then the picker date in the pattern from rule 1,
             ' then the highest row ID plus one in the pattern from rule 2. For example, highest
-            ' ID 41 with pattern "000" gives "042". s4 arrives as text and VB converts it for the
+            ' ID 41 with pattern "000" gives "042". maxId arrives as text and VB converts it for the
             ' addition.
-            e.Form.Controls("TextBox2").value = s1 & Format(e.Form.Controls("DateTimePicker1").value, s2) & Format(s4 + 1, s3)
+            e.Form.Controls("TextBox2").value = prefix & Format(e.Form.Controls("DateTimePicker1").value, datePattern) & Format(maxId + 1, seqPattern)
         End If
     End Sub
 
@@ -172,14 +172,14 @@ Partial Public Module UserCode
 
     Public Sub MouseEnter_b30e2518(ByVal e As ControlEventArgs)
         Dim s As New SQLCommand
-        Dim a As DataTable
+        Dim dt As DataTable
         s.ConnectionName = "ckgl"
         Dim c3 As WinForm.ComboBox = e.Form.Controls("ComboBox3")
         ' Empty names are left out. The list is reloaded on every mouse enter.
         s.CommandText = "Select 姓名 From [员工信息] where 姓名 <> ''"
-        a = s.ExecuteReader
+        dt = s.ExecuteReader
         c3.Items.Clear()
-        For Each dr As DataRow In a.DataRows
+        For Each dr As DataRow In dt.DataRows
             c3.Items.Add(dr("姓名"))
         Next
     End Sub
@@ -277,17 +277,17 @@ Partial Public Module UserCode
                     Dim r As String = s.ExecuteScalar
                     If r = "True" Then
                         s.CommandText = "select 单据前缀 From [设置] where 方向 = '调拨'"
-                        Dim s1 As String = s.ExecuteScalar
+                        Dim prefix As String = s.ExecuteScalar
                         s.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
-                        Dim s2 As String = s.ExecuteScalar
+                        Dim datePattern As String = s.ExecuteScalar
                         s.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
-                        Dim s3 As String = s.ExecuteScalar
+                        Dim seqPattern As String = s.ExecuteScalar
                         s.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存调拨]"
-                        Dim s4 As String = s.ExecuteScalar
+                        Dim maxId As String = s.ExecuteScalar
 
                         ' Same scheme as the count number, but the highest ID comes from 库存调拨. The
                         ' new number is the one after the row just inserted.
-                        .Controls("TextBox2").value = s1 & Format(.Controls("DateTimePicker1").value, s2) & Format(s4 + 1, s3)
+                        .Controls("TextBox2").value = prefix & Format(.Controls("DateTimePicker1").value, datePattern) & Format(maxId + 1, seqPattern)
                     End If
 
                 Else

@@ -27,7 +27,7 @@ Partial Public Module UserCode
         Dim fullname As String = e.Node.FullPath
         ' Mid is 1-based: it takes up to 20 characters from the 7th character of the path. A
         ' 10-character path gives characters 7–10, and a path of 6 or fewer gives "".
-        Dim ganing As String = Mid(fullname, 7, 20)
+        Dim category As String = Mid(fullname, 7, 20)
         Dim tb As Foxtable.Table = GlobalProperties.Tables("窗口1_Table3")
         ' Only the root level reloads receipts from XPCK. Deeper levels just filter the rows
         ' already loaded by 类型.
@@ -44,7 +44,7 @@ Partial Public Module UserCode
                 GlobalProperties.Forms("出入库查找").Open(Int32.MaxValue, Int32.MaxValue)
             End If
         Else
-            tb.Filter = "[类型] = '" & ganing & "'"
+            tb.Filter = "[类型] = '" & category & "'"
         End If
         tb.AutoSizeCols(2)
 
@@ -183,8 +183,8 @@ Partial Public Module UserCode
         If nvb.SelectedIndex = 4 Then
             Dim tr As Foxtable.WinForm.TreeView
             tr = e.Form.Controls("TreeView4")
-            Dim tn As String = tr.SelectedNode.FullPath
-            If tn.StartsWith("报表") = True Then
+            Dim nodePath As String = tr.SelectedNode.FullPath
+            If nodePath.StartsWith("报表") = True Then
                 tbc.SelectedIndex = nvb.SelectedIndex + 3
             Else
                 tbc.SelectedIndex = nvb.SelectedIndex

@@ -39,11 +39,11 @@ Partial Public Module UserCode
         Dim path As String = e.Node.FullPath
         ' Mid is 1-based, so this drops the first six characters of FullPath and keeps up to 20
         ' more; anything past character 26 is cut off.
-        Dim newPath As String = Mid(path, 7, 20)   '查找文本路径
+        Dim category As String = Mid(path, 7, 20)   '查找文本路径
         Dim t As Foxtable.Table '内存表
         t = GlobalProperties.Tables("窗口1_Table4")
         If e.Node.Level <> 0 Then '非一级节点时，设置内存表筛选
-            t.Filter = "[类型] = '" & newPath & "'"
+            t.Filter = "[类型] = '" & category & "'"
         Else '一级节点时，调用存储过程XPCK，查询所有出入库记录
             sc.CommandText = "execute XPCK '出库'"
             t.DataSource = sc.ExecuteReader()
@@ -278,11 +278,11 @@ Partial Public Module UserCode
 
 
     Public Sub Click_dae668c3(ByVal e As Foxtable.ControlEventArgs)
-        Dim ar As String = "TextBox3,ComboBox2,ComboBox3,NumericComboBox1,NumericComboBox2,NumericComboBox3" '控件名称列表
+        Dim ctlNames As String = "TextBox3,ComboBox2,ComboBox3,NumericComboBox1,NumericComboBox2,NumericComboBox3" '控件名称列表
 
         Dim ctlName As String
 
-        For Each ctlName In ar.Split(",")
+        For Each ctlName In ctlNames.Split(",")
             ' Each listed control is emptied by setting its Value to an empty string.
             e.Form.Controls(ctlName).Value = ""
         Next
@@ -307,22 +307,22 @@ Partial Public Module UserCode
 
         '单号:显示单据前缀,规则以及序号
         sc.CommandText = "select 单据前缀 From [设置] where 名称 = '全局参数' and 方向 = '生成单号'"
-        Dim iSend As String = sc.ExecuteScalar()
+        Dim autoNumber As String = sc.ExecuteScalar()
         ' The setting is stored as text, so only the exact string "True" turns on number
         ' generation.
-        If iSend = "True" Then
+        If autoNumber = "True" Then
             sc.CommandText = "select 单据前缀 From [设置] where 方向 = '调拨'"
-            Dim iHead As String = sc.ExecuteScalar()
+            Dim prefix As String = sc.ExecuteScalar()
             sc.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
-            Dim iRule As String = sc.ExecuteScalar()
+            Dim datePattern As String = sc.ExecuteScalar()
             sc.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
-            Dim iNum As String = sc.ExecuteScalar()
+            Dim seqPattern As String = sc.ExecuteScalar()
             sc.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存调拨]"
-            Dim RowCount As String = sc.ExecuteScalar()
-            ' The number is prefix + date formatted by iRule + (highest row ID + 1) formatted by iNum.
-            ' With iNum "000" and highest ID 41 the tail is 042. RowCount is a string and is
-            ' converted implicitly for the addition.
-            e.Form.Controls("TextBox2").value = iHead & Format(e.Form.Controls("DateTimePicker1").value, iRule) & Format((RowCount + 1), iNum)
+            Dim maxId As String = sc.ExecuteScalar()
+            ' The number is prefix + date formatted by datePattern + (highest row ID + 1) formatted by
+            ' seqPattern. With seqPattern "000" and highest ID 41 the tail is 042. maxId is a string
+            ' and is converted implicitly for the addition.
+            e.Form.Controls("TextBox2").value = prefix & Format(e.Form.Controls("DateTimePicker1").value, datePattern) & Format((maxId + 1), seqPattern)
 
         End If
     End Sub
@@ -412,8 +412,8 @@ Partial Public Module UserCode
 
         Dim dr As Foxtable.Row 'Row 行 
         Dim t As Foxtable.Table '表 Table，定义变量“T”，这指出“T”是表
-        Dim i, ia As Integer '定义变量i和ia为整数
-        Dim field1, field2, field3, field4, field5 As String '定义变量field1至field5为字符串
+        Dim i As Integer '定义变量i为整数
+        Dim field1, field2, field4, field5 As String '定义变量field1、field2、field4、field5为字符串
         Dim newform As Foxtable.WinForm.Form
 
         newform = e.Form
@@ -443,7 +443,6 @@ Partial Public Module UserCode
         field1 = "DateTimePicker1,ComboBox4,TextBox2,ComboBox2,ComboBox5,TextBox3,ComboBox3,TextBox1" '控件名称列表
         field2 = "日期,类型,单号,仓库名称," & field5 & ",部门,经办人,备注" '字段名称列表
         Dim ctlName As String
-        Dim fieldName As String
 
         For Each ctlName In field1.Split(",")
             newform.Controls(ctlName).Value = dr(field2.Split(",")(i))

@@ -34,33 +34,33 @@ Partial Public Module UserCode
                 cmd.ConnectionName = "ckgl"
                 cmd.CommandText = "select Count(节点) from [单位树] where 节点 = 0"
                 Dim Num As Integer = cmd.ExecuteScalar + 1
-                Dim str01 As String = Format(Num, "00")
-                Dim tb3 As Foxtable.WinForm.TextBox = e.Form.Controls("TextBox1")
+                Dim serial As String = Format(Num, "00")
+                Dim titleBox As Foxtable.WinForm.TextBox = e.Form.Controls("TextBox1")
 
                 '加入当前
-                Dim NewNode As Foxtable.WinForm.TreeNode = Tree.Nodes.Add(str01, tb3.Value)
+                Dim NewNode As Foxtable.WinForm.TreeNode = Tree.Nodes.Add(serial, titleBox.Value)
                 Tree.SelectedNode = NewNode
-                cmd.CommandText = "Insert Into [单位树] (标题ID,标题,节点,节点位) Values('" & str01 & "','" & Replace(CStr(tb3.Value), "'", "''") & "',0," & Num & ")"
+                cmd.CommandText = "Insert Into [单位树] (标题ID,标题,节点,节点位) Values('" & serial & "','" & Replace(CStr(titleBox.Value), "'", "''") & "',0," & Num & ")"
                 cmd.ExecuteNonQuery()
 
-                tb3.Value = ""
-                tb3.Select()
+                titleBox.Value = ""
+                titleBox.Select()
             Else
                 Dim Tree As Foxtable.WinForm.TreeView = Forms("参数设置").Controls("TreeView1")
                 Dim cmd As New SQLCommand
                 cmd.ConnectionName = "ckgl"
                 cmd.CommandText = "select Count(节点) from [单位树] where 节点 = 0"
                 Dim Num As Integer = cmd.ExecuteScalar + 1
-                Dim str01 As String = Format(Num, "00")
-                Dim tb3 As Foxtable.WinForm.TextBox = e.Form.Controls("TextBox1")
+                Dim serial As String = Format(Num, "00")
+                Dim titleBox As Foxtable.WinForm.TextBox = e.Form.Controls("TextBox1")
 
                 '加入当前
-                Dim NewNode As Foxtable.WinForm.TreeNode = Tree.Nodes.Add(str01, tb3.Value)
+                Dim NewNode As Foxtable.WinForm.TreeNode = Tree.Nodes.Add(serial, titleBox.Value)
                 Tree.SelectedNode = NewNode
-                cmd.CommandText = "Insert Into [单位树] (标题ID,标题,节点,节点位) Values('" & str01 & "','" & Replace(CStr(tb3.Value), "'", "''") & "',0," & Num & ")"
+                cmd.CommandText = "Insert Into [单位树] (标题ID,标题,节点,节点位) Values('" & serial & "','" & Replace(CStr(titleBox.Value), "'", "''") & "',0," & Num & ")"
                 cmd.ExecuteNonQuery()
 
-                tb3.Value = ""
+                titleBox.Value = ""
                 e.Form.Close()
             End If
 
@@ -73,21 +73,21 @@ Partial Public Module UserCode
 
                 ' 获取序列号
                 Dim NowNode As Foxtable.WinForm.TreeNode = Tree.SelectedNode
-                Dim str00 As String = NowNode.Name
-                Dim Num01 As Integer = NowNode.Level + 1
+                Dim parentId As String = NowNode.Name
+                Dim childLevel As Integer = NowNode.Level + 1
                 ' 1.使用SQL计算生成一个新节点
-                cmd.CommandText = "select Count(节点) from [单位树] where 标题ID like '" & str00 & "__'"
+                cmd.CommandText = "select Count(节点) from [单位树] where 标题ID like '" & parentId & "__'"
                 Dim Num As Integer = cmd.ExecuteScalar + 1
-                Dim str01 As String = Format(Num, "00")
-                Dim tb3 As Foxtable.WinForm.TextBox = e.Form.Controls("TextBox1")
+                Dim serial As String = Format(Num, "00")
+                Dim titleBox As Foxtable.WinForm.TextBox = e.Form.Controls("TextBox1")
 
                 '加入当前
-                NowNode.Nodes.Add(str00 & str01, tb3.Value)
-                cmd.CommandText = "Insert Into [单位树] (标题ID,标题,节点,节点位) Values('" & str00 & str01 & "','" & Replace(CStr(tb3.Value), "'", "''") & "'," & Num01 & "," & Num & ")"
+                NowNode.Nodes.Add(parentId & serial, titleBox.Value)
+                cmd.CommandText = "Insert Into [单位树] (标题ID,标题,节点,节点位) Values('" & parentId & serial & "','" & Replace(CStr(titleBox.Value), "'", "''") & "'," & childLevel & "," & Num & ")"
                 cmd.ExecuteNonQuery()
 
-                tb3.Value = ""
-                tb3.Select()
+                titleBox.Value = ""
+                titleBox.Select()
                 NowNode = Tree.SelectedNode
                 NowNode.Expand()
             Else
@@ -97,20 +97,20 @@ Partial Public Module UserCode
 
                 ' 获取序列号
                 Dim NowNode As Foxtable.WinForm.TreeNode = Tree.SelectedNode
-                Dim str00 As String = NowNode.Name
-                Dim Num01 As Integer = NowNode.Level + 1
+                Dim parentId As String = NowNode.Name
+                Dim childLevel As Integer = NowNode.Level + 1
                 ' 1.使用SQL计算生成一个新节点
-                cmd.CommandText = "select Count(节点) from [单位树] where 标题ID like '" & str00 & "__'"
+                cmd.CommandText = "select Count(节点) from [单位树] where 标题ID like '" & parentId & "__'"
                 Dim Num As Integer = cmd.ExecuteScalar + 1
-                Dim str01 As String = Format(Num, "00")
-                Dim tb3 As Foxtable.WinForm.TextBox = e.Form.Controls("TextBox1")
+                Dim serial As String = Format(Num, "00")
+                Dim titleBox As Foxtable.WinForm.TextBox = e.Form.Controls("TextBox1")
 
                 '加入当前
-                NowNode.Nodes.Add(str00 & str01, tb3.Value)
-                cmd.CommandText = "Insert Into [单位树] (标题ID,标题,节点,节点位) Values('" & str00 & str01 & "','" & Replace(CStr(tb3.Value), "'", "''") & "'," & Num01 & "," & Num & ")"
+                NowNode.Nodes.Add(parentId & serial, titleBox.Value)
+                cmd.CommandText = "Insert Into [单位树] (标题ID,标题,节点,节点位) Values('" & parentId & serial & "','" & Replace(CStr(titleBox.Value), "'", "''") & "'," & childLevel & "," & Num & ")"
                 cmd.ExecuteNonQuery()
 
-                tb3.Value = ""
+                titleBox.Value = ""
                 NowNode = Tree.SelectedNode
                 NowNode.Expand()
                 e.Form.Close()
@@ -164,7 +164,7 @@ Partial Public Module UserCode
 
         Dim frm As Foxtable.WinForm.Form = e.Form
         If frm.Controls("ComboBox2").Value Is Nothing Then
-            MsgBox("请选择仓库!", 64, "提示")
+            MsgBox("请选择仓库!", MsgBoxStyle.Information, "提示")
             frm.Controls("ComboBox2").Select()
         Else
             ' 清楚【盘点单】里的所有项
@@ -211,7 +211,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub Click_e3f3b843(ByVal e As Foxtable.ControlEventArgs)
-        If Vars("权限").Contains("商品添加") = False Then MsgBox("无操作权限,请联系管理员!", 64, "提示") : Exit Sub
+        If Vars("权限").Contains("商品添加") = False Then MsgBox("无操作权限,请联系管理员!", MsgBoxStyle.Information, "提示") : Exit Sub
         '如果商品表内为空不打开
         Dim t As Foxtable.Table = Tables("窗口1_Table1")
         If t.Count = 0 Then Exit Sub
@@ -290,11 +290,11 @@ Partial Public Module UserCode
 
     Public Sub Click_e58d3129(ByVal e As Foxtable.ControlEventArgs)
         If Tables("查询表.盘点明细").Position >= 0 Then
-            If MsgBox("确认删除选中的货品?", 1 + 64, "提示") = MsgBoxResult.Ok Then
+            If MsgBox("确认删除选中的货品?", MsgBoxStyle.Information + MsgBoxStyle.OkCancel, "提示") = MsgBoxResult.Ok Then
                 Tables("查询表.盘点明细").Current.Delete()
             End If
         Else
-            MsgBox("请选定删除记录!", 64, "提示")
+            MsgBox("请选定删除记录!", MsgBoxStyle.Information, "提示")
         End If
     End Sub
 
@@ -357,7 +357,7 @@ Partial Public Module UserCode
 
         Dim frm As Foxtable.WinForm.Form = e.Form
         If frm.Controls("TextBox2").Value Is Nothing Then
-            MsgBox("货品编码不能为空!", 64, "提示")
+            MsgBox("货品编码不能为空!", MsgBoxStyle.Information, "提示")
         Else
             ' 往【库存商品】添加商品
             DataTables("库存").Load()
@@ -402,11 +402,11 @@ Partial Public Module UserCode
             Case "按仓库", "按类型"
             Case "智能提醒"
             Case Else
-                GoTo x
+                GoTo byPath
         End Select
         cmd.CommandText = "execute CKXP"
-        GoTo x1
-x:
+        GoTo fillTable
+byPath:
         If item1 = "智能提醒\库存上限预警" Then : cmd.CommandText = "execute CKXPC"
         ElseIf item1 = "智能提醒\库存下限预警" Then : cmd.CommandText = "execute CKXPD"
         ElseIf item1 = "查找" Then : cmd.CommandText = "execute CKXP"
@@ -419,7 +419,7 @@ x:
             End Select
         End If
         '生成【仓库信息】明细表并刷新序号
-x1:
+fillTable:
         Dim t2 As Foxtable.Table = Tables("窗口1_Table1")
         t2.DataSource = cmd.ExecuteReader()
         For i As Integer = 1 To t2.Count

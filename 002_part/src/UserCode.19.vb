@@ -301,7 +301,7 @@ Public Module UserCode
     Public Sub CheckedChanged_f768ad26(ByVal e As Foxtable.ControlEventArgs) '请勿修改或删除此行
         '您的代码：
         If e.Sender.Checked Then
-            GlobalProperties.Forms("报表查找").Open(2147483647, 2147483647)
+            GlobalProperties.Forms("报表查找").Open(Integer.MaxValue, Integer.MaxValue)
         End If
     End Sub
 
@@ -347,12 +347,11 @@ Public Module UserCode
     Public Sub Click_ed07f0e1(ByVal e As Foxtable.ControlEventArgs) '请勿修改或删除此行
         '您的代码：
         If GlobalProperties.Tables("查询表.盘点明细").Position >= 0 Then
-            ' 64 + 1 shows the information icon with OK and Cancel buttons. Only OK deletes.
-            If MsgBox("确认删除选中的货品?", 64 + 1, "提示") = MsgBoxResult.Ok Then
+            If MsgBox("确认删除选中的货品?", MsgBoxStyle.Information + MsgBoxStyle.OkCancel, "提示") = MsgBoxResult.Ok Then
                 GlobalProperties.Tables("查询表.盘点明细").Current.Delete()
             End If
         Else
-            MsgBox("请选定删除记录!", 64, "提示")
+            MsgBox("请选定删除记录!", MsgBoxStyle.Information, "提示")
         End If
     End Sub
 
@@ -382,29 +381,29 @@ Public Module UserCode
         '您的代码：  
         Dim sqlcmd As New SQLCommand
         sqlcmd.ConnectionName = "ckgl"
-        Dim L As String
+        Dim tableName As String
 
         Dim fm As Foxtable.WinForm.Form = e.Form
         '控件验证 
         If fm.Controls("ComboBox2").Value Is Nothing Then
-            MsgBox("请选择仓库!", 64, "提示")
+            MsgBox("请选择仓库!", MsgBoxStyle.Information, "提示")
             fm.Controls("ComboBox2").Select()
         ElseIf fm.Controls("ComboBox4").Value Is Nothing Then
-            MsgBox("请选择入库类型!", 64, "提示")
+            MsgBox("请选择入库类型!", MsgBoxStyle.Information, "提示")
             fm.Controls("ComboBox4").Select()
         Else
             '更新删除出库明细表数据
             sqlcmd.CommandText = "DELETE FROM [出入库] WHERE 单号 = '" & Replace(CStr(GlobalProperties.Vars.Var("str1")), "'", "''") & "'"
             sqlcmd.ExecuteNonQuery()
             '增加新数据
-            Dim uname, sSQL As String
+            Dim controlNames, sSQL As String
             Dim n As Integer
-            uname = "DateTimePicker1,ComboBox4,TextBox2,ComboBox2,ComboBox5,TextBox3,ComboBox3,TextBox1"
+            controlNames = "DateTimePicker1,ComboBox4,TextBox2,ComboBox2,ComboBox5,TextBox3,ComboBox3,TextBox1"
             sSQL = "Insert Into [出入库] (出入库,日期,类型,单号,仓库名称,供应单位,部门,经办人,备注) "
-            '插入该句SQL语句后面的值，其中 @$0 ---对应 uname 字段表中for循环截取的第几个字段
+            '插入该句SQL语句后面的值，其中 @$0 ---对应 controlNames 字段表中for循环截取的第几个字段
             sSQL = sSQL & " Values ('" & Replace(CStr(GlobalProperties.Vars.Var("str100")), "'", "''") & "','@$0','@$1','@$2','@$3','@$4','@$5','@$6','@$7')"
             Dim s As String
-            For Each s In uname.Split(",")
+            For Each s In controlNames.Split(",")
                 ' Single quotes in each control value are doubled before the value goes into the
                 ' SQL text.
                 sSQL = sSQL.Replace("@$" & n, Replace(CStr(fm.Controls(s).Value), "'", "''"))
@@ -424,19 +423,19 @@ Public Module UserCode
         ' str100 is set to "入库" by the receipt button. Any other value takes the issue branch.
         If GlobalProperties.Vars.Var("str100") = "入库" Then
             sqlcmd.CommandText = "execute XPCK '入库'"
-            L = "Table3"
+            tableName = "Table3"
             Dim tree As Foxtable.WinForm.TreeView = GlobalProperties.Forms("窗口1").Controls("TreeView2")
             ' Selects the first tree node before reloading the grid.
             tree.SelectedNode = tree.Nodes(0)
 
         Else
             sqlcmd.CommandText = "execute XPCK '出库'"
-            L = "Table4"
+            tableName = "Table4"
             Dim tree As Foxtable.WinForm.TreeView = GlobalProperties.Forms("窗口1").Controls("TreeView3")
             tree.SelectedNode = tree.Nodes(0)
         End If
 
-        Dim dt As Foxtable.Table = GlobalProperties.Tables("窗口1_" & L)
+        Dim dt As Foxtable.Table = GlobalProperties.Tables("窗口1_" & tableName)
         dt.DataSource = sqlcmd.ExecuteReader
 
         Dim i As Integer
@@ -467,7 +466,7 @@ Public Module UserCode
         ' CanUndo means there are unsaved edits. If the user cancels, nothing is saved and the
         ' form stays open.
         If dt.CanUndo = True Then
-            If MsgBox("已修改记录,是否保存?", 64 + 1, "提示") = MsgBoxResult.Ok Then
+            If MsgBox("已修改记录,是否保存?", MsgBoxStyle.Information + MsgBoxStyle.OkCancel, "提示") = MsgBoxResult.Ok Then
                 GlobalProperties.DataTables("员工信息").Save()
                 e.Form.Close()
             End If
@@ -483,7 +482,7 @@ Public Module UserCode
         '您的代码： 
 
         If GlobalProperties.Vars.Var("权限").Contains("商品添加") = False Then
-            MsgBox("无操作权限,请联系管理员!", 64, "提示")
+            MsgBox("无操作权限,请联系管理员!", MsgBoxStyle.Information, "提示")
         Else
             Dim dt As Table = GlobalProperties.Tables("窗口1_Table1")
             Dim Tree As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
@@ -493,7 +492,7 @@ Public Module UserCode
             Dim name As String = Mid(path, 5, 20)
             ' dt.Current is used only when the table has rows.
             If dt.Count > 0 Then
-                If MsgBox("确认删除选中的商品及所有相关信息?", 64 + 1, "提示") = MsgBoxResult.Ok Then
+                If MsgBox("确认删除选中的商品及所有相关信息?", MsgBoxStyle.Information + MsgBoxStyle.OkCancel, "提示") = MsgBoxResult.Ok Then
                     Dim r As Foxtable.Row = dt.Current
                     Dim bm As String = r("货品编码")
                     Dim sqlcmd As New SQLCommand
@@ -544,10 +543,10 @@ Public Module UserCode
     Public Sub Click_fc2b411c(ByVal e As Foxtable.ControlEventArgs) '请勿修改或删除此行
         '您的代码：
         If GlobalProperties.Vars.Var("权限").Contains("入库信息添加") = False Then
-            MsgBox("无操作权限,请联系管理员!", 64, "提示")
+            MsgBox("无操作权限,请联系管理员!", MsgBoxStyle.Information, "提示")
         Else
             GlobalProperties.Vars.Var("str100") = "入库"
-            GlobalProperties.Forms("出入库加").Open(2147483647, 2147483647)
+            GlobalProperties.Forms("出入库加").Open(Integer.MaxValue, Integer.MaxValue)
         End If
     End Sub
 
@@ -569,9 +568,9 @@ Public Module UserCode
     Public Sub Click_fa869687(ByVal e As Foxtable.ControlEventArgs) '请勿修改或删除此行
         '您的代码：
         If e.Form.Controls("TextBox1").value = "" Then
-            MsgBox("请选择用户!", 64, "提示")
+            MsgBox("请选择用户!", MsgBoxStyle.Information, "提示")
         Else
-            GlobalProperties.Forms("权限").Open(2147483647, 2147483647)
+            GlobalProperties.Forms("权限").Open(Integer.MaxValue, Integer.MaxValue)
         End If
     End Sub
 

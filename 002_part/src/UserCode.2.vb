@@ -65,23 +65,23 @@ Partial Public Module UserCode
         '新配置
         ''''''''''''''''''
 
-        Dim intActualRows, intLinesCount, intMaxRows, tempArrary, gcbox, t, i, istr, iPos, intPos As Integer '生成Table: , maxCelWidth 保存表格中最大单元格字符长度,intPos
-        Dim strSplit, strSplit1, strText, strCmp, nextarrary As String '分割后字符串
+        Dim intActualRows, intLinesCount, intMaxRows, colIndex, cellWidth, t, i, istr, iPos, intPos As Integer '生成Table: , maxCelWidth 保存表格中最大单元格字符长度,intPos
+        Dim strSplit, strSplit1, strText, strCmp, prevHeaderText As String '分割后字符串
         Dim strCellText, strPrinthead As String
 
-        Dim num3 As Foxtable.WinForm.NumericComboBox = e.Form.Controls("NumericComboBox1") '合并列数
+        Dim mergeColCount As Foxtable.WinForm.NumericComboBox = e.Form.Controls("NumericComboBox1") '合并列数
         Dim rbox As Foxtable.WinForm.RadioButton = e.Form.Controls("RadioButton1")
         ' The merged-column count may not be larger than the number of columns.
-        If num3.Value > Tbl.DataTable.DataCols.Count Then
+        If mergeColCount.Value > Tbl.DataTable.DataCols.Count Then
             MsgBox("合并列数不能大于表列数!", MsgBoxStyle.Information, "提示")
             Return
         End If
-        Dim maxheight As Integer = e.Form.Controls("NumericComboBox2").value
-        Dim maxheight2 As Integer = e.Form.Controls("NumericComboBox3").value
+        Dim headerHeight As Integer = e.Form.Controls("NumericComboBox2").value
+        Dim rowHeight As Integer = e.Form.Controls("NumericComboBox3").value
 
 
         strCmp = ""
-        nextarrary = "__________"
+        prevHeaderText = "__________"
 
         Dim doc As PrintDoc = New PrintDoc()
         ' The value of NumericComboBox4 sets how many page columns the document has. With one
@@ -130,9 +130,9 @@ Partial Public Module UserCode
             intLinesCount = Math.Max(intLinesCount, iPos)
         Next
         For Each tmpCol As DataCol In newDt.DataCols
-            ' tempArrary is the column index. It advances for every column, checked or not, so
+            ' colIndex advances for every column, checked or not, so
             ' table columns stay aligned with the data columns.
-            If cbox.GetItemChecked(tempArrary) = True Then
+            If cbox.GetItemChecked(colIndex) = True Then
                 '数据添加
                 strText = tmpCol.Name & "__________"
                 ' Width units are counted over the first name segment only. ASCII characters count
@@ -149,20 +149,20 @@ Partial Public Module UserCode
                 intPos = Math.Max(intPos, t)
                 For i = 0 To intLinesCount
                     '设置固定行高
-                    If maxheight > 0 Then
-                        tableTest.Rows(i).Height = maxheight
+                    If headerHeight > 0 Then
+                        tableTest.Rows(i).Height = headerHeight
                     End If
 
-                    tableTest.Cells(i, tempArrary).Text = strText.Split("_")(i) '添加标题各cell值
+                    tableTest.Cells(i, colIndex).Text = strText.Split("_")(i) '添加标题各cell值
                     ' 如果一个单元格为空，则于上行合并。
-                    If nextarrary.Split("_")(i) = strText.Split("_")(i) And
-                        nextarrary.Split("_")(i) <> "" And tempArrary < newDt.DataCols.Count And
-                        (tempArrary < 2 OrElse tableTest.Cells(i, tempArrary - 2).Text <> strText.Split("_")(i)) Then
+                    If prevHeaderText.Split("_")(i) = strText.Split("_")(i) And
+                        prevHeaderText.Split("_")(i) <> "" And colIndex < newDt.DataCols.Count And
+                        (colIndex < 2 OrElse tableTest.Cells(i, colIndex - 2).Text <> strText.Split("_")(i)) Then
                         ' The span is the number of times this text appears in all column names.
                         ' For example, "入库_数量" and "入库_金额" give "入库" a span of 2 on the previous
                         ' column's cell. Only the group's second column sets it, where the group starts.
                         strSplit = strPrinthead.Replace(strText.Split("_")(i), "@")
-                        tableTest.Cells(i, tempArrary - 1).SpanCols = Len(strSplit) - Len(strSplit.Replace("@", ""))
+                        tableTest.Cells(i, colIndex - 1).SpanCols = Len(strSplit) - Len(strSplit.Replace("@", ""))
                     End If
                 Next
                 ' Data starts at row intLinesCount + 1, because the counter is raised before each
@@ -174,25 +174,25 @@ Partial Public Module UserCode
                     For i = 1 To Len(strCellText)
                         istr = Asc(Mid(strCellText, i, 1))
                         If istr >= 0 And istr < 128 Then
-                            gcbox = gcbox + 1
+                            cellWidth = cellWidth + 1
                         Else
-                            gcbox = gcbox + 2
+                            cellWidth = cellWidth + 2
                         End If
                     Next
-                    intPos = Math.Max(intPos, gcbox)
+                    intPos = Math.Max(intPos, cellWidth)
                     intActualRows = intActualRows + 1
-                    tableTest.Cells(intActualRows, tempArrary).Text = strCellText
+                    tableTest.Cells(intActualRows, colIndex).Text = strCellText
                     strSplit1 = ""
                     ' With RadioButton1 checked, the comparison key joins columns 1 to this
                     ' column. A cell then merges only where the columns to its left also match.
-                    If tempArrary > 1 And rbox.Checked = True Then
-                        For i = 1 To tempArrary
+                    If colIndex > 1 And rbox.Checked = True Then
+                        For i = 1 To colIndex
                             strSplit1 = strSplit1 & tableTest.Cells(intActualRows, i).Text
                         Next
                         strCellText = strSplit1
                     End If
                     ''2.向下比较，如果两行数据相同，合并向下合并，根据输入内容处理
-                    If tempArrary <= num3.Value Then
+                    If colIndex <= mergeColCount.Value Then
                         ' A run of equal values ends when the value changes or at the last data
                         ' row. At the last row, a matching value is counted into the run before
                         ' the span is set.
@@ -204,7 +204,7 @@ Partial Public Module UserCode
                             ' Runs whose value is empty or "0" are not merged. iPos holds the
                             ' run's first row.
                             If intMaxRows <> 0 And strCmp <> "" And strCmp <> "0" Then                     '合并Cell
-                                tableTest.Cells(iPos, tempArrary).SpanRows = intMaxRows
+                                tableTest.Cells(iPos, colIndex).SpanRows = intMaxRows
                             End If
                             strCmp = strCellText : iPos = intActualRows : intMaxRows = 1
                         Else
@@ -212,25 +212,25 @@ Partial Public Module UserCode
                         End If
                     End If
                     '设置固定行高
-                    If maxheight2 > 0 Then
-                        tableTest.Rows(intActualRows).Height = maxheight2
+                    If rowHeight > 0 Then
+                        tableTest.Rows(intActualRows).Height = rowHeight
                     End If
-                    gcbox = 0
+                    cellWidth = 0
                 Next
                 ' A column with no text on the last header row has its last header cell spanning
                 ' down to the last header row.
-                If tableTest.Cells(intLinesCount, tempArrary).Text = "" Then
-                    tableTest.Cells(tmpCol.Name.Split("_").Length - 1, tempArrary).SpanRows = intLinesCount + 2 - tmpCol.Name.Split("_").Length
+                If tableTest.Cells(intLinesCount, colIndex).Text = "" Then
+                    tableTest.Cells(tmpCol.Name.Split("_").Length - 1, colIndex).SpanRows = intLinesCount + 2 - tmpCol.Name.Split("_").Length
                 End If
                 ' Width is derived from the longest header or cell. For example, 4 units gives (4
                 ' + 2.5) * 1.8 = 11.7.
-                tableTest.Cols(tempArrary).Width = (intPos + 2.5) * 1.8
+                tableTest.Cols(colIndex).Width = (intPos + 2.5) * 1.8
             Else
                 ' An unchecked column keeps its index but is hidden at zero width.
-                tableTest.Cols(tempArrary).Width = 0
+                tableTest.Cols(colIndex).Width = 0
             End If
 
-            nextarrary = strText & nextarrary
+            prevHeaderText = strText & prevHeaderText
 
             ' These are reset per column so widths and runs of equal cells do not carry over to the
             ' next column.
@@ -238,7 +238,7 @@ Partial Public Module UserCode
             t = 0
             strCmp = ""
             intMaxRows = 0
-            tempArrary = tempArrary + 1
+            colIndex = colIndex + 1
             intActualRows = intLinesCount
         Next
 
@@ -256,9 +256,9 @@ Partial Public Module UserCode
 
         HeaderTable.Cells(0, 2).Text = e.Form.Controls("TextBox4").value ' 页数
         '设置左、中、右对齐
-        HeaderTable.Cols(0).Style.TextAlignHorz = 0
-        HeaderTable.Cols(1).Style.TextAlignHorz = 1
-        HeaderTable.Cols(2).Style.TextAlignHorz = 2
+        HeaderTable.Cols(0).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Left
+        HeaderTable.Cols(1).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Center
+        HeaderTable.Cols(2).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Right
         '设置边框
         If e.Form.Controls("CheckBox2").Checked = True Then
             HeaderTable.Style.Borders.Bottom = C1.C1Preview.LineDef.Default
@@ -270,9 +270,9 @@ Partial Public Module UserCode
         FootTable.Cells(0, 0).Text = e.Form.Controls("TextBox5").value ' 制单人
         FootTable.Cells(0, 1).Text = e.Form.Controls("TextBox6").value ' 审核人
         FootTable.Cells(0, 2).Text = e.Form.Controls("TextBox7").value
-        FootTable.Cols(0).Style.TextAlignHorz = 0
-        FootTable.Cols(1).Style.TextAlignHorz = 1
-        FootTable.Cols(2).Style.TextAlignHorz = 2
+        FootTable.Cols(0).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Left
+        FootTable.Cols(1).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Center
+        FootTable.Cols(2).Style.TextAlignHorz = C1.C1Preview.AlignHorzEnum.Right
         If e.Form.Controls("CheckBox3").Checked = True Then
             FootTable.Style.Borders.Top = C1.C1Preview.LineDef.Default
         End If
@@ -358,8 +358,8 @@ Partial Public Module UserCode
 #Region "action_12f28b2f"
     Public Sub AfterLoad_12f28b2f(ByVal e As Foxtable.FormEventArgs)
         ' Needs the form 参数设置 to be open with a node selected in TreeView2.
-        Dim TreeView1 As Foxtable.WinForm.TreeView = Forms("参数设置").Controls("TreeView2")
-        e.Form.Controls("TextBox1").value = TreeView1.SelectedNode.Text
+        Dim tv As Foxtable.WinForm.TreeView = Forms("参数设置").Controls("TreeView2")
+        e.Form.Controls("TextBox1").value = tv.SelectedNode.Text
     End Sub
 #End Region
 

@@ -4,8 +4,6 @@ Imports Foxtable
 
 Partial Public Module UserCode
 
-    Private d As Integer
-
     '=========================================
     '= 自动生成单号 =============================
     '=========================================
@@ -55,24 +53,24 @@ Partial Public Module UserCode
         Dim command As SQLCommand = New SQLCommand()
         command.ConnectionName = "ckgl"
         command.CommandText = "select 单据前缀 From [设置] where 名称 = '全局参数' and 方向 = '生成单号'"
-        Dim Str1 As String = command.ExecuteScalar()
+        Dim autoNumber As String = command.ExecuteScalar()
         ' Option Compare Text makes this comparison case-insensitive, so "true" also turns
         ' numbering on.
-        If Str1 = "True" Then
+        If autoNumber = "True" Then
             command.CommandText = "select 单据前缀 From [设置] where 方向 = '调拨'"
-            Dim StrL1 As String = command.ExecuteScalar()
+            Dim prefix As String = command.ExecuteScalar()
             command.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
-            Dim StrL2 As String = command.ExecuteScalar()
+            Dim datePattern As String = command.ExecuteScalar()
             command.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
-            Dim StrL3 As String = command.ExecuteScalar()
+            Dim seqPattern As String = command.ExecuteScalar()
             ' This takes the highest row ID in 库存调拨, not just rows for the picked date, so the sequence
             ' part never restarts, and a deleted record's number is not given again.
             command.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存调拨]"
-            Dim strT As String = command.ExecuteScalar()
-            ' The slip number is the prefix, then the date in format StrL2, then the highest ID
-            ' plus one in format StrL3. strT is a numeric string, and VB converts it for the
-            ' addition: with highest ID 5 and StrL3 "000", the tail is Format(6, "000") = "006".
-            e.Form.Controls("TextBox2").value = StrL1 & Format(e.Form.Controls("DateTimePicker1").value, StrL2) & Format(strT + 1, StrL3)
+            Dim maxId As String = command.ExecuteScalar()
+            ' The slip number is the prefix, then the date in format datePattern, then the highest ID
+            ' plus one in format seqPattern. maxId is a numeric string, and VB converts it for the
+            ' addition: with highest ID 5 and seqPattern "000", the tail is Format(6, "000") = "006".
+            e.Form.Controls("TextBox2").value = prefix & Format(e.Form.Controls("DateTimePicker1").value, datePattern) & Format(maxId + 1, seqPattern)
         End If
     End Sub
 #End Region
@@ -320,9 +318,9 @@ Partial Public Module UserCode
 
     Public Sub Click_2598de67(ByVal e As Foxtable.ControlEventArgs)
         ' Each click flips Panel2 between collapsed and shown.
-        Dim splitContainer1 As Foxtable.WinForm.SplitContainer = e.Form.Controls("SplitContainer2")
+        Dim splitContainer As Foxtable.WinForm.SplitContainer = e.Form.Controls("SplitContainer2")
         '将结果缩放隐藏 
-        splitContainer1.Panel2Collapsed = Not splitContainer1.Panel2Collapsed
+        splitContainer.Panel2Collapsed = Not splitContainer.Panel2Collapsed
     End Sub
 #End Region
 
@@ -364,8 +362,8 @@ Partial Public Module UserCode
 #Region "货类参数设置修改按钮"
 
     Public Sub Click_2630d405(ByVal e As Foxtable.ControlEventArgs)
-        Dim treeView1 As Foxtable.WinForm.TreeView = CType(GlobalProperties.Forms("参数设置").Controls("TreeView2"), Foxtable.WinForm.TreeView)
-        Dim selectNode As Foxtable.WinForm.TreeNode = treeView1.SelectedNode
+        Dim treeView As Foxtable.WinForm.TreeView = CType(GlobalProperties.Forms("参数设置").Controls("TreeView2"), Foxtable.WinForm.TreeView)
+        Dim selectNode As Foxtable.WinForm.TreeNode = treeView.SelectedNode
         '获取树选中的节点
 
         Dim Tbox1 As Foxtable.WinForm.TextBox = CType(e.Form.Controls("TextBox1"), Foxtable.WinForm.TextBox)
@@ -428,14 +426,14 @@ Partial Public Module UserCode
         ' Rows with an empty name are excluded from the pick list.
         command.CommandText = "Select 姓名 From [员工信息] where 姓名 <> ''"
         Dim table As Foxtable.DataTable = command.ExecuteReader()
-        Dim combobox1 As Foxtable.WinForm.ComboBox = CType(e.Form.Controls("ComboBox3"), Foxtable.WinForm.ComboBox)
+        Dim cmb As Foxtable.WinForm.ComboBox = CType(e.Form.Controls("ComboBox3"), Foxtable.WinForm.ComboBox)
         ' Without clearing, every mouse-enter would append the full list again and duplicate the
         ' items.
-        combobox1.Items.Clear()
+        cmb.Items.Clear()
         '必须清除
         Dim row As Foxtable.DataRow
         For Each row In table.DataRows
-            combobox1.Items.Add(row("姓名"))
+            cmb.Items.Add(row("姓名"))
         Next
     End Sub
 #End Region
@@ -451,12 +449,12 @@ Partial Public Module UserCode
         command.ConnectionName = "ckgl"
         command.CommandText = "Select 单位名称 From [往来单位] where 单位类型 <> ''"
         Dim table As Foxtable.DataTable = command.ExecuteReader()
-        Dim combobox1 As Foxtable.WinForm.ComboBox = CType(e.Form.Controls("ComboBox5"), Foxtable.WinForm.ComboBox)
-        combobox1.Items.Clear()
+        Dim cmb As Foxtable.WinForm.ComboBox = CType(e.Form.Controls("ComboBox5"), Foxtable.WinForm.ComboBox)
+        cmb.Items.Clear()
         '必须清除
         Dim row As Foxtable.DataRow
         For Each row In table.DataRows
-            combobox1.Items.Add(row("单位名称"))
+            cmb.Items.Add(row("单位名称"))
         Next
     End Sub
 #End Region
@@ -488,22 +486,22 @@ Partial Public Module UserCode
         command.ConnectionName = "ckgl"
         Dim cb As Foxtable.WinForm.ComboBox = e.Form.Controls("ComboBox4")
         command.CommandText = "select 单据前缀 From [设置] where 名称 = '全局参数' and 方向 = '生成单号'"
-        Dim StrL As String = command.ExecuteScalar()
+        Dim autoNumber As String = command.ExecuteScalar()
         ' The selected ComboBox4 name picks which 单据前缀 becomes the slip prefix.
         command.CommandText = "select 单据前缀 From [设置] where 名称 = '" & CStr(cb.Value & "").Replace("'", "''") & "'"
-        Dim StrL1 As String = command.ExecuteScalar()
+        Dim prefix As String = command.ExecuteScalar()
         command.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
-        Dim StrL2 As String = command.ExecuteScalar()
+        Dim datePattern As String = command.ExecuteScalar()
         command.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
-        Dim StrL3 As String = command.ExecuteScalar()
+        Dim seqPattern As String = command.ExecuteScalar()
         '后进行自动增加的 得到自动增加的字符串
-        command.CommandText = "select IIF(ISNULL(MAX(单号)),'',MAX(单号)) From [出入库] where 单号 like '%" & (StrL1 _
-            & Format(e.Form.Controls("DateTimePicker1").value, StrL2)).Replace("'", "''") & "%'"
-        Dim strT As String = command.ExecuteScalar()
+        command.CommandText = "select IIF(ISNULL(MAX(单号)),'',MAX(单号)) From [出入库] where 单号 like '%" & (prefix _
+            & Format(e.Form.Controls("DateTimePicker1").value, datePattern)).Replace("'", "''") & "%'"
+        Dim maxNumber As String = command.ExecuteScalar()
         ' All the lookups above run even when numbering is off. Only the assignment depends on the
         ' flag.
-        If StrL = "True" Then
-            e.Form.Controls("TextBox2").Value = StrL1 & Format(e.Form.Controls("DateTimePicker1").value, StrL2) & Format(Val(Right(strT, Len(StrL3))) + 1, StrL3)
+        If autoNumber = "True" Then
+            e.Form.Controls("TextBox2").Value = prefix & Format(e.Form.Controls("DateTimePicker1").value, datePattern) & Format(Val(Right(maxNumber, Len(seqPattern))) + 1, seqPattern)
         End If
     End Sub
 #End Region
@@ -516,12 +514,12 @@ Partial Public Module UserCode
         ' stored there.
         command.CommandText = "Select 名称 From [设置] where 方向 = '" & CStr(GlobalProperties.Vars.Var("str100") & "").Replace("'", "''") & "' ORDER BY ord"
         Dim table As Foxtable.DataTable = command.ExecuteReader()
-        Dim combobox1 As Foxtable.WinForm.ComboBox = CType(e.Form.Controls("ComboBox4"), Foxtable.WinForm.ComboBox)
-        combobox1.Items.Clear()
+        Dim cmb As Foxtable.WinForm.ComboBox = CType(e.Form.Controls("ComboBox4"), Foxtable.WinForm.ComboBox)
+        cmb.Items.Clear()
         '必须清除
         Dim row As Foxtable.DataRow
         For Each row In table.DataRows
-            combobox1.Items.Add(row("名称"))
+            cmb.Items.Add(row("名称"))
         Next
     End Sub
 #End Region
@@ -536,12 +534,12 @@ Partial Public Module UserCode
         command.ConnectionName = "ckgl"
         command.CommandText = "Select 单位名称 From [往来单位] where 单位类型 <> ''"
         Dim table As Foxtable.DataTable = command.ExecuteReader()
-        Dim combobox1 As Foxtable.WinForm.ComboBox = CType(e.Form.Controls("ComboBox3"), Foxtable.WinForm.ComboBox)
-        combobox1.Items.Clear()
+        Dim cmb As Foxtable.WinForm.ComboBox = CType(e.Form.Controls("ComboBox3"), Foxtable.WinForm.ComboBox)
+        cmb.Items.Clear()
         '必须清除
         Dim row As Foxtable.DataRow
         For Each row In table.DataRows
-            combobox1.Items.Add(row("单位名称"))
+            cmb.Items.Add(row("单位名称"))
         Next
     End Sub
 #End Region

@@ -10,24 +10,24 @@ Partial Public Module UserCode
         If Vars.Var("用户") <> "" Then
             e.Form.Controls("TextBox1").value = Vars.Var("用户").split(",")(1)
             '密码
-            Dim aaa As New SQLCommand
-            aaa.ConnectionName = "ckgl"
+            Dim cmd As New SQLCommand
+            cmd.ConnectionName = "ckgl"
             ' Doubling single quotes keeps a name containing ' inside the SQL literal.
-            aaa.CommandText = "select 密码 From [权限] where 名称 = '" & Replace(Vars.Var("用户").split(",")(1), "'", "''") & "'"
-            Dim password As String = aaa.ExecuteScalar()
+            cmd.CommandText = "select 密码 From [权限] where 名称 = '" & Replace(Vars.Var("用户").split(",")(1), "'", "''") & "'"
+            Dim password As String = cmd.ExecuteScalar()
             '解密
             password = EncryptFunction.DecryptText(password, "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1")
             e.Form.Controls("TextBox2").value = password
             ' Both password boxes get the same text, so they match when the form opens.
             e.Form.Controls("TextBox3").value = password
             '权限'
-            aaa.CommandText = "Select 权限 From [权限] Where 名称 = '" & Replace(Vars.Var("用户").split(",")(1), "'", "''") & "'"
-            Dim aaaa As String = aaa.ExecuteScalar()
+            cmd.CommandText = "Select 权限 From [权限] Where 名称 = '" & Replace(Vars.Var("用户").split(",")(1), "'", "''") & "'"
+            Dim permissions As String = cmd.ExecuteScalar()
 
             '解密
-            aaaa = EncryptFunction.DecryptText(aaaa, "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2")
+            permissions = EncryptFunction.DecryptText(permissions, "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2")
             Dim clb As Foxtable.WinForm.CheckedListBox = e.Form.Controls("CheckListBox1")
-            clb.Value = aaaa
+            clb.Value = permissions
 
         End If
     End Sub
@@ -67,11 +67,11 @@ Partial Public Module UserCode
         DataTables("调拨明细").Load(True)
         ' Controls and columns pair up by position, so both lists must keep the same count and
         ' order. A control without a matching column raises an index error.
-        Dim str003 As String = "DateTimePicker1,TextBox2,ComboBox2,ComboBox4,ComboBox3,TextBox1"
-        Dim str004 As String = "日期,单号,原仓库,目的仓库,经办人,商品摘要"
+        Dim controlNames As String = "DateTimePicker1,TextBox2,ComboBox2,ComboBox4,ComboBox3,TextBox1"
+        Dim columnNames As String = "日期,单号,原仓库,目的仓库,经办人,商品摘要"
         Dim n As Integer
-        For Each str As String In str003.Split(","c)
-            fr.Controls(str).Value = ro(str004.Split(","c)(n))
+        For Each str As String In controlNames.Split(","c)
+            fr.Controls(str).Value = ro(columnNames.Split(","c)(n))
             n = n + 1
         Next
         Tables("查询表.调拨明细").AllowEdit = False
@@ -111,11 +111,11 @@ Partial Public Module UserCode
         Vars.Var("str1") = ro("单号")
         DataTables("盘点明细").LoadFilter = "[单号] = '" & Vars.Var("str1") & "'"
         DataTables("盘点明细").Load(True)
-        Dim str003 As String = "DateTimePicker1,TextBox2,ComboBox2,ComboBox3,TextBox1"
-        Dim str004 As String = "日期,单号,仓库名称,经办人,备注"
+        Dim controlNames As String = "DateTimePicker1,TextBox2,ComboBox2,ComboBox3,TextBox1"
+        Dim columnNames As String = "日期,单号,仓库名称,经办人,备注"
         Dim n As Integer = 0
-        For Each str As String In str003.Split(","c)
-            fr.Controls(str).Value = ro(str004.Split(","c)(n))
+        For Each str As String In controlNames.Split(","c)
+            fr.Controls(str).Value = ro(columnNames.Split(","c)(n))
             n = n + 1
         Next
         Tables("查询表.盘点明细").AllowEdit = False
@@ -184,16 +184,16 @@ Partial Public Module UserCode
         End If
         ' The two lists pair up by position: each header table goes with the detail table at the
         ' same index.
-        Dim str003 As String = "出入库,库存盘点,库存调拨"
-        Dim str004 As String = "出入库明细,盘点明细,调拨明细"
+        Dim headerTables As String = "出入库,库存盘点,库存调拨"
+        Dim detailTables As String = "出入库明细,盘点明细,调拨明细"
         Dim cmd As New SQLCommand
         cmd.ConnectionName = "ckgl"
         Dim n As Integer = 0
-        For Each str As String In str003.Split(","c)
+        For Each str As String In headerTables.Split(","c)
             ' Detail rows are deleted before their headers because the subquery finds their
             ' document numbers through the header dates. Reversing the order would leave detail
             ' rows that can no longer be matched. The cut-off includes the chosen day.
-            cmd.CommandText = "DELETE FROM [" & str004.Split(","c)(n) & "] WHERE 单号 IN (SELECT 单号 FROM " & str & " WHERE 日期 <= #" & DateTimePicker1.Value & "#)"
+            cmd.CommandText = "DELETE FROM [" & detailTables.Split(","c)(n) & "] WHERE 单号 IN (SELECT 单号 FROM " & str & " WHERE 日期 <= #" & DateTimePicker1.Value & "#)"
             cmd.ExecuteNonQuery()
             cmd.CommandText = "DELETE FROM [" & str & "] WHERE 日期 <= #" & DateTimePicker1.Value & "#"
             cmd.ExecuteNonQuery()

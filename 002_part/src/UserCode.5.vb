@@ -216,10 +216,10 @@ Partial Public Module UserCode
         Vars("str4") = "Table1"
         Dim t As Table = Tables("窗口1_" & Vars("str4"))
 
-        Dim DS As Panel = e.Form.Controls("Panel4")
+        Dim columnPanel As Panel = e.Form.Controls("Panel4")
 
         If t.DataTable.DataRows.Count > 0 Then
-            DS.Visible = Not DS.Visible
+            columnPanel.Visible = Not columnPanel.Visible
 
             Dim list As CheckedListBox = e.Form.Controls("CheckListBox1")
 
@@ -257,18 +257,17 @@ Partial Public Module UserCode
         Next
     End Sub
 
-    Dim r As Boolean
-    Dim c As Integer
+    Dim inverted As Boolean
     '反填充
     Sub DoubleClick_46c2e312(ByVal e As ControlEventArgs)
 
         ' The flag is module-level, so each double-click flips Inverted from its last state.
-        If r Then
-            r = False
+        If inverted Then
+            inverted = False
         Else
-            r = True
+            inverted = True
         End If
-        e.Sender.Inverted = r
+        e.Sender.Inverted = inverted
 
 
     End Sub
@@ -277,26 +276,26 @@ Partial Public Module UserCode
     Sub Click_48e3ba5d(ByVal e As ControlEventArgs)
         Dim f As Form = e.Form
 
-        ' Cs and str_3 pair up by position: the nth control fills placeholder @$n in the nth
-        ' comma-separated fragment, so both lists must keep the same order and count.
-        Dim Cs As String = "TextBox4,ComboBox4,ComboBox2,ComboBox5,ComboBox6,TextBox1,TextBox3,DateTimePicker1,DateTimePicker2"
-        Dim str_1 As String = "select 序号, 类型, 单号, 日期, 仓库名称, 部门, 对方单位, 经办人, 总金额, 商品名称,备注 from XPCKA where 出入库 = '"
-        ' This fragment must contain no comma, because str_3 is split on commas and a comma here
-        ' would shift every later placeholder.
-        Dim str_2 As String = "单号 in (select 单号 from 出入库明细 where 货品编码 = '@$5')"
-        Dim str_3 As String = "单号='@$0',类型= '@$1',仓库名称= '@$2',对方单位= '@$3',经办人= '@$4'," & str_2 & ",部门= '@$6',日期 >= #@$7#,日期 <= #@$8#"
-        Dim str_4 As String
-        Dim str_5 As String
+        ' controlNames and conditionTemplates pair up by position: the nth control fills placeholder
+        ' @$n in the nth comma-separated fragment, so both lists must keep the same order and count.
+        Dim controlNames As String = "TextBox4,ComboBox4,ComboBox2,ComboBox5,ComboBox6,TextBox1,TextBox3,DateTimePicker1,DateTimePicker2"
+        Dim selectSql As String = "select 序号, 类型, 单号, 日期, 仓库名称, 部门, 对方单位, 经办人, 总金额, 商品名称,备注 from XPCKA where 出入库 = '"
+        ' This fragment must contain no comma, because conditionTemplates is split on commas and a
+        ' comma here would shift every later placeholder.
+        Dim codeCondition As String = "单号 in (select 单号 from 出入库明细 where 货品编码 = '@$5')"
+        Dim conditionTemplates As String = "单号='@$0',类型= '@$1',仓库名称= '@$2',对方单位= '@$3',经办人= '@$4'," & codeCondition & ",部门= '@$6',日期 >= #@$7#,日期 <= #@$8#"
+        Dim whereClause As String
+        Dim tableName As String
         Dim n As Integer
 
-        For Each c As String In Cs.Split(",")
+        For Each c As String In controlNames.Split(",")
             If f.Controls(c).Value IsNot Nothing Then
                 ' With CheckBox1 ticked, the first condition becomes a contains match: 单号 "A01"
                 ' gives 单号 like '%A01%'.
                 If n = 0 And f.Controls("CheckBox1").Checked Then
-                    str_4 &= " AND " & str_3.Split(",")(n).Replace("='@$" & n, " like '%" & Replace("" & f.Controls(c).Value, "'", "''") & "%")
+                    whereClause &= " AND " & conditionTemplates.Split(",")(n).Replace("='@$" & n, " like '%" & Replace("" & f.Controls(c).Value, "'", "''") & "%")
                 Else
-                    str_4 &= " AND " & str_3.Split(",")(n).Replace("@$" & n, Replace("" & f.Controls(c).Value, "'", "''"))
+                    whereClause &= " AND " & conditionTemplates.Split(",")(n).Replace("@$" & n, Replace("" & f.Controls(c).Value, "'", "''"))
                 End If
             End If
 
@@ -306,18 +305,18 @@ Partial Public Module UserCode
         Next
 
         If Vars("str100") = "入库" Then
-            str_5 = "Table3"
+            tableName = "Table3"
         Else
-            str_5 = "Table4"
+            tableName = "Table4"
         End If
 
         Dim sql As New SQLCommand
         sql.ConnectionName = "ckgl"
 
-        Dim table As Table = Tables("窗口1_" & str_5)
+        Dim table As Table = Tables("窗口1_" & tableName)
         ' Vars("str100") doubles as the 出入库 value, so it must be "入库" or the outbound value the
         ' view holds.
-        sql.CommandText = str_1 & Vars("str100") & "'" & str_4
+        sql.CommandText = selectSql & Vars("str100") & "'" & whereClause
 
         table.DataSource = sql.ExecuteReader
 
@@ -395,25 +394,25 @@ Partial Public Module UserCode
         Dim sql As New SQLCommand
         sql.ConnectionName = "ckgl"
         sql.CommandText = "select 单据前缀 From [设置] where 名称 = '全局参数' and 方向 = '生成单号'"
-        Dim s1 As String = CStr(sql.ExecuteScalar)
+        Dim autoNumber As String = CStr(sql.ExecuteScalar)
         ' Numbers are generated only when the global 生成单号 setting reads "True".
-        If s1 = "True" Then
+        If autoNumber = "True" Then
             sql.CommandText = "select 单据前缀 From [设置] where 方向 = '盘点'"
-            Dim s As String = CStr(sql.ExecuteScalar)
+            Dim prefix As String = CStr(sql.ExecuteScalar)
 
             sql.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '1'"
-            Dim s2 As String = CStr(sql.ExecuteScalar)
+            Dim datePattern As String = CStr(sql.ExecuteScalar)
 
             sql.CommandText = "select 单据前缀 From [设置] where 名称 = '单号规则' and 方向 = '2'"
-            Dim s3 As String = CStr(sql.ExecuteScalar)
+            Dim seqPattern As String = CStr(sql.ExecuteScalar)
 
             sql.CommandText = "select IIF(ISNULL(MAX(_Identify)),0,MAX(_Identify)) From [库存盘点]"
-            Dim s4 As String = CStr(sql.ExecuteScalar)
+            Dim maxId As String = CStr(sql.ExecuteScalar)
 
 
             ' Number = 盘点 prefix + date formatted by rule 1 + (highest stocktake row ID + 1) formatted
             ' by rule 2; with rule 2 "000" and highest ID 12 the tail is "013".
-            e.Form.Controls("TextBox2").value = s & Format(e.Form.Controls("DateTimePicker1").value, s2) & Format(s4 + 1, s3)
+            e.Form.Controls("TextBox2").value = prefix & Format(e.Form.Controls("DateTimePicker1").value, datePattern) & Format(maxId + 1, seqPattern)
         End If
     End Sub
 

@@ -36,29 +36,29 @@ Partial Public Module UserCode
 
         sq.ConnectionName = "ckgl"
         
-        Dim TextA As String
-        TextA = e.Node.FullPath 
+        Dim fullPath As String
+        fullPath = e.Node.FullPath 
         
         Dim i As Integer 
         Dim ss As String
-        Dim nn As String 
+        Dim nodeName As String 
         Dim display As Boolean 
         ' The backslash count gives the node's depth in FullPath. For example, with A\B\C, i = 2
-        ' and nn = C. A node text containing a backslash would shift this.
-        i = Len(TextA) - Len(TextA.Replace("\", ""))
+        ' and nodeName = C. A node text containing a backslash would shift this.
+        i = Len(fullPath) - Len(fullPath.Replace("\", ""))
         If i = 0 Then 
 
             ss = ""
         Else 
             
-            ss =  TextA.Split("\"c)(i - 1)
+            ss =  fullPath.Split("\"c)(i - 1)
         End If
         
-        nn = TextA.Split("\"c)(i)
+        nodeName = fullPath.Split("\"c)(i)
         
         ' Only nodes under a root whose text starts with 报表 show reports. Any other node switches
         ' to tab 4 and closes the floating 报表查找 form.
-        display = TextA.StartsWith("报表")
+        display = fullPath.StartsWith("报表")
         
         Select Case display
             Case False 
@@ -70,13 +70,13 @@ Partial Public Module UserCode
 
                 '表格控件显示----显示'TreeView1.GroupBox'
                 e.Form.Controls("TabControl1").SelectedIndex = 6
-                e.Form.Controls("Label22").text = "   " & nn
-                e.Form.Controls("TextBox8").value = nn
+                e.Form.Controls("Label22").text = "   " & nodeName
+                e.Form.Controls("TextBox8").value = nodeName
                 e.Form.Controls("TextBox6").value = "第[PageNo]页,共[PageCount]页"
                 
                 ' A level 1 node other than 仓库汇总表 forwards to its first child. The re-selection
                 ' raises this event again for that child, which then picks the SQL.
-                If e.Node.Level = 1 And nn <> "仓库汇总表" Then 
+                If e.Node.Level = 1 And nodeName <> "仓库汇总表" Then 
                     
                     e.Sender.SelectedNode = e.Node.Nodes(0)
                     
@@ -98,7 +98,7 @@ Partial Public Module UserCode
                 tb1.DataSource = sq.ExecuteReader
 
                 ' A node name not listed here leaves str2 holding the previous report's SQL.
-                Select Case nn
+                Select Case nodeName
                  
                     Case "仓库汇总表" 
                         

@@ -24,7 +24,6 @@ Partial Public Module UserCode
             t = "Table4"
         End If
         Dim form = e.Form
-        Dim strName = "str" & 1
         With Tables("窗口1_" & t)
             ' Moves to the previous row before reading, so Current is that row and not the one
             ' that was selected.
@@ -32,7 +31,7 @@ Partial Public Module UserCode
             .Position -= 1
             Dim row = .Current
             ' The key is "str1", which the LoadFilter below reads back.
-            Vars.Var(strName) = row("单号")
+            Vars.Var("str1") = row("单号")
             Dim table = Tables("查询表.出入库明细")
             table.Focus()
             ' Removes row 0 once per starting row, so the grid is empty before the new lines load.
@@ -61,23 +60,23 @@ Partial Public Module UserCode
     Public Sub Click_56b01860(ByVal e As Foxtable.ControlEventArgs) '查
         Dim form = e.Form
         Dim 控件, 數組, 語句, ss As String
-        Dim yy As Integer
+        Dim conditionIndex As Integer
 
         控件 = "TextBox4,ComboBox4,ComboBox3,ComboBox5,ComboBox6,TextBox1,TextBox3,DateTimePicker1,DateTimePicker2"
         語句 = "单号='@$0',类型= '@$1',仓库= '@$2',供应单位= '@$3',经办人= '@$4',M.货品编码 = '@$5',部门= '@$6',日期 >= #@$7#,日期 <= #@$8#"
-        ' yy is the index into 語句 and grows even for empty controls, so each control stays paired
-        ' with its own condition.
+        ' conditionIndex is the index into 語句 and grows even for empty controls, so each control
+        ' stays paired with its own condition.
         For Each 數組 In 控件.Split(",")
             If form.Controls(數組).Value IsNot Nothing Then
                 ' With CheckBox1 checked, the order number is matched as a substring: for A1,
                 ' "单号='@$0'" becomes "单号 like '%A1%'", and the template's closing quote is reused.
-                If yy = 0 And form.Controls("CheckBox1").Checked Then
-                    ss = ss & " AND " & 語句.Split(",")(yy).Replace("='@$" & yy, " like '%" & Replace(CStr(form.Controls(數組).Value), "'", "''") & "%")
+                If conditionIndex = 0 And form.Controls("CheckBox1").Checked Then
+                    ss = ss & " AND " & 語句.Split(",")(conditionIndex).Replace("='@$" & conditionIndex, " like '%" & Replace(CStr(form.Controls(數組).Value), "'", "''") & "%")
                 Else
-                    ss = ss & " AND " & 語句.Split(",")(yy).Replace("@$" & yy, Replace(CStr(form.Controls(數組).Value), "'", "''"))
+                    ss = ss & " AND " & 語句.Split(",")(conditionIndex).Replace("@$" & conditionIndex, Replace(CStr(form.Controls(數組).Value), "'", "''"))
                 End If
             End If
-            yy = yy + 1
+            conditionIndex = conditionIndex + 1
         Next
 
         Dim SqlCmd As New SQLCommand
@@ -280,11 +279,11 @@ Partial Public Module UserCode
         Next
     End Sub
     Public Sub DoubleClick_63fdc11b(ByVal e As Foxtable.ControlEventArgs)
-        Dim Forms = e.Form
-        Forms.Controls("TreeView1").Visible = False
-        Forms.Controls("TextBox3").Value = Forms.Controls("TreeView1").SelectedNode.FullPath
+        Dim form = e.Form
+        form.Controls("TreeView1").Visible = False
+        form.Controls("TextBox3").Value = form.Controls("TreeView1").SelectedNode.FullPath
         e.Form.Controls("TextBox1").Select()
-        Forms = Nothing
+        form = Nothing
 
     End Sub
     Public Sub Leave_63fdc11b(ByVal e As Foxtable.ControlEventArgs)

@@ -55,16 +55,16 @@ Partial Public Module UserCode
         If Var("str100") = "入库" Then
             cmd.CommandText = "execute XPCK '入库'"
             tb = "Table3"
-            Dim Page As WinForm.TreeView
-            Page = Forms("窗口1").Controls("TreeView2")
-            Page.SelectedNode = Page.Nodes(0)
+            Dim tree As WinForm.TreeView
+            tree = Forms("窗口1").Controls("TreeView2")
+            tree.SelectedNode = tree.Nodes(0)
         Else
             cmd.CommandText = "execute XPCK '出库'"
             tb = "Table4"
-            Dim Page As WinForm.TreeView
+            Dim tree As WinForm.TreeView
 
-            Page = Forms("窗口1").Controls("TreeView3")
-            Page.SelectedNode = Page.Nodes(0)
+            tree = Forms("窗口1").Controls("TreeView3")
+            tree.SelectedNode = tree.Nodes(0)
         End If
 
         Dim t As Foxtable.Table = Tables("窗口1" & "_" & tb)
@@ -89,10 +89,10 @@ Partial Public Module UserCode
 
         var("str4") = "Table6"
         Dim dt As Foxtable.Table = Tables("窗口1" & "_" & Var("str4"))
-        Dim kz As WinForm.Panel
-        kz = e.Form.Controls("Panel4")
+        Dim columnPanel As WinForm.Panel
+        columnPanel = e.Form.Controls("Panel4")
         if dt.DataTable.DataRows.Count > 0 then
-            kz.Visible = Not kz.Visible
+            columnPanel.Visible = Not columnPanel.Visible
             Dim Lb As WinForm.CheckedListBox = e.Form.Controls("CheckListBox1")
             Lb.Items.Clear()
             Dim i As Integer '定义计数变量。
@@ -173,18 +173,18 @@ Partial Public Module UserCode
 
         Dim i As Integer
         TV.ExpandAll()
-        Dim Tbox As String
+        Dim controlName As String
         ' Var("str101") names the calling form, and that form holds the warehouse in a different
         ' control.
         If Var("str101") = "报表查找" Then
-            Tbox = "TextBox2"
+            controlName = "TextBox2"
         Else
-            Tbox = "ComboBox2"
+            controlName = "ComboBox2"
         End If
         ' i is the row position in Dt1, which is the same as the child index under "按仓库" because
         ' the nodes were added in that order.
         For Each row3 As DataRow In Dt1.DataRows
-            If Forms(Var("str101")).Controls(Tbox).value = row3("库名") Then
+            If Forms(Var("str101")).Controls(controlName).value = row3("库名") Then
                 TV.SelectedNode = TV.Nodes(0).Nodes(i)
             End If
             i = i + 1
@@ -239,8 +239,8 @@ Partial Public Module UserCode
             Case Else
                 ' The second character of the path tells the two roots apart: "仓" only comes from
                 ' "按仓库", so every other path is searched by type with a LIKE pattern.
-                Dim sB As String = Mid(StrFull, 2, 1)
-                If sB = "仓" Then
+                Dim secondChar As String = Mid(StrFull, 2, 1)
+                If secondChar = "仓" Then
                     sqlcmd.CommandText = "execute CKXPB '" & Replace(str, "'", "''") & "'"
                     Dt = sqlcmd.ExecuteReader
                 Else

@@ -94,12 +94,12 @@ Partial Public Module UserCode
     Public Sub TextChanged_02b02782(ByVal e As Foxtable.ControlEventArgs)
         '用途：将输入的单号写入出入库明细的每一行
         Dim tb As Table
-        Dim rowCount As Integer
+        Dim i As Integer
         tb = Tables("查询表.出入库明细")
         ' Only rows present when the text changes get the number; rows added later keep their old
         ' value.
-        For rowCount = 0 To tb.Rows.Count - 1
-            tb.Rows(rowCount)("单号") = e.Form.Controls("TextBox2").value
+        For i = 0 To tb.Rows.Count - 1
+            tb.Rows(i)("单号") = e.Form.Controls("TextBox2").value
         Next
     End Sub
 
@@ -281,7 +281,7 @@ Partial Public Module UserCode
     Public Sub Click_0bcd0953(ByVal e As Foxtable.ControlEventArgs)
         '用途：将设置的仓库权限，保存至数据库
         Dim ckLi As CheckedListBox
-        Dim Sender As SQLCommand
+        Dim cmd As SQLCommand
         Dim User As String, PW As String, PW1 As String
         Dim Qx As String
         ckLi = CType(e.Form.Controls("CheckListBox1"), CheckedListBox)
@@ -313,24 +313,24 @@ Partial Public Module UserCode
         ' anything reading these columns must use the matching pair.
         PW = EncryptFunction.EncryptText(PW, "KEY_PLACEHOLDER_1", "SALT_PLACEHOLDER_1")
         QX = EncryptFunction.EncryptText(ckLi.Value & "", "KEY_PLACEHOLDER_2", "SALT_PLACEHOLDER_2")
-        Sender = New SQLCommand
-        Sender.ConnectionName = "ckgl"
+        cmd = New SQLCommand
+        cmd.ConnectionName = "ckgl"
         If Vars.var("用户") <> "" Then
             ' The row is found by the old name from Vars, so the name itself can be changed here.
-            Sender.CommandText = "UPDATE [权限] SET 名称 = '" & User.Replace("'", "''") & "',密码 = '" & PW & "',权限 = '" & QX & "' WHERE 名称 = '" & Replace(CStr(Vars.var("用户").split(",")(1)), "'", "''") & "'"
-            Sender.ExecuteNonQuery()
+            cmd.CommandText = "UPDATE [权限] SET 名称 = '" & User.Replace("'", "''") & "',密码 = '" & PW & "',权限 = '" & QX & "' WHERE 名称 = '" & Replace(CStr(Vars.var("用户").split(",")(1)), "'", "''") & "'"
+            cmd.ExecuteNonQuery()
             ' Vars holds "control name,user name"; part 0 names the user's control on 管理.
             Forms("管理").Controls(Vars.var("用户").split(",")(0)).text = User   '修改人员表的用户名称
         Else
             '检查用户是否重名
-            Sender.CommandText = "select count(*) from [权限] where 名称 = '" & User.Replace("'", "''") & "'"
-            If Sender.ExecuteScalar > 0 Then
+            cmd.CommandText = "select count(*) from [权限] where 名称 = '" & User.Replace("'", "''") & "'"
+            If cmd.ExecuteScalar > 0 Then
                 MsgBox("用户名已存在!", MsgBoxStyle.Information, "提示")
                 e.Form.Controls("TextBox1").value = ""
                 Exit Sub
             End If
-            Sender.CommandText = "Insert Into [权限] (名称,密码,权限) values('" & User.Replace("'", "''") & "','" & PW & "','" & Qx & "')"  'SQL操作语句
-            Sender.ExecuteNonQuery()   '执行SQL操作语句
+            cmd.CommandText = "Insert Into [权限] (名称,密码,权限) values('" & User.Replace("'", "''") & "','" & PW & "','" & Qx & "')"  'SQL操作语句
+            cmd.ExecuteNonQuery()   '执行SQL操作语句
             ' Flipping rather than setting a fixed value makes the checked state change on every
             ' insert.
             Forms("管理").Controls("CheckBox1").Checked = Not Forms("管理").Controls("CheckBox1").Checked

@@ -19,27 +19,27 @@ Public Module UserCode
         If tb1.Count > 0 Then
             Dim dr1 As Foxtable.Row
             dr1 = tb1.Current
-            Dim prfi As String
-            prfi = dr1("货品编码")
+            Dim productCode As String
+            productCode = dr1("货品编码")
             ' Doubling single quotes keeps a code containing ' inside the quoted SQL literal, e.g.
             ' A'B becomes A''B.
-            prfi = Replace(prfi, "'", "''")
+            productCode = Replace(productCode, "'", "''")
             Dim cb As Foxtable.WinForm.ComboBox
             cb = GlobalProperties.Forms("窗口1").Controls("ComboBox1")
             ' If the combo text matches no case, CommandText stays unset when the reader runs.
             Select Case cb.Text
                 Case "全部"
-                    SQL.CommandText = "execute CYMXA '" & "1900-1-1" & "','" & prfi & "'"
+                    SQL.CommandText = "execute CYMXA '" & "1900-1-1" & "','" & productCode & "'"
                 Case "近6笔"
-                    SQL.CommandText = "execute CYMXB '" & prfi & "'"
+                    SQL.CommandText = "execute CYMXB '" & productCode & "'"
                 Case "近一月"
-                    SQL.CommandText = "execute CYMXA '" & Today.AddMonths(-1) & "','" & prfi & "'"
+                    SQL.CommandText = "execute CYMXA '" & Today.AddMonths(-1) & "','" & productCode & "'"
                 Case "近三月"
-                    SQL.CommandText = "execute CYMXA '" & Today.AddMonths(-3) & "','" & prfi & "'"
+                    SQL.CommandText = "execute CYMXA '" & Today.AddMonths(-3) & "','" & productCode & "'"
                 Case "近一年"
-                    SQL.CommandText = "execute CYMXA '" & Today.AddYears(-1) & "','" & prfi & "'"
+                    SQL.CommandText = "execute CYMXA '" & Today.AddYears(-1) & "','" & productCode & "'"
                 Case "近三年"
-                    SQL.CommandText = "execute CYMXA '" & Today.AddYears(-3) & "','" & prfi & "'"
+                    SQL.CommandText = "execute CYMXA '" & Today.AddYears(-3) & "','" & productCode & "'"
             End Select
         Else
             ' With no products, the history table is still reloaded using an empty product code.

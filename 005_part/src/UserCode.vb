@@ -14,12 +14,12 @@ Public Module UserCode
 
 
         If e.Col.Name = "货品编码" Then
-            Dim ex As New SQLCommand       '定义定位库对象
-            ex.ConnectionName = "ckgl" '指定要操作的定位库
-            Dim g As String = e.Row("货品编码")
+            Dim command As New SQLCommand       '定义定位库对象
+            command.ConnectionName = "ckgl" '指定要操作的定位库
+            Dim productCode As String = e.Row("货品编码")
             ' Single quotes are doubled so the code stays inside the quoted procedure argument.
-            ex.CommandText = "execute CKXPE '" & Replace(g, "'", "''") & "'"
-            Dim dt As DataTable = ex.ExecuteReader
+            command.CommandText = "execute CKXPE '" & Replace(productCode, "'", "''") & "'"
+            Dim dt As DataTable = command.ExecuteReader
             If dt.DataRows.Count <> 0 Then
                 e.Row("单号") = f.Controls("TextBox2").value
                 e.Row("品名") = dt.DataRows(0)("货品名称")

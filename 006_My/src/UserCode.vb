@@ -39,22 +39,22 @@ Public Module UserCode
     End Sub
 
     ''' <summary>
-    ''' Each click flips fn, and Panel1 is collapsed when fn is True. fn starts False, so the first
+    ''' Each click flips collapsed and collapses Panel1 when it is True. It starts False, so the first
     ''' click hides the panel and the second shows it again.
     ''' </summary>
     Public Sub Click_954f03df(ByVal e As Foxtable.RibbonButtonEventArgs)
-        If fn Then
-            fn = False
+        If collapsed Then
+            collapsed = False
         Else
-            fn = True
+            collapsed = True
         End If
-        GlobalProperties.Forms("窗口1").Controls("SplitContainer1").Panel1Collapsed = fn
+        GlobalProperties.Forms("窗口1").Controls("SplitContainer1").Panel1Collapsed = collapsed
     End Sub
     ''' <summary>
     ''' This is module-level, so the value survives between clicks. It records only what this
     ''' handler last set, not the panel's actual state.
     ''' </summary>
-    Dim fn As Boolean
+    Dim collapsed As Boolean
     Public Sub Click_5475adbf(ByVal e As Foxtable.RibbonButtonEventArgs)
         ' The navigation handlers set indexes 0 through 4, so NavBar1 needs at least five pages.
         GlobalProperties.Forms("窗口1").Controls("NavBar1").SelectedIndex = 1
@@ -101,13 +101,11 @@ Public Module UserCode
 
     Public Sub Click_d60508f7(ByVal e As Foxtable.RibbonButtonEventArgs)
         ' The program's own process is killed, not another program's of the same name.
-        Dim nam As System.Diagnostics.Process() = {System.Diagnostics.Process.GetCurrentProcess()}
-        nam(0).Kill()
+        System.Diagnostics.Process.GetCurrentProcess().Kill()
     End Sub
 
     Public Sub Click_9f6dfbe0(ByVal e As Foxtable.RibbonButtonEventArgs)
-        Dim nam As System.Diagnostics.Process() = {System.Diagnostics.Process.GetCurrentProcess()}
-        nam(0).Kill()
+        System.Diagnostics.Process.GetCurrentProcess().Kill()
     End Sub
 
     ''' <summary>

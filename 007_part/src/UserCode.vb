@@ -13,13 +13,13 @@ Public Module UserCode
         Public dwTime As Integer
     End Structure
     Public Function Tick() As Double
-        Dim uL As New LASTINPUTINFO
+        Dim lastInput As New LASTINPUTINFO
         ' GetLastInputInfo requires cbSize set to the structure size; Len gives 8.
-        uL.cbSize = Len(uL)
+        lastInput.cbSize = Len(lastInput)
         ' If the call fails, Tick returns its default of 0.
-        If GetLastInputInfo(uL) Then
+        If GetLastInputInfo(lastInput) Then
             ' Both counts are milliseconds since system start, so this gives idle milliseconds.
-            Tick = GetTickCount - uL.dwTime
+            Tick = GetTickCount - lastInput.dwTime
         End If
     End Function
 End Module

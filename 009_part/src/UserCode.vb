@@ -15,8 +15,8 @@ Public Module UserCode
         If e.Col.Name = "货品编码" Then
             Dim command As New Foxtable.SQLCommand
             command.ConnectionName = "ckgl"
-            Dim PE As String = e.Row("货品编码")
-            command.CommandText = "execute CKXPE '" & Replace(PE, "'", "''") & "'"
+            Dim productCode As String = e.Row("货品编码")
+            command.CommandText = "execute CKXPE '" & Replace(productCode, "'", "''") & "'"
             Dim dt As Foxtable.DataTable = command.ExecuteReader()
             If dt.DataRows.Count <> 0 Then
                 e.Row("单号") = fo.Controls("TextBox2").value

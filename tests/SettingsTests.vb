@@ -22,7 +22,7 @@ Public Class SettingsTests
         Login("管理员", "admin")
     End Sub
 
-    ''' <summary>Every ribbon item of these jobs, both places: refused without 企业信息, opens its form with it.</summary>
+    ''' <summary>Every ribbon item of the master-data forms, both places: refused without 企业信息, opens its form with it.</summary>
     <Fact>
     Public Sub RibbonItemsNeedTheRight()
         Dim items As String(,) = {{"仓库信息", "仓库信息"}, {"仓库", "仓库信息"}, {"员工信息", "员工信息"}, {"员工", "员工信息"}, {"往来单位", "往来单位"}, {"单位", "往来单位"}, {"企业信息", "企业信息"}, {"企业", "企业信息"}, {"参数设置", "参数设置"}, {"参数", "参数设置"}}
